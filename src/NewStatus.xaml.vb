@@ -1,0 +1,23 @@
+Public Class NewStatus
+
+    Public Sub New()
+        ' This call is required by the designer.
+        InitializeComponent()
+
+        ' Add any initialization after the InitializeComponent() call.
+
+    End Sub
+
+    ''' <summary>
+    ''' The passed view model becomes the DataContext for every binding here.
+    ''' </summary>
+    Public Sub New(viewModel As NewStatusViewModel)
+        ' This call is required by the designer.
+        InitializeComponent()
+
+        ' Add any initialization after the InitializeComponent() call.
+        DataContext = viewModel
+    End Sub
+
+
+End Class
