@@ -2,10 +2,10 @@ Imports System.Data.SqlClient
 Imports System.Data.Common
 Imports RKVView.BLL
 Imports Ionic.Zip
-Imports TORTERIO.Wpf.Controls
-Imports TORTERIOObjectLibrary
-Imports TORTERIO.BLL
-Imports TORTERIO.XMLStructure
+Imports ISH.Wpf.Controls
+Imports ISHObjectLibrary
+Imports ISH.BLL
+Imports ISH.XMLStructure
 Public Class DBLayerATV
 
 #Region "ATV_Setting - Select, Update, Insert, Delete"
@@ -34,7 +34,7 @@ Public Class DBLayerATV
         ' Only SEC_ASSIGN rows with XID=1 are read. Id1 is joined to ixuser and Id2 is compared
         ' with the group. The not-null test drops rows whose Id1 has no user, and DISTINCT lists a
         ' user once even if assigned more than once.
-        Dim query As String = "SELECT distinct us.ID, us.Name from TORTERIO_DOX.SEC_ASSIGN as sec" & vbCrLf
+        Dim query As String = "SELECT distinct us.ID, us.Name from ISH_DOX.SEC_ASSIGN as sec" & vbCrLf
         query = String.Concat(query, "LEFT JOIN ixuser as us on us.Id=sec.Id1" & vbCrLf)
         query = String.Concat(query, "WHERE sec.Id2=", GroupID, vbCrLf)
         query = String.Concat(query, "AND sec.XID=1 AND us.ID is not null" & vbCrLf)
@@ -102,9 +102,9 @@ Public Class DBLayerATV
         ' The subquery is the same as in SelectTicketTypenForExport: types linked to appspaces
         ' through SEC_ASSIGN rows with XID=4, limited to appspaces with WEBCONTENT <> 0.
         ' AssignedKey is matched against TYPE_UID.
-        query = String.Concat(query, "left join  (SELECT tyapp.TYPE_UID, typ.NAME, apps.IsDefault, apps.SORT FROM TORTERIO_DOX.APPSPACES as apps" & vbCrLf)
-        query = String.Concat(query, "LEFT JOIN (SELECT ID1 as TYPE_UID, ID2 as APPID FROM TORTERIO_DOX.SEC_ASSIGN WHERE XID=4) as tyapp on apps.APPSPACE_UID = tyapp.APPID" & vbCrLf)
-        query = String.Concat(query, "left join TORTERIO_DOX.TYPES as typ on tyapp.TYPE_UID = typ.TYPE_UID" & vbCrLf)
+        query = String.Concat(query, "left join  (SELECT tyapp.TYPE_UID, typ.NAME, apps.IsDefault, apps.SORT FROM ISH_DOX.APPSPACES as apps" & vbCrLf)
+        query = String.Concat(query, "LEFT JOIN (SELECT ID1 as TYPE_UID, ID2 as APPID FROM ISH_DOX.SEC_ASSIGN WHERE XID=4) as tyapp on apps.APPSPACE_UID = tyapp.APPID" & vbCrLf)
+        query = String.Concat(query, "left join ISH_DOX.TYPES as typ on tyapp.TYPE_UID = typ.TYPE_UID" & vbCrLf)
         query = String.Concat(query, "where apps.WEBCONTENT <> 0 AND tyapp.TYPE_UID is not NULL) as tt on bas.AssignedKey = tt.TYPE_UID" & vbCrLf)
         query = String.Concat(query, "where bas.BereichId = ", bereichID, " and bas.TypeName = '", ATVBereichAssignedTyp.CreateATV.ToString(), "' AND tt.TYPE_UID is not null" & vbCrLf)
         query = String.Concat(query, "order by tt.SORT,tt.NAME")
@@ -374,9 +374,9 @@ Public Class DBLayerATV
         Return dt
     End Function
     Shared Function SelectTicketTypenForExport() As DataTable
-        Dim query As String = "SELECT tyapp.TYPE_UID, typ.NAME, apps.IsDefault, apps.SORT FROM TORTERIO_DOX.APPSPACES as apps" & vbCrLf
-        query = String.Concat(query, "LEFT JOIN (SELECT ID1 as TYPE_UID, ID2 as APPID FROM TORTERIO_DOX.SEC_ASSIGN WHERE XID=4) as tyapp on apps.APPSPACE_UID = tyapp.APPID" & vbCrLf)
-        query = String.Concat(query, "left join TORTERIO_DOX.TYPES as typ on tyapp.TYPE_UID = typ.TYPE_UID" & vbCrLf)
+        Dim query As String = "SELECT tyapp.TYPE_UID, typ.NAME, apps.IsDefault, apps.SORT FROM ISH_DOX.APPSPACES as apps" & vbCrLf
+        query = String.Concat(query, "LEFT JOIN (SELECT ID1 as TYPE_UID, ID2 as APPID FROM ISH_DOX.SEC_ASSIGN WHERE XID=4) as tyapp on apps.APPSPACE_UID = tyapp.APPID" & vbCrLf)
+        query = String.Concat(query, "left join ISH_DOX.TYPES as typ on tyapp.TYPE_UID = typ.TYPE_UID" & vbCrLf)
         query = String.Concat(query, "where apps.WEBCONTENT <> 0 AND tyapp.TYPE_UID is not NULL" & vbCrLf)
         query = String.Concat(query, "ORDER BY apps.SORT, apps.NAME")
         Dim dt As DataTable = m_DataSource.RunQuery(query)
@@ -463,7 +463,7 @@ Public Class DBLayerATV
         Return taben & vbCrLf & columns & vbCrLf & where
     End Function
 
-    Private Shared Function GetImportValue(ds As TORTERIODataSource, query As String, value As Object) As Object
+    Private Shared Function GetImportValue(ds As ISHDataSource, query As String, value As Object) As Object
         Dim dt As DataTable = ds.RunQuery(query, New DbParameter() {ds.GetNewParameter("val", value)})
         ' Nothing means no row was found, while a NULL cell returns DBNull. Callers treat both as
         ' "not in the database".
@@ -479,7 +479,7 @@ Public Class DBLayerATV
     ''' <param name="import">Import Dataset</param>
     ''' <remarks></remarks>
     Shared Sub CheckDoubleImport(ByRef newDS As DataSet, ByRef doubleDS As DataSet, import As DataSet)
-        Dim ds As TORTERIODataSource = m_DataSource
+        Dim ds As ISHDataSource = m_DataSource
         'create Dataset for import/update
         If newDS Is Nothing Then
             newDS = New DataSet
@@ -634,7 +634,7 @@ Public Class DBLayerATV
     ''' <param name="ds">DB-DataSource</param>
     ''' <returns>False = Abbrechen; True = alles anderes</returns>
     ''' <remarks></remarks>
-    Shared Function Import(importDs As DataSet, ds As TORTERIODataSource) As Boolean
+    Shared Function Import(importDs As DataSet, ds As ISHDataSource) As Boolean
         Dim newDS As New DataSet
         'create Dataset for import/update
         Dim doubleDS As New DataSet

@@ -69,7 +69,7 @@ Public Class DBLayerDOX
         Database.m_DataSource.ExcecuteNonQuery("DELETE FROM ISH_DOX.SEC_ASSIGN WHERE XID=1 AND Id1=" & UserID & " AND Id2=" & GroupID)
     End Sub
     Public Shared Sub AssignUser2DOXGroup(Type As String, UserID As Integer, GroupID As Integer)
-        Select Case Left(Type, 1)
+        Select Case Strings.Left(Type, 1)
             Case "A"
                 AssignUser2DOXGroup(UserID, GroupID)
             Case "D"

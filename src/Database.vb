@@ -1,9 +1,9 @@
 Imports System.Data.Common
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.Crypto
+Imports ISH.XMLStructure
+Imports ISH.Crypto
 
 Public Class Database
-    Public Shared m_DataSource As TORTERIODataSource
+    Public Shared m_DataSource As ISHDataSource
     Friend Const CryptoSalt As String = "zyxwvu"
     Friend Const CryptoPwd As String = "abcdef"
     Friend Const PropConnStr As String = "ConnectionString"
@@ -14,10 +14,10 @@ Public Class Database
     ''' <returns></returns>
     Friend Shared Property ConnStr As String
         Get
-            Return AESCrypto.DecryptByPassword(TORTERIO.PropertyService.[Get](PropConnStr), CryptoPwd, CryptoSalt)
+            Return AESCrypto.DecryptByPassword(ISH.PropertyService.[Get](PropConnStr), CryptoPwd, CryptoSalt)
         End Get
         Set(value As String)
-            TORTERIO.PropertyService.Set(PropConnStr, AESCrypto.EncryptByPassword(value, CryptoPwd, CryptoSalt))
+            ISH.PropertyService.Set(PropConnStr, AESCrypto.EncryptByPassword(value, CryptoPwd, CryptoSalt))
         End Set
     End Property
 
@@ -31,11 +31,11 @@ Public Class Database
 
             Case Else
         End Select
-        m_DataSource = New TORTERIOSqlServerDS
+        m_DataSource = New ISHSqlServerDS
 
         If tConnStr Like "*(LocalDB)*" Then
 
-            DirectCast(m_DataSource, TORTERIOSqlServerDS).LocalDBConnStr = tConnStr
+            DirectCast(m_DataSource, ISHSqlServerDS).LocalDBConnStr = tConnStr
         Else
 
             Dim tArr() As String = tConnStr.Split(";")
@@ -44,15 +44,15 @@ Public Class Database
             If tArr(2) = String.Empty And tArr(3) = String.Empty Then
 
                 'Datasource
-                m_DataSource = New TORTERIOSqlServerDS(tArr(0), tArr(1))
+                m_DataSource = New ISHSqlServerDS(tArr(0), tArr(1))
 
             Else
 
                 'Datasource
-                m_DataSource = New TORTERIOSqlServerDS(tArr(0), tArr(1), tArr(2), tArr(3))
+                m_DataSource = New ISHSqlServerDS(tArr(0), tArr(1), tArr(2), tArr(3))
             End If
 
-            DirectCast(m_DataSource, TORTERIOSqlServerDS).DBLogEnabled = TORTERIO.PropertyService.[Get](Of Boolean)("DBLog", False)
+            DirectCast(m_DataSource, ISHSqlServerDS).DBLogEnabled = ISH.PropertyService.[Get](Of Boolean)("DBLog", False)
 
         End If
         If Not m_DataSource.OpenConnection Then
@@ -82,13 +82,13 @@ Public Class Database
 
                 QStr &= "Convert(bit,'0') as Checked, us.Id,[User],[OIDC_LoginName],RZ,Name,us.PNR,rtrim(ltrim(us.DSTNRZK)) as DSTNRZK,Email,Organisation,ixFMS,Workstation,Notebook,[IT-Koordinator],LastLogin,Remind,PasswordExpireDate," & vbCrLf
 
-                If My.Settings.ShowIpaIdent Then
+                If Main.ShowIpaIdent Then
                     QStr &= "rtrim(pers.IDENT) as IDENT," & vbCrLf
                 End If
 
                 QStr &= "[Status],[LizenzType]," & vbCrLf
                 QStr &= "convert(bit,case when isnull(us.password,'')='' then 0 else 1 end) as PasswordSet, us.Mandant_ID, us.Aktenzahl, " & vbCrLf
-                If My.Settings.ShowPMFinish Then
+                If Main.ShowPMFinish Then
                     QStr &= "ev.EventId," & vbCrLf
                 End If
                 QStr &= "GroupGes.GroupsGes, RightsGes.RightsGes, RightsWrite.RightsWrite, LiegGes.LiegGes," & vbCrLf
@@ -143,10 +143,10 @@ Public Class Database
                 QStr &= "(" & vbCrLf
                 QStr &= vbTab & "select pnr from T_FMS_Person group by pnr" & vbCrLf
                 QStr &= ") as T_FMS_PersonTable on T_FMS_PersonTable.PNR = us.PNR" & vbCrLf
-                If My.Settings.ShowPMFinish Then
+                If Main.ShowPMFinish Then
                     QStr &= "left join T_PM_EVROOT as ev on ev.EventSenderId=us.PNR and ev.StatusNum<40 and ev.Bereich='Rechte' and ev.SubBereich='Abwesend'" & vbCrLf
                 End If
-                If My.Settings.ShowIpaIdent Then
+                If Main.ShowIpaIdent Then
                     QStr &= "left join T_FMS_Person as pers on Right('0000000' + convert(varchar,pers.PNR),7)=Right('0000000' + convert(varchar,us.PNR),7) and pers.DVERNR=1 " & vbCrLf
                 End If
                 QStr &= "order by Name"
@@ -156,9 +156,9 @@ Public Class Database
                 QStr &= "select * from (select ID, LEFT(Name,2) as Typ, rtrim(ltrim(SUBSTRING(Name,3,LEN(Name)-2))) as NAME,Remark, LDAPGroup, ForceLDAPAssign, -1 as GROUPTYPE, 'ix' as TypeName, ExcludeWeb" & vbCrLf
                 QStr &= "from ixgroup as groups  where LEFT(Name,2) in ('LG','KG','OG','CG','SG') " & vbCrLf
                 QStr &= "union" & vbCrLf
-                QStr &= "SELECT ID, 'DOX' as Typ, Name, DESCRIPTION as Remark, '' as LDAPGroup, '' as ForceLDAPAssign, GROUPTYPE , 'dox' as TypeName,NULL  FROM TORTERIO_DOX.Groups) as groups" & vbCrLf
+                QStr &= "SELECT ID, 'DOX' as Typ, Name, DESCRIPTION as Remark, '' as LDAPGroup, '' as ForceLDAPAssign, GROUPTYPE , 'dox' as TypeName,NULL  FROM ISH_DOX.Groups) as groups" & vbCrLf
                 If DoxBereichID <> "" Then
-                    QStr &= "where ID in (select id2 from TORTERIO_dox.SEC_ASSIGN where XID=3 and id1='" & DoxBereichID & "') and TypeName = 'dox'" & vbCrLf
+                    QStr &= "where ID in (select id2 from ISH_DOX.SEC_ASSIGN where XID=3 and id1='" & DoxBereichID & "') and TypeName = 'dox'" & vbCrLf
                 End If
                 QStr &= ") as xxx order by name" & vbCrLf
                 TableName = "ixgroup"
@@ -167,17 +167,17 @@ Public Class Database
                 QStr &= " order by ProvidedName"
                 TableName = "T_RKVVSecPolicy"
             Case "DOXGruppen"
-                QStr = "SELECT * FROM TORTERIO_DOX.Groups"
-                TableName = "TORTERIO_DOX.Groups"
+                QStr = "SELECT * FROM ISH_DOX.Groups"
+                TableName = "ISH_DOX.Groups"
             Case "Anwendungsbereiche"
-                QStr = "SELECT * FROM TORTERIO_DOX.APPSPACES"
-                TableName = "TORTERIO_DOX.APPSPACES"
+                QStr = "SELECT * FROM ISH_DOX.APPSPACES"
+                TableName = "ISH_DOX.APPSPACES"
             Case "Commands"
-                QStr = "SELECT * FROM TORTERIO_DOX.COMMAND"
-                TableName = "TORTERIO_DOX.COMMAND"
+                QStr = "SELECT * FROM ISH_DOX.COMMAND"
+                TableName = "ISH_DOX.COMMAND"
             Case "Elementvorlagen"
-                QStr = "SELECT * FROM TORTERIO_DOX.TYPES ORDER BY TYPEID"
-                TableName = "TORTERIO_DOX.TYPES"
+                QStr = "SELECT * FROM ISH_DOX.TYPES ORDER BY TYPEID"
+                TableName = "ISH_DOX.TYPES"
             Case "ATVBereiche"
                 QStr = "SELECT * FROM ATV_Bereich ORDER BY Name"
                 TableName = "ATV_Bereich"
@@ -223,46 +223,46 @@ Public Class Database
                             QStr &= " order by rtrim(ltrim(SUBSTRING(Name,3,LEN(Name)-2)))"
 
                         Case "DOXGr2Us" '"Einer DOX-Gruppe alle Benutzer zuordnen"
-                            QStr = "SELECT *, Convert(bit,'0') as Checked from TORTERIO_DOX.GROUPS" & vbCrLf
+                            QStr = "SELECT *, Convert(bit,'0') as Checked from ISH_DOX.GROUPS" & vbCrLf
                             QStr &= "WHERE ID not in" & vbCrLf
-                            QStr &= "(SELECT gr.ID FROM TORTERIO_DOX.SEC_ASSIGN as sec" & vbCrLf
-                            QStr &= "LEFT JOIN TORTERIO_DOX.GROUPS as gr on gr.ID=sec.Id2" & vbCrLf
+                            QStr &= "(SELECT gr.ID FROM ISH_DOX.SEC_ASSIGN as sec" & vbCrLf
+                            QStr &= "LEFT JOIN ISH_DOX.GROUPS as gr on gr.ID=sec.Id2" & vbCrLf
                             QStr &= "WHERE sec.Id1=" & Id & " and sec.XID=1 and gr.id is not null)" & vbCrLf
                             QStr &= "order by NAME"
                         Case "Us2DOXGr" '"Einem Benutzer alle DOX-Gruppen zuordnen"
                             QStr = "SELECT *, Convert(bit,'0') as Checked from ixuser" & vbCrLf
                             QStr &= "WHERE Id not in" & vbCrLf
-                            QStr &= "(SELECT us.Id from TORTERIO_DOX.SEC_ASSIGN as sec" & vbCrLf
+                            QStr &= "(SELECT us.Id from ISH_DOX.SEC_ASSIGN as sec" & vbCrLf
                             QStr &= "LEFT JOIN ixuser as us on us.Id=sec.Id1" & vbCrLf
                             QStr &= "WHERE sec.Id2=" & Id & " and sec.XID=1 and us.id is not null)" & vbCrLf
                             QStr &= "order by name"
                         Case "App2DOXGr" '"Einer DOX-Anwednungsbereich alle DOX-Gruppen zuordnen"
-                            QStr = "SELECT *, Convert(bit,'0') as Checked from TORTERIO_DOX.APPSPACES" & vbCrLf
+                            QStr = "SELECT *, Convert(bit,'0') as Checked from ISH_DOX.APPSPACES" & vbCrLf
                             QStr &= "WHERE APPSPACE_UID not in" & vbCrLf
-                            QStr &= "(SELECT app.APPSPACE_UID from TORTERIO_DOX.SEC_ASSIGN as ass" & vbCrLf
-                            QStr &= "LEFT JOIN TORTERIO_DOX.APPSPACES as app on app.APPSPACE_UID=ass.Id1" & vbCrLf
+                            QStr &= "(SELECT app.APPSPACE_UID from ISH_DOX.SEC_ASSIGN as ass" & vbCrLf
+                            QStr &= "LEFT JOIN ISH_DOX.APPSPACES as app on app.APPSPACE_UID=ass.Id1" & vbCrLf
                             QStr &= "WHERE ass.Id2=" & Id & " and ass.XID = 3 and app.APPSPACE_UID is not null)" & vbCrLf
                             QStr &= "order by name"
                         Case "Cm2DOXGr" '"Einem DOX-Kommando alle DOX-Gruppen zuordnen"
-                            QStr = "SELECT *, Convert(bit,'0') as Checked from TORTERIO_DOX.COMMAND" & vbCrLf
+                            QStr = "SELECT *, Convert(bit,'0') as Checked from ISH_DOX.COMMAND" & vbCrLf
                             QStr &= "WHERE ID not in" & vbCrLf
-                            QStr &= "(SELECT cm.ID from TORTERIO_DOX.SEC_ASSIGN as sec" & vbCrLf
-                            QStr &= "LEFT JOIN TORTERIO_DOX.COMMAND as cm on cm.ID=sec.Id1" & vbCrLf
+                            QStr &= "(SELECT cm.ID from ISH_DOX.SEC_ASSIGN as sec" & vbCrLf
+                            QStr &= "LEFT JOIN ISH_DOX.COMMAND as cm on cm.ID=sec.Id1" & vbCrLf
                             QStr &= "WHERE sec.Id2=" & Id & " and sec.XID=2 and cm.ID is not null)" & vbCrLf
                             QStr &= "order by name"
 
                         Case "DOXGr2App" '"Einer DOX-Gruppe alle DOX-Anwendungsbereiche zuordnen"
-                            QStr = "SELECT *, Convert(bit,'0') as Checked from TORTERIO_DOX.GROUPS" & vbCrLf
+                            QStr = "SELECT *, Convert(bit,'0') as Checked from ISH_DOX.GROUPS" & vbCrLf
                             QStr &= "WHERE ID not in" & vbCrLf
-                            QStr &= "(SELECT gr.ID from TORTERIO_DOX.SEC_ASSIGN as ass" & vbCrLf
-                            QStr &= "LEFT JOIN TORTERIO_DOX.GROUPS as gr on gr.ID=ass.Id2" & vbCrLf
+                            QStr &= "(SELECT gr.ID from ISH_DOX.SEC_ASSIGN as ass" & vbCrLf
+                            QStr &= "LEFT JOIN ISH_DOX.GROUPS as gr on gr.ID=ass.Id2" & vbCrLf
                             QStr &= "WHERE ass.Id1='" & Id & "' and ass.XID = 3 and gr.ID is not null)" & vbCrLf
                             QStr &= "order by name"
                         Case "DOXGr2Cm" '"Einer DOX-Gruppe alle DOX-Kommando zuordnen"
-                            QStr = "SELECT *, Convert(bit,'0') as Checked from TORTERIO_DOX.GROUPS" & vbCrLf
+                            QStr = "SELECT *, Convert(bit,'0') as Checked from ISH_DOX.GROUPS" & vbCrLf
                             QStr &= "WHERE ID not in" & vbCrLf
-                            QStr &= "(SELECT gr.Id from TORTERIO_DOX.SEC_ASSIGN as sec" & vbCrLf
-                            QStr &= "LEFT JOIN TORTERIO_DOX.GROUPS as gr on gr.ID=sec.Id2" & vbCrLf
+                            QStr &= "(SELECT gr.Id from ISH_DOX.SEC_ASSIGN as sec" & vbCrLf
+                            QStr &= "LEFT JOIN ISH_DOX.GROUPS as gr on gr.ID=sec.Id2" & vbCrLf
                             QStr &= "WHERE sec.Id1=" & Id & " and sec.XID=2 and gr.ID is not null)" & vbCrLf
                             QStr &= "order by name"
 
@@ -313,14 +313,14 @@ Public Class Database
                             QStr &= "order by grp.Name"
 
                         Case "TT2ATVBe"
-                            QStr = "SELECT *, Convert(bit,'0') as Checked from (SELECT tyapp.TYPE_UID, typ.NAME, apps.IsDefault, apps.SORT FROM TORTERIO_DOX.APPSPACES as apps" & vbCrLf
-                            QStr &= "LEFT JOIN (SELECT ID1 as TYPE_UID, ID2 as APPID FROM TORTERIO_DOX.SEC_ASSIGN WHERE XID=4) as tyapp on apps.APPSPACE_UID = tyapp.APPID" & vbCrLf
-                            QStr &= "left join TORTERIO_DOX.TYPES as typ on tyapp.TYPE_UID = typ.TYPE_UID" & vbCrLf
+                            QStr = "SELECT *, Convert(bit,'0') as Checked from (SELECT tyapp.TYPE_UID, typ.NAME, apps.IsDefault, apps.SORT FROM ISH_DOX.APPSPACES as apps" & vbCrLf
+                            QStr &= "LEFT JOIN (SELECT ID1 as TYPE_UID, ID2 as APPID FROM ISH_DOX.SEC_ASSIGN WHERE XID=4) as tyapp on apps.APPSPACE_UID = tyapp.APPID" & vbCrLf
+                            QStr &= "left join ISH_DOX.TYPES as typ on tyapp.TYPE_UID = typ.TYPE_UID" & vbCrLf
                             QStr &= "where apps.WEBCONTENT <> 0 AND tyapp.TYPE_UID is not NULL) as tt" & vbCrLf
                             QStr &= "WHERE tt.TYPE_UID not in (SELECT isnull(ttype.TYPE_UID,-1) FROM ATV_Bereich_Assign as bas" & vbCrLf
-                            QStr &= "left join  (SELECT tyapp.TYPE_UID, typ.NAME, apps.IsDefault, apps.SORT FROM TORTERIO_DOX.APPSPACES as apps" & vbCrLf
-                            QStr &= "LEFT JOIN (SELECT ID1 as TYPE_UID, ID2 as APPID FROM TORTERIO_DOX.SEC_ASSIGN WHERE XID=4) as tyapp on apps.APPSPACE_UID = tyapp.APPID" & vbCrLf
-                            QStr &= "left join TORTERIO_DOX.TYPES as typ on tyapp.TYPE_UID = typ.TYPE_UID" & vbCrLf
+                            QStr &= "left join  (SELECT tyapp.TYPE_UID, typ.NAME, apps.IsDefault, apps.SORT FROM ISH_DOX.APPSPACES as apps" & vbCrLf
+                            QStr &= "LEFT JOIN (SELECT ID1 as TYPE_UID, ID2 as APPID FROM ISH_DOX.SEC_ASSIGN WHERE XID=4) as tyapp on apps.APPSPACE_UID = tyapp.APPID" & vbCrLf
+                            QStr &= "left join ISH_DOX.TYPES as typ on tyapp.TYPE_UID = typ.TYPE_UID" & vbCrLf
                             QStr &= "where apps.WEBCONTENT <> 0 AND tyapp.TYPE_UID is not NULL) as ttype on bas.AssignedKey = ttype.TYPE_UID" & vbCrLf
                             QStr &= "where bas.BereichId = " & Id & " and bas.TypeName = '" & ATVBereichAssignedTyp.CreateATV.ToString & "')" & vbCrLf
                             QStr &= "order by tt.SORT,tt.NAME" & vbCrLf
@@ -330,14 +330,14 @@ Public Class Database
                             QStr &= "left join ixGroup as gr on gr.Id=Xtab.Id2 where Xtab.Id1=  " & Id & " and Xtab.XId=1 and gr.id is not null)" & vbCrLf
                             QStr &= "and LEFT(Name,2) in ('LG','KG','OG','CG','SG')" & vbCrLf
                             QStr &= "union" & vbCrLf
-                            QStr &= "SELECT ID,name,DESCRIPTION as Remark,'' as LDAPGroup,0 as ForceLDAPAssign,GROUPTYPE, 'DOX' as TypeName, Convert(bit,'0') as Checked from TORTERIO_DOX.GROUPS" & vbCrLf
+                            QStr &= "SELECT ID,name,DESCRIPTION as Remark,'' as LDAPGroup,0 as ForceLDAPAssign,GROUPTYPE, 'DOX' as TypeName, Convert(bit,'0') as Checked from ISH_DOX.GROUPS" & vbCrLf
                             QStr &= "WHERE ID not in" & vbCrLf
-                            QStr &= "(SELECT gr.ID FROM TORTERIO_DOX.SEC_ASSIGN as sec" & vbCrLf
-                            QStr &= "LEFT JOIN TORTERIO_DOX.GROUPS as gr on gr.ID=sec.Id2" & vbCrLf
+                            QStr &= "(SELECT gr.ID FROM ISH_DOX.SEC_ASSIGN as sec" & vbCrLf
+                            QStr &= "LEFT JOIN ISH_DOX.GROUPS as gr on gr.ID=sec.Id2" & vbCrLf
                             QStr &= "WHERE sec.Id1=  " & Id & " and sec.XID=1 and gr.id is not null)" & vbCrLf
                     End Select
 
-                    If Left(Type, 1) = "D" Then 'dox
+                    If Strings.Left(Type, 1) = "D" Then 'dox
                         QStr = QStr.Replace("not in", "in")
                     End If
 
@@ -430,7 +430,7 @@ Public Class Database
 
     Public Shared Function GetDoxGroupIds(ByVal UserId As String) As List(Of String)
         Dim tList As New List(Of String)
-        Dim QStr As String = "select id2 from TORTERIO_DOX.SEC_ASSIGN where xid=1 and id1=" & UserId
+        Dim QStr As String = "select id2 from ISH_DOX.SEC_ASSIGN where xid=1 and id1=" & UserId
         Dim tTbl As DataTable = m_DataSource.RunQuery(QStr)
         For Each Row As DataRow In tTbl.Rows
             tList.Add(CStr(Row(0)))
@@ -468,8 +468,8 @@ Public Class Database
                 QStr &= "left join ixGroup as gr on gr.Id=Xtab.Id2" & vbCrLf
                 QStr &= "where Xtab.Id1= " & Id & " and LEFT(gr.Name,2) in ('LG','KG','OG','CG','SG')and Xtab.XId=1  and gr.Id is not null" & vbCrLf
                 QStr &= "UNION ALL" & vbCrLf
-                QStr &= "SELECT distinct gr.ID, gr.NAME as [Gruppenname], 'DOX' as Typ,(CASE GROUPTYPE WHEN 1 THEN 'Kombinierte Gruppe' WHEN 2 THEN 'HID-Gruppe' ELSE '' END) as GROUPTYPE from TORTERIO_DOX.SEC_ASSIGN as sec" & vbCrLf
-                QStr &= "LEFT JOIN TORTERIO_DOX.GROUPS as gr on gr.Id=sec.Id2" & vbCrLf
+                QStr &= "SELECT distinct gr.ID, gr.NAME as [Gruppenname], 'DOX' as Typ,(CASE GROUPTYPE WHEN 1 THEN 'Kombinierte Gruppe' WHEN 2 THEN 'HID-Gruppe' ELSE '' END) as GROUPTYPE from ISH_DOX.SEC_ASSIGN as sec" & vbCrLf
+                QStr &= "LEFT JOIN ISH_DOX.GROUPS as gr on gr.Id=sec.Id2" & vbCrLf
                 QStr &= "WHERE sec.Id1= " & Id & "  AND sec.XID=1  and gr.Id is not null" & vbCrLf
                 QStr &= "ORDER BY gr.Name"
 
@@ -489,16 +489,16 @@ Public Class Database
                 QStr = "select distinct us.ID,us.name as [Name],us.[user] as [Loginname],us.[OIDC_Loginname] as [OIDC_Loginname], us.dstnrzk as [Dienststelle], us.[LizenzType] from ixXTab as Xtab left join ixXTab as xtab2 on xtab2.Id1=Xtab.Id2 left join ixUser as us on us.id=xtab.id1 where us.id is not null and xtab2.XId=9 and xtab2.id2=" & Id & " and Xtab.XId=1 and us.name is not null order by us.name" '"User" von Rechtedetails
 
             Case "Ab2Us"
-                QStr = "SELECT distinct app.APPSPACE_UID, app.NAME as Name from TORTERIO_DOX.APPSPACES as app" & vbCrLf
-                QStr &= "LEFT JOIN TORTERIO_DOX.SEC_ASSIGN as appass on appass.Id1=app.APPSPACE_UID" & vbCrLf
-                QStr &= "LEFT JOIN TORTERIO_DOX.SEC_ASSIGN as sec on sec.Id2=appass.Id2" & vbCrLf
+                QStr = "SELECT distinct app.APPSPACE_UID, app.NAME as Name from ISH_DOX.APPSPACES as app" & vbCrLf
+                QStr &= "LEFT JOIN ISH_DOX.SEC_ASSIGN as appass on appass.Id1=app.APPSPACE_UID" & vbCrLf
+                QStr &= "LEFT JOIN ISH_DOX.SEC_ASSIGN as sec on sec.Id2=appass.Id2" & vbCrLf
                 QStr &= "WHERE app.APPSPACE_UID is not null and sec.XID=1 AND appass.XID=3 AND sec.Id1=" & Id & vbCrLf
                 QStr &= "ORDER BY app.NAME"
 
             Case "Cm2Us"
-                QStr = "SELECT distinct cm.ID, cm.NAME as Name from TORTERIO_DOX.COMMAND as cm" & vbCrLf
-                QStr &= "LEFT JOIN TORTERIO_DOX.SEC_ASSIGN as sec1 on sec1.Id1=cm.ID" & vbCrLf
-                QStr &= "LEFT JOIN TORTERIO_DOX.SEC_ASSIGN as sec2 on sec2.Id2=sec1.Id2" & vbCrLf
+                QStr = "SELECT distinct cm.ID, cm.NAME as Name from ISH_DOX.COMMAND as cm" & vbCrLf
+                QStr &= "LEFT JOIN ISH_DOX.SEC_ASSIGN as sec1 on sec1.Id1=cm.ID" & vbCrLf
+                QStr &= "LEFT JOIN ISH_DOX.SEC_ASSIGN as sec2 on sec2.Id2=sec1.Id2" & vbCrLf
                 QStr &= "WHERE cm.ID is not null and sec1.XID=2 AND sec2.XID=1 AND sec2.Id1=" & Id & vbCrLf
                 QStr &= "ORDER BY cm.NAME"
 
@@ -527,10 +527,10 @@ Public Class Database
             QStr &= "FROM ixxtab as x1" & vbCrLf
             QStr &= "LEFT JOIN ixxtab as x2 on @userid = x2.id1 and x1.id2 = x2.id2 and x1.xid = x2.xid" & vbCrLf
             QStr &= "WHERE x1.id1 = @copyuserid and x1.xid=1 and x2.AUTO_ID is NULL" & vbCrLf & vbCrLf
-            QStr &= "INSERT INTO TORTERIO_DOX.SEC_ASSIGN (id1,id2,xid)" & vbCrLf
+            QStr &= "INSERT INTO ISH_DOX.SEC_ASSIGN (id1,id2,xid)" & vbCrLf
             QStr &= "SELECT @userid,x1.id2,1" & vbCrLf
-            QStr &= "FROM TORTERIO_DOX.SEC_ASSIGN as x1" & vbCrLf
-            QStr &= "LEFT JOIN TORTERIO_DOX.SEC_ASSIGN as x2 on @userid = x2.id1 and x1.id2 = x2.id2 and x1.xid = x2.xid" & vbCrLf
+            QStr &= "FROM ISH_DOX.SEC_ASSIGN as x1" & vbCrLf
+            QStr &= "LEFT JOIN ISH_DOX.SEC_ASSIGN as x2 on @userid = x2.id1 and x1.id2 = x2.id2 and x1.xid = x2.xid" & vbCrLf
             QStr &= "WHERE x1.id1 = @copyuserid and x1.xid=1 and x2.ID is NULL"
 
             Dim tParams As New List(Of DbParameter)
@@ -551,7 +551,7 @@ Public Class Database
         Dim QStr As String = ""
         Dim Params As New List(Of DbParameter)
         Dim Action As String = ""
-        Select Case Left(Type, 1)
+        Select Case Strings.Left(Type, 1)
             Case "A"
                 QStr = "insert into ixxtab (id1,id2,xid) values (@Id1,@Id2,@XId)"
                 Action = "Hinzufügen"
@@ -574,12 +574,12 @@ Public Class Database
         Dim QStr As String = ""
         Dim Params As New List(Of DbParameter)
         Dim Action As String = ""
-        Select Case Left(Type, 1)
+        Select Case Strings.Left(Type, 1)
             Case "A"
-                QStr = "insert into TORTERIO_DOX.SEC_ASSIGN (id1,id2,xid) values (@Id1,@Id2,@XId)"
+                QStr = "insert into ISH_DOX.SEC_ASSIGN (id1,id2,xid) values (@Id1,@Id2,@XId)"
                 Action = "Hinzufügen"
             Case "D"
-                QStr = "delete from TORTERIO_DOX.SEC_ASSIGN where id1=@Id1 and id2=@Id2 and xid=@XId"
+                QStr = "delete from ISH_DOX.SEC_ASSIGN where id1=@Id1 and id2=@Id2 and xid=@XId"
                 Action = "Entfernen"
         End Select
         Params.Add(m_DataSource.GetNewParameter("Id1", Id1))
@@ -613,7 +613,7 @@ Public Class Database
                 End If
                 QStr &= "[ExcludeWeb]=" & If(ExcludeWeb, 1, 0)
             Else
-                TableName = "TORTERIO_DOX.Groups"
+                TableName = "ISH_DOX.Groups"
                 QStr = "UPDATE " & TableName & " SET "
                 QStr &= "[Name]=@GroupName, "
                 QStr &= "[DESCRIPTION]=@GroupRemark, "
@@ -673,8 +673,8 @@ Public Class Database
         Dim FieldsToInsert As String = ""
         Dim ValueList As String = ""
 
-        If TableName = "TORTERIO_DOX.Groups" Then
-            Dim tID = m_DataSource.GetValue("SELECT ISNULL(MAX(ID),0)+1 FROM TORTERIO_DOX.GROUPS")
+        If TableName = "ISH_DOX.Groups" Then
+            Dim tID = m_DataSource.GetValue("SELECT ISNULL(MAX(ID),0)+1 FROM ISH_DOX.GROUPS")
             Row.Item("ID") = tID
         End If
 
@@ -685,9 +685,9 @@ Public Class Database
                 Params.Add(m_DataSource.GetNewParameter("@GroupName", Row("Typ") & " " & Row("Name")))
                 Params.Add(m_DataSource.GetNewParameter("@GroupRemark", Row("Remark").ToString))
             Else
-                Dim tID = m_DataSource.GetValue("SELECT ISNULL(MAX(ID),0)+1 FROM TORTERIO_DOX.GROUPS")
+                Dim tID = m_DataSource.GetValue("SELECT ISNULL(MAX(ID),0)+1 FROM ISH_DOX.GROUPS")
                 Row.Item("ID") = tID
-                TableName = "TORTERIO_DOX.Groups"
+                TableName = "ISH_DOX.Groups"
                 QStr = "INSERT INTO " & TableName & " (@Fields) Values (@Values)"
                 FieldsToInsert = "[ID],[Name],[DESCRIPTION],[GROUPTYPE]"
                 ValueList = Row("ID") & ",@GroupName,@GroupRemark," & If(IsDBNull(Row("GROUPTYPE")), 0, Row("GROUPTYPE"))
@@ -699,7 +699,7 @@ Public Class Database
             For Each col As DataColumn In Row.Table.Columns
 
                 If Not IsVirtualColumn(col.ColumnName) AndAlso col.ColumnName <> "PasswordSet" Then
-                    If col.ColumnName.ToUpper <> "ID" OrElse TableName = "TORTERIO_DOX.Groups" Then
+                    If col.ColumnName.ToUpper <> "ID" OrElse TableName = "ISH_DOX.Groups" Then
                         If col.ColumnName.ToLower <> "ident" AndAlso col.ColumnName.ToLower <> "eventid" AndAlso col.ColumnName.ToLower <> "checked" AndAlso col.ColumnName.ToLower <> "rightsges" AndAlso col.ColumnName.ToLower <> "rightswrite" AndAlso col.ColumnName.ToLower <> "liegges" AndAlso col.ColumnName.ToLower <> "groupsges" Then
                             FieldsToInsert &= "[" & col.ColumnName & "], "
                             ValueList &= "@" & col.ColumnName.ToUpper.Replace("-", "") & ", "
@@ -831,7 +831,7 @@ Public Class Database
         Dim Qstr As String = ""
         Select Case type.ToLower
             Case "dox"
-                Qstr = "Select max(id) from TORTERIO_DOX.Groups"
+                Qstr = "Select max(id) from ISH_DOX.Groups"
             Case "ix"
                 Qstr = "Select max(id) from ixgroup"
         End Select
@@ -870,9 +870,9 @@ Public Class Database
                 QList.Add("DELETE from T_RKVVSecPolicy where id=" & Id)
                 QList.Add("DELETE from ixxTab where id2=" & Id & " And xid=9")
             Case "DOXGruppen"
-                QList.Add("DELETE from TORTERIO_DOX.Groups where id=" & Id)
-                QList.Add("DELETE from TORTERIO_DOX.SEC_ASSIGN WHERE XID In (1,2,3) And id2 = '" & Id & "'")
-                QList.Add("DELETE from TORTERIO_DOX.SEC_ASSIGN WHERE XID in (100,110,120,130) and id1 = '" & Id & "'")
+                QList.Add("DELETE from ISH_DOX.Groups where id=" & Id)
+                QList.Add("DELETE from ISH_DOX.SEC_ASSIGN WHERE XID In (1,2,3) And id2 = '" & Id & "'")
+                QList.Add("DELETE from ISH_DOX.SEC_ASSIGN WHERE XID in (100,110,120,130) and id1 = '" & Id & "'")
             Case "ATVBereiche"
                 QList.Add("DELETE from ATV_Bereich where id=" & Id)
         End Select
@@ -1236,7 +1236,7 @@ Public Class Database
     End Sub
 
     Public Shared Function SelectDoxAppSpaces() As DataTable
-        Dim QStr As String = "SELECT * FROM TORTERIO_DOX.APPSPACES"
+        Dim QStr As String = "SELECT * FROM ISH_DOX.APPSPACES"
         Dim tTbl As DataTable = m_DataSource.RunQuery(QStr)
         Return tTbl
     End Function

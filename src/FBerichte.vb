@@ -120,7 +120,7 @@ Public Class FBerichte
                     lbAbteilung.Text = "Abteilungsauswahl"
                     ' The editable style lets the user type a department that is not in the list.
                     ' Every report that uses it reads cmbAbteilung.Text, not SelectedValue.
-                    cmbAbteilung.DropDownStyle = ComboBoxStyle.DropDown
+                    cmbAbteilung.DropDownStyle = Forms.ComboBoxStyle.DropDown
                     Dim SQL As String = "select distinct dstnrzk from ixuser order by dstnrzk"
                     Dim DT As DataTable = m_ds.RunQuery(SQL)
                     cmbAbteilung.ValueMember = "dstnrzk"
@@ -129,7 +129,7 @@ Public Class FBerichte
 
                 ElseIf cmbReports.Text = "Rechtebeschreibungen" Then
                     lbAbteilung.Text = "Bereichsauswahl"
-                    cmbAbteilung.DropDownStyle = ComboBoxStyle.DropDownList
+                    cmbAbteilung.DropDownStyle = Forms.ComboBoxStyle.DropDownList
                     Dim SQL As String = "select distinct bereich from T_RECHTEVERWALTUNG_BEREICHE order by bereich"
                     Dim DT As DataTable = m_ds.RunQuery(SQL)
                     Dim nr As DataRow = DT.NewRow
@@ -150,9 +150,9 @@ Public Class FBerichte
                     ' list item. Free typing is therefore blocked with DropDownList.
                     ' Organisationszuweisungen reads Text, so it stays editable.
                     If cmbReports.Text = "Organisationszuweisungen" Then
-                        cmbAbteilung.DropDownStyle = ComboBoxStyle.DropDown
+                        cmbAbteilung.DropDownStyle = Forms.ComboBoxStyle.DropDown
                     Else
-                        cmbAbteilung.DropDownStyle = ComboBoxStyle.DropDownList
+                        cmbAbteilung.DropDownStyle = Forms.ComboBoxStyle.DropDownList
                     End If
                     Dim SQL As String = "select distinct organisation from ixuser order by organisation"
                     Dim DT As DataTable = m_ds.RunQuery(SQL)
@@ -206,7 +206,7 @@ Public Class FBerichte
                 Panel1.Controls.Clear()
 
                 Dim rv As New ReportViewer With {
-                    .Dock = DockStyle.Fill,
+                    .Dock = Forms.DockStyle.Fill,
                     .Name = "RepView"
                 }
                 Panel1.Controls.Add(rv)
@@ -326,7 +326,7 @@ Public Class FBerichte
                     rv.LocalReport.ReportEmbeddedResource = "AdminStudio.RECHTE_Rechtebeschreibungen.rdlc"
                     rv.LocalReport.EnableExternalImages = True
                 ElseIf cmbReports.Text = "Userauswertung" Then
-                    Dim DlgSaveFile As New FolderBrowserDialog
+                    Dim DlgSaveFile As New Forms.FolderBrowserDialog
                     Dim PfadDatei As String
                     Dim blOK As Boolean = True
                     If DlgSaveFile.ShowDialog = Windows.Forms.DialogResult.OK Then
@@ -617,7 +617,7 @@ Public Class FBerichte
                     rv.LocalReport.EnableExternalImages = True
                     rv.LocalReport.SetParameters(New ReportParameter("Abteilung", cmbAbteilung.Text))
                 ElseIf cmbReports.Text = "Rechte zu einer Organisation" Then
-                    Dim DlgSaveFile As New FolderBrowserDialog
+                    Dim DlgSaveFile As New Forms.FolderBrowserDialog
                     Dim PfadDatei As String
                     Dim Template As String
                     If DlgSaveFile.ShowDialog = Windows.Forms.DialogResult.OK Then
@@ -677,7 +677,7 @@ Public Class FBerichte
                 ElseIf cmbReports.Text = "SelviVo_Weblogin" Then
                     ReportWeblogin()
                 ElseIf cmbReports.Text = "Rechteübersicht" Then
-                    Dim DlgSaveFile As New FolderBrowserDialog
+                    Dim DlgSaveFile As New Forms.FolderBrowserDialog
                     Dim PfadDatei As String
 
                     If DlgSaveFile.ShowDialog = Windows.Forms.DialogResult.OK Then
@@ -725,7 +725,7 @@ Public Class FBerichte
                     End If
 
                 ElseIf cmbReports.Text = "Lizenzauswertung" Then
-                    Dim DlgSaveFile As New FolderBrowserDialog
+                    Dim DlgSaveFile As New Forms.FolderBrowserDialog
                     Dim PfadDatei As String
 
                     If DlgSaveFile.ShowDialog = Windows.Forms.DialogResult.OK Then
@@ -774,7 +774,7 @@ Public Class FBerichte
 
                 ElseIf cmbReports.Text = "Status" Then
 
-                    Dim DlgSaveFile As New FolderBrowserDialog
+                    Dim DlgSaveFile As New Forms.FolderBrowserDialog
                     Dim PfadDatei As String
 
                     If DlgSaveFile.ShowDialog = Windows.Forms.DialogResult.OK Then
@@ -822,7 +822,7 @@ Public Class FBerichte
                     End If
                 ElseIf cmbReports.Text = "DOX-Gruppen zu einer Abteilung" Then
 
-                    Dim DlgSaveFile As New FolderBrowserDialog
+                    Dim DlgSaveFile As New Forms.FolderBrowserDialog
                     Dim PfadDatei As String
 
                     If DlgSaveFile.ShowDialog = Windows.Forms.DialogResult.OK Then

@@ -6,7 +6,7 @@ Class FConfig
 
     Private Sub cmdOK_Click(sender As Object, e As RoutedEventArgs)
 
-        l.AdminPassword = pwdLogPass.Password
+        Login.AdminPassword = pwdLogPass.Password
         ' RestoreValues splits ConnStr on ";" and reads the parts by position, so this order
         ' (server, database, user, password) must match cs(0)..cs(3) there. A semicolon typed into
         ' any field shifts every later part.
@@ -79,7 +79,7 @@ Class FConfig
     End Sub
     Public Sub RestoreValues()
 
-        pwdLogPass.Password = l.AdminPassword
+        pwdLogPass.Password = Login.AdminPassword
 
         Dim cs() As String = Nothing
         ' An empty ConnStr leaves the fields as they are. Any other value must split into at least

@@ -1,7 +1,7 @@
-Imports TORTERIO.BLL.Documents
+Imports ISH.BLL.Documents
 Imports System.ComponentModel
 Imports Ionic.Zip
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Commands
 
 Public Class ImportExportViewModel
@@ -257,7 +257,7 @@ Public Class ImportExportViewModel
 
             ImpExpDatenstandDate = Now
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(ImportExportViewModel), ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(ImportExportViewModel), ex.Message, ex)
         End Try
     End Sub
 
@@ -522,17 +522,17 @@ Public Class ImportExportViewModel
             Dim SQL As String = "WITH CTEGROUPS AS
                         (
 
-                        select * from TORTERIO_DOX.TYPE_GROUPS g
+                        select * from ISH_DOX.TYPE_GROUPS g
                         where g.GROUP_UID in
                         (
-                            select GROUP_UID from TORTERIO_DOX.PIDX p
-                            inner join TORTERIO_DOX.TYPES t on p.TYPE_UID = t.TYPE_UID
+                            select GROUP_UID from ISH_DOX.PIDX p
+                            inner join ISH_DOX.TYPES t on p.TYPE_UID = t.TYPE_UID
                             where p.HID like " & markedNodes & " 
                         )
                         UNION ALL
 
 
-                        select g1.* from TORTERIO_DOX.TYPE_GROUPS g1
+                        select g1.* from ISH_DOX.TYPE_GROUPS g1
                         inner join CTEGROUPS g on g1.GROUP_UID = g.REF_GROUP_UID
                         )
                         SELECT distinct * FROM CTEGROUPS"
@@ -573,9 +573,9 @@ Public Class ImportExportViewModel
             dataTable.AcceptChanges()
 
 
-            SQL = "SELECT distinct p.TYPE_UID, t.EDIT_UID [T_EDIT_UID], e.EDIT_UID [E_EDIT_UID] from TORTERIO_DOX.PIDX p 
-                    left join TORTERIO_DOX.TYPES t on p.TYPE_UID = t.TYPE_UID
-                    left join TORTERIO_DOX.TYPE_EDITS e on p.TYPE_UID = e.TYPE_UID
+            SQL = "SELECT distinct p.TYPE_UID, t.EDIT_UID [T_EDIT_UID], e.EDIT_UID [E_EDIT_UID] from ISH_DOX.PIDX p 
+                    left join ISH_DOX.TYPES t on p.TYPE_UID = t.TYPE_UID
+                    left join ISH_DOX.TYPE_EDITS e on p.TYPE_UID = e.TYPE_UID
                     where p.HID like " & markedNodes
             Dim oTypes = Database.m_DataSource.RunQuery(SQL)
 
@@ -659,7 +659,7 @@ Public Class ImportExportViewModel
             For Each hid As String In ht.Keys
                 Dim dt As DataTable = DOX.Framework.Core.DataDocuments.SelectDocuments(Database.m_DataSource, hid, "")
                 For Each rw As DataRow In dt.Rows
-                    Dim docLoaded = TORTERIO.BLL.Documents.DocumentHelper.LoadDocument(rw("ID"), Database.m_DataSource)
+                    Dim docLoaded = ISH.BLL.Documents.DocumentHelper.LoadDocument(rw("ID"), Database.m_DataSource)
                     Dim dr As DataRow = dtDoxElementsDocs.NewRow()
 
                     dr("HID") = hid
@@ -1061,7 +1061,7 @@ Public Class ImportExportViewModel
     End Sub
 
     Public Sub OnImport(ByVal param As Object)
-        Dim oDb As TORTERIODataSource = Database.m_DataSource
+        Dim oDb As ISHDataSource = Database.m_DataSource
         Try
             oDb.BeginTransaction()
 
@@ -1110,7 +1110,7 @@ Public Class ImportExportViewModel
         Catch ex As Exception
             oDb.RollbackTransaction()
             MsgBox("Beim Importieren der Daten ist ein Fehler aufgetreten." & vbNewLine & "Daten wurden nicht importiert." & vbNewLine & ex.ToString(), MsgBoxStyle.Exclamation, "Import")
-            TORTERIO.LogHandler.LogError(GetType(ImportExportViewModel), "Beim Importieren der Daten ist ein Fehler aufgetreten.", ex)
+            ISH.LogHandler.LogError(GetType(ImportExportViewModel), "Beim Importieren der Daten ist ein Fehler aufgetreten.", ex)
         End Try
     End Sub
 

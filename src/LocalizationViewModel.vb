@@ -12,7 +12,7 @@ Imports ISH.Wpf.Common.UserSecurity
 Imports Microsoft.Practices.Prism.Commands
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Imports PMRuntime.ClientInterface
+Imports ISH.PM.Runtime.ClientInterface
 
 
 ''' <summary>

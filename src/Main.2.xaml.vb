@@ -8,27 +8,17 @@ Imports Microsoft.Practices.Prism
 Imports System.ComponentModel
 Imports System.Runtime.CompilerServices
 
-Partial Public Class k
+Partial Public Class Main
     Inherits Window
 
 #Region " Class Variables "
-    Private Property m_User As ucDataGrid
-    Private Property m_Groups As ucDataGrid
-    Private Property m_Rights As ucDataGrid
 
-    Public Shared Property ReloadCommands As List(Of Object)
 
-    Friend WithEvents dockUser As DockPanel
 
-    Friend WithEvents dockGroups As DockPanel
 
-    Friend WithEvents dockRights As DockPanel
 
-    Friend WithEvents ZoomSlider As Slider
 
-    Friend WithEvents Main As k
 
-    Friend WithEvents mnuMain As Menu
 
 #End Region
 

@@ -1,19 +1,6 @@
-<Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "16.10.0.0"),
- Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>
+Namespace My
 Partial Friend NotInheritable Class MySettings
     Inherits Global.System.Configuration.ApplicationSettingsBase
-
-    ''' <summary>
-    ''' SettingsBase.Synchronized wraps the one shared instance, so reads and writes through Default
-    ''' are serialised across threads.
-    ''' </summary>
-    Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.SettingsBase.Synchronized(New MySettings()), MySettings)
-
-    Public Shared ReadOnly Property [Default]() As MySettings
-        Get
-            Return defaultInstance
-        End Get
-    End Property
 
     ''' <summary>
     ''' Application-scoped, so it is read-only at run time and changes only through the
@@ -258,3 +245,4 @@ Partial Friend NotInheritable Class MySettings
     End Property
 
 End Class
+End Namespace

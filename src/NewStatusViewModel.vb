@@ -31,7 +31,7 @@ Public Class NewStatusViewModel : Implements INotifyPropertyChanged, IDataErrorI
         Me.Color = color
 
         'Zu gesetzter Farbe das
-        Dim selColor As Drawing.Color
+        Dim selColor As System.Drawing.Color
         ' Color is expected as an HTML colour string such as "#FF0000". An unparseable value falls
         ' back to white for the brush.
         Try

@@ -6,7 +6,7 @@ Imports System.Windows.Controls
 Imports ISH.Wpf.Controls
 Imports ISH.BLL
 
-Partial Public Class k
+Partial Public Class Main
 	Inherits Window
 
 #Region " Member "

@@ -1,11 +1,11 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
-Imports TORTERIO.Crypto
-Imports TORTERIO.PM.Runtime.ClientInterface
+Imports ISH.Crypto
+Imports ISH.PM.Runtime.ClientInterface
 Imports Microsoft.Practices.Prism.Commands
 
-Partial Public Class Window1
+Partial Public Class Main
 	Inherits Window
 
 #Region "Commands"
@@ -196,7 +196,7 @@ Partial Public Class Window1
 				' With hashed passwords the value goes through FMWebLayer. Otherwise DBLayerDOX
 				' stores it directly.
 				If DBLayerDOX.GetHashPasswords Then
-					TORTERIO.BLL.FMWebLayer.SetPassword(Database.m_DataSource, CInt(param), pwd)
+					ISH.BLL.FMWebLayer.SetPassword(Database.m_DataSource, CInt(param), pwd)
 				Else
 					DBLayerDOX.UpdatePassword(CInt(param), pwd)
 				End If

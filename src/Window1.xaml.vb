@@ -3,7 +3,7 @@ Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports Microsoft.Practices.Prism.Commands
 
-Partial Public Class Window1
+Partial Public Class Main
     Inherits Window
 
     '| ----------------------------------------------------------------------- |
@@ -13,113 +13,22 @@ Partial Public Class Window1
 
 #Region "Member vars"
     'LoginDialog
-    Private m_Login As frmLogin                                                 'zeigen des Loginfensters
-    Private m_LoggedIn As Boolean                                               'schalter, ob der user angemeldet ist.
     'Grids
-    Private WithEvents m_User As ucDataGrid
-    Private WithEvents m_Groups As ucDataGrid
-    Private WithEvents m_Rights As ucDataGrid
     'SubWindows for Selection
-    Private m_SelWindow As ucSelectionWindow                                    'Ausgeklappte Auswahlliste
 
     'context menu elements
-    Private m_Elements As List(Of DataRow)
-    Private m_Row As ISH.Wpf.Controls.DataGridRow
-    Private m_DetailElem As Grid
     'User
-    Private m_stPanUser As StackPanel
-    Private m_stPanUser2 As StackPanel
-    Private m_lblUserGroups As Label
-    Private m_lblUserStatus As Label
-    Private m_cmbUserGroups As ComboBox
-    Private m_cmbUserStatus As ComboBox
-    Private m_cmbEmailList As ComboBox
-    Private m_btnNewUser As Button
-    Private m_btnCopyUser As Button
-    Private m_mnuCopyUser As MenuItem
-    Private m_mnuChangeLizenz As MenuItem
-    Private m_mnuGetEMail As MenuItem
-    Private m_mnuCancelEvent As MenuItem
-    Private m_mnuStartRKVView As MenuItem
-    Private m_mnuStartRKVViewClipboard As MenuItem
-    Private m_mnuStartRKVViewWebClipboard As MenuItem
-    Private m_mnuCopyToAssigns As MenuItem
-    Private m_mnuCopyFromAssigns As MenuItem
-    Private m_mnuCopyToGroupAssigns As MenuItem
-    Private m_mnuCopyFromGroupAssigns As MenuItem
-    Private m_mnuSeperateGrouppAssigns As MenuItem
-    Private m_mnuPasswortAblaufdatum As MenuItem
     'Group
-    Private m_stPanGroups As StackPanel
-    Private m_btnNewGroup As Button
-    Private m_btnCopyGroup As Button
-    Private m_btnCreateLG As Button
-    Private m_mnuCopyGroup As MenuItem
-    Private m_mnuConvertGroup As MenuItem
-    Private m_lblGroups As Label
-    Private m_cmbGroups As ComboBox
-    Private m_ConvertTo As String
     'RightsSpacesAssign
-    Private m_stPanGrpAppSpaces As Controls.StackPanel
-    Private m_lGrpAppSpaces As System.Windows.Controls.Label
-    Private m_cmbGrpAppSpaces As System.Windows.Controls.ComboBox
-    Private m_mnuCopyRight As MenuItem
 
 
     'Infos for connect to the BL-Server
-    Private m_Baselink As String
     Private Shared m_AllowRights As Boolean
 
-    Private DoSupressRequestSaveChanges As Boolean
-    Private m_ucDataGrids As List(Of ucDataGrid)
-    Private Shared ConfigDir As String
 
     'Commands
-    Private m_CommandSendMail As DelegateCommand(Of Object)
-    Private m_CommandSetCloudPassword As DelegateCommand(Of Object)
-    Private m_CommandStartRKVView As DelegateCommand(Of Object)
-    Private m_CommandStartRKVViewClipboard As DelegateCommand(Of Object)
-    Private m_CommandStartRKVViewWebClipboard As DelegateCommand(Of Object)
-    Private m_CommandCopyToAssigns As DelegateCommand(Of Object)
-    Private m_CommandCopyFromAssigns As DelegateCommand(Of Object)
-    Private m_CommandCopyToGroupAssigns As DelegateCommand(Of Object)
-    Private m_CommandCopyFromGroupAssigns As DelegateCommand(Of Object)
-    Private m_CommandSeperateGroupAssigns As DelegateCommand(Of Object)
-    Private m_cmdChangeMandant As DelegateCommand(Of Object)
-    Private m_cmdChangeLizenz As DelegateCommand(Of Object)
-    Private m_cmdPasswortAblaufdatum As DelegateCommand(Of Object)
 
     'Controls
-    Friend WithEvents Main As Window1
-    Friend WithEvents mGrid As Grid
-    Friend WithEvents mnuMain As Menu
-    Friend WithEvents mnuItemLogin As MenuItem
-    Friend WithEvents mnuItemLogout As MenuItem
-    Friend WithEvents mnuConfig As MenuItem
-    Friend WithEvents mnuItemDeleteDouble As MenuItem
-    Friend WithEvents lblNotAllowed As Label
-    Friend WithEvents UserGrid As Grid
-    Friend WithEvents tcMain As TabControl
-    Friend WithEvents btnReload As Button
-    Friend WithEvents btnRejectAll As Button
-    Friend WithEvents btnSaveAll As Button
-    Friend WithEvents svMain As ScrollViewer
-    Friend WithEvents dockUser As DockPanel
-    Friend WithEvents dockGroups As DockPanel
-    Friend WithEvents dockRights As DockPanel
-    Friend WithEvents tabDOX As TabItem
-    Friend WithEvents tabATV As TabItem
-    Friend WithEvents tabRH As TabItem
-    Friend WithEvents tabImEx As TabItem
-    Friend WithEvents tabRKVConfig As TabItem
-    Friend WithEvents tabRKVWebConfig As TabItem
-    Friend WithEvents tabLocalization As TabItem
-    Friend WithEvents ZoomSlider As Slider
-    Friend WithEvents cmdLDAPRights As Button
-    Friend WithEvents cmdUserPreview As Button
-    Friend WithEvents cmdDeleteUsers As Button
-    Friend WithEvents cmdReport As Button
-    Friend WithEvents cmdPrompts As Button
 
 #End Region
 
@@ -129,8 +38,6 @@ Partial Public Class Window1
     ''' and assigning ReloadCommands replaces it for all of them.
     ''' </summary>
     Private Shared m_ReloadButtons As New List(Of Object)
-    Private Shared m_NoConfig As Boolean = False
-    Private Shared m_FirstConfig As Boolean = False
 
     ''' <summary>
     ''' Shared across all Window1 instances. A value set from one window decides the rights grid of
@@ -233,7 +140,7 @@ Partial Public Class Window1
         ' The IPA-Name column exists only if ShowIpaIdent is true at the moment InitUsers runs.
         ' Changing the setting later neither adds nor removes the column, and every column after
         ' it moves by one position depending on the flag.
-        If Window1.ShowIpaIdent Then
+        If ShowIpaIdent Then
             m_User.AddColumn("IPA-Name", "IDENT", ucDataGrid.ColumnType.Text, True, , , )
         End If
         m_User.AddColumn("Loginname", "User", ucDataGrid.ColumnType.Text, , , , )

@@ -5,7 +5,7 @@ Imports DOX.Module.Common
 Imports ISH.BLL
 Imports ISH.ObjectLibrary
 Imports ISH.Wpf.Controls
-Partial Public Class Window_Administration
+Partial Public Class Main
     Inherits System.Windows.Window
     Implements System.Windows.Markup.IComponentConnector
 

@@ -9,31 +9,13 @@ Imports ISH.BLL
 Imports ISH.Wpf.Controls
 Imports ISHObjectLibrary
 
-Partial Public Class k
+Partial Public Class Main
     Inherits Window
 
-    Private m_Login As l
-    Private m_SelWindow As ucSelectionWindow
-    Private m_Row As ISH.Wpf.Controls.DataGridRow
-    Private m_DetailElem As Grid
-    Public Shared ReadOnly cmdConvertGroup As RoutedCommand
+    Private m_Login As Login
     Private WithEvents m_User As ucDataGrid
     Private WithEvents m_Groups As ucDataGrid
     Private WithEvents m_Rights As ucDataGrid
-    Friend WithEvents mGrid As Grid
-    Friend WithEvents mnuItemLogin As MenuItem
-    Friend WithEvents mnuItemLogout As MenuItem
-    Friend WithEvents mnuConfig As MenuItem
-    Friend WithEvents mnuItemDeleteDouble As MenuItem
-    Friend WithEvents lblNotAllowed As Label
-    Friend WithEvents tcMain As TabControl
-    Friend WithEvents svMain As ScrollViewer
-    Friend WithEvents tabImEx As TabItem
-    Friend WithEvents cmdLDAPRights As Button
-    Friend WithEvents cmdUserPreview As Button
-    Friend WithEvents cmdDeleteUsers As Button
-    Friend WithEvents cmdReport As Button
-    Friend WithEvents cmdPrompts As Button
 
     Private Sub DelDOXGroup2User(ByVal userId As Integer)
         Dim strTab As String = "DDOXGr2Us"
@@ -247,7 +229,7 @@ Partial Public Class k
             m_LoggedIn = True
         Else
             Dim Text As String = ""
-            m_Login = New l
+            m_Login = New Login
             If m_Login.GetNameAndPass(Text) = False Then
                 ' A failed login with empty text shows no message.
                 If Text <> "" Then

@@ -10,7 +10,7 @@ Imports Microsoft.Win32
 Imports System.ComponentModel
 Imports Microsoft.Practices.Prism.Commands
 
-Partial Public Class k
+Partial Public Class Main
     Inherits Window
 
     Public Sub New()

@@ -4,7 +4,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports ISH.Wpf.Controls
 
-Partial Public Class k
+Partial Public Class Main
     Inherits System.Windows.Window
 
     ''' <summary>

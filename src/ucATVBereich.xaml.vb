@@ -24,7 +24,7 @@ Public Class ucATVBereich
             Me.CommandBindings.Add(New CommandBinding(cmdReject, AddressOf OnExecuteReject, AddressOf OnCanExecuteReject))
             Me.CommandBindings.Add(New CommandBinding(cmdCopyBereich, AddressOf OnExecuteCopy, AddressOf OnCanExecuteCopy))
 
-            k.ReloadCommands.Add(New Microsoft.Practices.Prism.Commands.DelegateCommand(AddressOf DoReload))
+            Main.ReloadCommands.Add(New Microsoft.Practices.Prism.Commands.DelegateCommand(AddressOf DoReload))
 
         End If
 

@@ -1,9 +1,9 @@
 Imports System.Linq
 Imports System.Windows
 Imports System.Windows.Controls
-Imports TORTERIO.BLL
+Imports ISH.BLL
 Imports System.Data
-Imports TORTERIO.Wpf.Common
+Imports ISH.Wpf.Common
 Imports System.Windows.Forms.Integration
 
 
@@ -695,7 +695,7 @@ Public Partial Class ucATVBereichRowDetails
     ''' Each finished row edit is written straight to the database. No separate save step exists for
     ''' this grid.
     ''' </summary>
-    Private Sub dgColumns_RowEditEnding1(sender As Object, e As TORTERIO.Wpf.Controls.DataGridRowEditEndingEventArgs) Handles dgColumns.RowEditEnding
+    Private Sub dgColumns_RowEditEnding1(sender As Object, e As ISH.Wpf.Controls.DataGridRowEditEndingEventArgs) Handles dgColumns.RowEditEnding
         Dim row As DataRow
 
         row = CType(e.Row.Item.Row, DataRow)
@@ -736,7 +736,7 @@ Public Partial Class ucATVBereichRowDetails
         If TypeOf sender Is Button Then
             ' Saves all four text fields, whether or not they changed. Each field's Tag is the
             ' setting name it is stored under.
-            m_TextFields.ForEach(AddressOf UpdateTextSetting)
+            Array.ForEach(m_TextFields, AddressOf UpdateTextSetting)
             MessageBox.Show("Die Änderungen wurden gespeichert.", "Gespeichert", MessageBoxButton.OK, MessageBoxImage.Information)
         End If
     End Sub

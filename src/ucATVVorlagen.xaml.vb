@@ -25,7 +25,7 @@ Public Class ucATVVorlagen
     Private Sub TreeViewItem_Selected(sender As TextBlock, e As RoutedEventArgs)
         Dim vorlage As Auftragsvorlage = sender.Tag
         Dim vm As ATVEditVorlagenViewModel = Me.DataContext
-        vm.VorlagenView = New ObservableCollection(Of Auftragsvorlage)(sender.Tag.SubVorlagen)
+        vm.VorlagenView = New ObservableCollection(Of Auftragsvorlage)(vorlage.SubVorlagen)
         vm.CurrentParent = sender.Tag
     End Sub
 
@@ -74,7 +74,7 @@ Public Class ucATVVorlagen
 
                 Dim param = vm.ds.GetNewParameter("@katid", sender.Tag.TemplateID)
 
-                vm.ds.RunQuery(SQL, New Data.Common.DbParameter() {param})
+                vm.ds.RunQuery(SQL, New System.Data.Common.DbParameter() {param})
                 ' Each write is followed by a reload, so the tree shows the database state.
                 vm.Load()
                 Return
@@ -86,7 +86,7 @@ Public Class ucATVVorlagen
         SQL2 &= "delete from ATV_Pos_Template where TEMPLATE_POS_UID = @tempid" & vbNewLine
         Dim param1 = vm.ds.GetNewParameter("@tempid", sender.Tag.TemplateID)
 
-        vm.ds.RunQuery(SQL2, New Data.Common.DbParameter() {param1})
+        vm.ds.RunQuery(SQL2, New System.Data.Common.DbParameter() {param1})
         vm.Load()
     End Sub
 
@@ -102,7 +102,7 @@ Public Class ucATVVorlagen
             SQL &= "insert into ATV_Pos_Template_Katalog(KATALOG_UID,NAME)" & vbNewLine
             SQL &= "VALUES(@katid,'neuer Katalog')" & vbNewLine
             Dim param = vm.ds.GetNewParameter("@katid", newGuid)
-            vm.ds.RunQuery(SQL, New Data.Common.DbParameter() {param})
+            vm.ds.RunQuery(SQL, New System.Data.Common.DbParameter() {param})
             vm.Load()
             Return
         End If
@@ -161,7 +161,7 @@ Public Class ucATVVorlagen
             SQL2 &= "VALUES(@tempid,@katid,@pos0,@pos1,@pos2,@pos3,@pos4,@posGes,'Neue Vorlage')" & vbNewLine
 
             Dim param1 = vm.ds.GetNewParameter("@tempid", newGuid)
-            Dim param2 As Data.Common.DbParameter
+            Dim param2 As System.Data.Common.DbParameter
             If Vorlage.Katalog = Guid.Empty Then
                 param2 = vm.ds.GetNewParameter("@katid", Vorlage.TemplateID)
             Else
@@ -175,7 +175,7 @@ Public Class ucATVVorlagen
             Dim param7 = vm.ds.GetNewParameter("@pos4", akt_pos(4))
             Dim param8 = vm.ds.GetNewParameter("@posGes", Pos_Text)
 
-            vm.ds.RunQuery(SQL2, New Data.Common.DbParameter() {param1, param2, param3, param4, param5, param6, param7, param8})
+            vm.ds.RunQuery(SQL2, New System.Data.Common.DbParameter() {param1, param2, param3, param4, param5, param6, param7, param8})
             vm.Load()
             Return
         Else

@@ -93,8 +93,9 @@ Public Class ucDOXAppSpaces
 
 
         ' Only a change of the edited type reloads the tree. SelectedAppSpace and SelectedTypeEdit
-        ' must both be set, or the lookups below fail.
-        If e.PropertyName = "SelectedTypeEdit" Then
+        ' must both be set, or the lookups below fail; the model clears SelectedTypeEdit whenever
+        ' the area changes.
+        If e.PropertyName = "SelectedTypeEdit" AndAlso m_DOXAppSpacesViewModel.SelectedTypeEdit IsNot Nothing Then
             Dim DOXtable As DataTable
             Dim DoccatsDict As New Dictionary(Of Integer, DocCategorieNode)
 

@@ -187,13 +187,13 @@ Public Class ucDOXRights
 
 #Region "Rowdetails"
 
-    Private Sub UserDetailsLoad(sender As Object, e As DataGridRowDetailsEventArgs)
+    Private Sub UserDetailsLoad(sender As Object, e As ISH.Wpf.Controls.DataGridRowDetailsEventArgs)
         Dim grid = CType(e.DetailsElement, Grid)
-        Dim userdetails As New ucDOXUserRowDetails
+        Dim userdetails As New ucTORRANORUserRowDetails
         grid.Children.Add(userdetails)
     End Sub
 
-    Private Sub GroupDetailsLoad(sender As Object, e As DataGridRowDetailsEventArgs)
+    Private Sub GroupDetailsLoad(sender As Object, e As ISH.Wpf.Controls.DataGridRowDetailsEventArgs)
         Dim grid = CType(e.DetailsElement, Grid)
         Dim ctrl As New ucDOXGroupRowDetails
         ' When this finishes, both the group and user grids are reloaded.
@@ -207,13 +207,13 @@ Public Class ucDOXRights
         m_User.Reload()
     End Sub
 
-    Private Sub AppSpaceDetailsLoad(sender As Object, e As DataGridRowDetailsEventArgs)
+    Private Sub AppSpaceDetailsLoad(sender As Object, e As ISH.Wpf.Controls.DataGridRowDetailsEventArgs)
         Dim grid = CType(e.DetailsElement, Grid)
         Dim appspacedetails As New ucDOXAppSpacesRowDetails
         grid.Children.Add(appspacedetails)
     End Sub
 
-    Private Sub CommandDetailsLoad(sender As Object, e As DataGridRowDetailsEventArgs)
+    Private Sub CommandDetailsLoad(sender As Object, e As ISH.Wpf.Controls.DataGridRowDetailsEventArgs)
         Dim grid = CType(e.DetailsElement, Grid)
         Dim commanddetails As New ucDOXCommandsRowDetails
         grid.Children.Add(commanddetails)
@@ -233,7 +233,7 @@ Public Class ucDOXRights
             'ucDOX.dgDataGrid beinhaltet Groups oder Commands
             If e.OriginalSource.parent.parent Is myUCGrid Then
                 'Übergeordne ucDatagrid in Changes auf Veränderungen überprüfen
-                If CType(myUCGrid.dgDataGrid.ItemsSource, Data.DataView).Table.GetChanges(DataRowState.Added Or DataRowState.Modified) Is Nothing = False Then
+                If CType(myUCGrid.dgDataGrid.ItemsSource, DataView).Table.GetChanges(DataRowState.Added Or DataRowState.Modified) Is Nothing = False Then
                     e.CanExecute = True
                     e.Handled = True
                 End If

@@ -414,7 +414,7 @@ Public Class ucDataGrid
 
                             hatSpecTicketRecht = True
 
-                            For Each right In RightDict(tmpUserId)
+                            For Each right As String In RightDict(tmpUserId)
                                 If right.ToLower.Contains("ticket") Then
                                     ticketCount += 1
                                 End If
@@ -423,7 +423,7 @@ Public Class ucDataGrid
                         Else
                             hatSpezTicketAuftrag = True
 
-                            For Each right In RightDict(tmpUserId)
+                            For Each right As String In RightDict(tmpUserId)
                                 If right.ToLower.Contains("auftrag") Then
                                     auftagCount += 1
                                 End If

@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
-Imports TORTERIO
+Imports ISH
 
 Public Class ucHistoryBereichVerwaltung
 

@@ -28,8 +28,8 @@ Partial Public Class ucRechteHistorie
         Next
         cmbTrackingTypes.ItemsSource = TrackingTypes
 
-        k.ReloadCommands.Add(New DelegateCommand(AddressOf LoadBereiche))
-        k.ReloadCommands.Add(New DelegateCommand(AddressOf LoadHistory))
+        Main.ReloadCommands.Add(New DelegateCommand(AddressOf LoadBereiche))
+        Main.ReloadCommands.Add(New DelegateCommand(AddressOf LoadHistory))
     End Sub
 
     Public Sub LoadBereiche()

@@ -85,7 +85,7 @@ Public Class ucSelectionWindow
 
         ' Settings are copied only when both an app space UID and a source key are given.
         If m_appSpaceuid <> "" AndAlso m_key <> "" Then
-            Dim dt As DataTable = DBLayerTORRANOR.GetAllItemsOfNodes(Database.m_DataSource, m_appSpaceuid, m_key)
+            Dim dt As DataTable = DBLayerDOX.GetAllItemsOfNodes(Database.m_DataSource, m_appSpaceuid, m_key)
 
             Dim DOC_CATEGORIES As String
             Dim DOC_WORDS As String
@@ -102,8 +102,8 @@ Public Class ucSelectionWindow
             ' Missing setting rows are created first so the updates below always have a row to
             ' change.
             For Each element As DataRow In m_Elements
-                Dim dr1 As DataTable = DBLayerTORRANOR.GetValueOfNodes(Database.m_DataSource, m_appSpaceuid, CStr(element("KEY")), "DOC_CATEGORIES")
-                Dim dr2 As DataTable = DBLayerTORRANOR.GetValueOfNodes(Database.m_DataSource, m_appSpaceuid, CStr(element("KEY")), "DOC_WORDS")
+                Dim dr1 As DataTable = DBLayerDOX.GetValueOfNodes(Database.m_DataSource, m_appSpaceuid, CStr(element("KEY")), "DOC_CATEGORIES")
+                Dim dr2 As DataTable = DBLayerDOX.GetValueOfNodes(Database.m_DataSource, m_appSpaceuid, CStr(element("KEY")), "DOC_WORDS")
 
                 If dr1.Rows.Count <= 0 Then
                     CreateNodeRow("DOC_CATEGORIES", element("KEY"))
@@ -113,8 +113,8 @@ Public Class ucSelectionWindow
                 End If
             Next
             For Each element As DataRow In m_Elements
-                DBLayerTORRANOR.UpdateValues(Database.m_DataSource, m_appSpaceuid, element("KEY"), "DOC_WORDS", DOC_WORDS)
-                DBLayerTORRANOR.UpdateValues(Database.m_DataSource, m_appSpaceuid, element("KEY"), "DOC_CATEGORIES", DOC_CATEGORIES)
+                DBLayerDOX.UpdateValues(Database.m_DataSource, m_appSpaceuid, element("KEY"), "DOC_WORDS", DOC_WORDS)
+                DBLayerDOX.UpdateValues(Database.m_DataSource, m_appSpaceuid, element("KEY"), "DOC_CATEGORIES", DOC_CATEGORIES)
             Next
         End If
 
@@ -123,7 +123,7 @@ Public Class ucSelectionWindow
     End Sub
 
     Public Sub CreateNodeRow(name As String, key As String)
-        DBLayerTORRANOR.CreateDoc(Database.m_DataSource, m_appSpaceuid, key, name)
+        DBLayerDOX.CreateDoc(Database.m_DataSource, m_appSpaceuid, key, name)
     End Sub
 
 

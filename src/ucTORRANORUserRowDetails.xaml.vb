@@ -10,7 +10,7 @@ Public Class ucTORRANORUserRowDetails
     Private m_UserID As Integer
 
     Private Sub LoadAssignedGroups()
-        Dim dvGroups As DataView = DBLayerTORRANOR.SelectTORRANORGroupsFromUserID(m_UserID).DefaultView
+        Dim dvGroups As DataView = DBLayerDOX.SelectDOXGroupsFromUserID(m_UserID).DefaultView
         dgGroups.ItemsSource = dvGroups
         ' An empty list collapses its grid so it takes no space in the panel.
         If dvGroups.Count > 0 Then
@@ -21,7 +21,7 @@ Public Class ucTORRANORUserRowDetails
     End Sub
 
     Private Sub LoadAssignedAppSpaces()
-        Dim dvAppSpaces As DataView = DBLayerTORRANOR.SelectAppSpacesFromUserID(m_UserID).DefaultView
+        Dim dvAppSpaces As DataView = DBLayerDOX.SelectAppSpacesFromUserID(m_UserID).DefaultView
         dgAppSpaces.ItemsSource = dvAppSpaces
         If dvAppSpaces.Count > 0 Then
             dgAppSpaces.Visibility = Windows.Visibility.Visible
@@ -31,7 +31,7 @@ Public Class ucTORRANORUserRowDetails
     End Sub
 
     Private Sub LoadAssignedCommands()
-        Dim dvCommands As DataView = DBLayerTORRANOR.SelectCommandsFromUserID(m_UserID).DefaultView
+        Dim dvCommands As DataView = DBLayerDOX.SelectCommandsFromUserID(m_UserID).DefaultView
         dgCommands.ItemsSource = dvCommands
         If dvCommands.Count > 0 Then
             dgCommands.Visibility = Windows.Visibility.Visible
@@ -65,7 +65,7 @@ Public Class ucTORRANORUserRowDetails
             ' Elements holds only the rows ticked in the dialog, and each one costs one database
             ' call.
             For Each dr As DataRow In ucSelW.Elements
-                DBLayerTORRANOR.AssignUser2TORRANORGroup(m_UserID, CInt(dr("ID")))
+                DBLayerDOX.AssignUser2DOXGroup(m_UserID, CInt(dr("ID")))
             Next
 
             ' All three lists are reloaded, not only groups, after the changes are written.
@@ -86,7 +86,7 @@ Public Class ucTORRANORUserRowDetails
 
         If ucSelW.ShowDialog = True Then
             For Each dr As DataRow In ucSelW.Elements
-                DBLayerTORRANOR.UnAssignUser2TORRANORGroup(m_UserID, CInt(dr("ID")))
+                DBLayerDOX.UnAssignUser2DOXGroup(m_UserID, CInt(dr("ID")))
             Next
             LoadAssigns()
         End If
