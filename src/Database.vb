@@ -82,13 +82,13 @@ Public Class Database
 
                 QStr &= "Convert(bit,'0') as Checked, us.Id,[User],[OIDC_LoginName],RZ,Name,us.PNR,rtrim(ltrim(us.DSTNRZK)) as DSTNRZK,Email,Organisation,ixFMS,Workstation,Notebook,[IT-Koordinator],LastLogin,Remind,PasswordExpireDate," & vbCrLf
 
-                If Main.ShowIpaIdent Then
+                If ISH.PropertyService.Get(Of Boolean)("ShowIpaIdent", False) Then
                     QStr &= "rtrim(pers.IDENT) as IDENT," & vbCrLf
                 End If
 
                 QStr &= "[Status],[LizenzType]," & vbCrLf
                 QStr &= "convert(bit,case when isnull(us.password,'')='' then 0 else 1 end) as PasswordSet, us.Mandant_ID, us.Aktenzahl, " & vbCrLf
-                If Main.ShowPMFinish Then
+                If ISH.PropertyService.Get(Of Boolean)("ShowPMFinish", False) Then
                     QStr &= "ev.EventId," & vbCrLf
                 End If
                 QStr &= "GroupGes.GroupsGes, RightsGes.RightsGes, RightsWrite.RightsWrite, LiegGes.LiegGes," & vbCrLf
@@ -143,10 +143,10 @@ Public Class Database
                 QStr &= "(" & vbCrLf
                 QStr &= vbTab & "select pnr from T_FMS_Person group by pnr" & vbCrLf
                 QStr &= ") as T_FMS_PersonTable on T_FMS_PersonTable.PNR = us.PNR" & vbCrLf
-                If Main.ShowPMFinish Then
+                If ISH.PropertyService.Get(Of Boolean)("ShowPMFinish", False) Then
                     QStr &= "left join T_PM_EVROOT as ev on ev.EventSenderId=us.PNR and ev.StatusNum<40 and ev.Bereich='Rechte' and ev.SubBereich='Abwesend'" & vbCrLf
                 End If
-                If Main.ShowIpaIdent Then
+                If ISH.PropertyService.Get(Of Boolean)("ShowIpaIdent", False) Then
                     QStr &= "left join T_FMS_Person as pers on Right('0000000' + convert(varchar,pers.PNR),7)=Right('0000000' + convert(varchar,us.PNR),7) and pers.DVERNR=1 " & vbCrLf
                 End If
                 QStr &= "order by Name"
