@@ -31,7 +31,8 @@ Class WConfigSelector
     End Sub
 
 	Private Sub cmbConfigs_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
-		' SelectedValuePath is Key, so this holds the dictionary key, not the displayed text.
+		' SelectedValuePath is Value, so this holds the dictionary value (the folder or database
+		' name the caller uses), not the displayed key.
 		SelectedConfig = CStr(cmbConfigs.SelectedValue)
 	End Sub
 

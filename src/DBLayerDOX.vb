@@ -355,7 +355,7 @@ Public Class DBLayerDOX
 
         'Insert Table-Fields
         Dim tbltableFields As DataTable = importDS.Tables("TYPE_TABLE_FIELDS")
-        If TableViewExists("ISH_dox", "TYPE_TABLE_FIELDS", TableView.Table) Then
+        If tbltableFields IsNot Nothing AndAlso TableViewExists("ISH_dox", "TYPE_TABLE_FIELDS", TableView.Table) Then
             SQL = GetInsertForTable(tbltableFields)
             For Each row As DataRow In tbltableFields.Rows
                 ds.ExcecuteNonQuery("DELETE FROM ISH_DOX.TYPE_TABLE_FIELDS WHERE NAME=@name AND TABLE_NAME=@tablename",

@@ -449,11 +449,20 @@ Public Class Database
                     tTbl = GetDataTableForRowDetails("Us2Gr", id)
                 End If
                 If tTbl.Rows.Count = 0 Then
-                    tTbl = GetProjects(id)
+                    ' GetProjects lists every project; the group's own ones carry an IDZ.
+                    tTbl = New DataView(GetProjects(id), "IDZ IS NOT NULL", "", DataViewRowState.CurrentRows).ToTable
                 End If
 
             Case "Rechte"
                 tTbl = GetDataTableForRowDetails("Gr2Ri", id)
+            Case "DOXGruppen"
+                tTbl = DBLayerDOX.SelectUsersFromGroupID(id)
+                If tTbl.Rows.Count = 0 Then
+                    tTbl = DBLayerDOX.SelectAppSpacesFromGroupID(id)
+                End If
+                If tTbl.Rows.Count = 0 Then
+                    tTbl = DBLayerDOX.SelectCommandsFromGroupID(id)
+                End If
         End Select
         Return tTbl.Rows.Count > 0
     End Function

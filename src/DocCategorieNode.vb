@@ -128,7 +128,7 @@ Public Class DocCategorieNode
 
                     ' DOC_CATEGORIES holds IDs each ending in ";", e.g. "3;7;". DOC_WORDS holds
                     ' ID,WordID pairs, e.g. "3,12;3,14;".
-                    Dim hids As New HashSet(Of String)(catid.TrimEnd(";").Split(";"))
+                    Dim hids As New HashSet(Of String)(catid.Split({";"c}, StringSplitOptions.RemoveEmptyEntries))
                     Dim dict As New Dictionary(Of String, HashSet(Of String))
                     For Each pair In catwordid.TrimEnd(";").Split(";")
                         If pair <> "" Then

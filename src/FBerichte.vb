@@ -20,11 +20,11 @@ Public Class FBerichte
             InitializeComponent()
             m_ds = ds
             m_SelUserIDs = SelUserIDs
-            ' In a debug build the base directory ends in bin\debug\. Removing that part points at
-            ' the project folder, so "c:\proj\bin\debug\" becomes "c:\proj\reports\". The whole
-            ' path is lowercased, which Windows file lookups ignore.
+            ' In a debug build the base directory ends in bin\debug\net48\. Removing that part points
+            ' at the project folder, so "c:\proj\bin\debug\net48\" becomes "c:\proj\reports\". The
+            ' whole path is lowercased, which Windows file lookups ignore.
             Dim b = AppDomain.CurrentDomain.BaseDirectory
-            m_PathReports = b.ToLower.Replace("bin\debug\", "")
+            m_PathReports = b.ToLower.Replace("bin\debug\net48\", "")
             ' All template paths below are built on this folder and expect the trailing backslash.
             m_PathReports &= "reports\"
         Catch ex As Exception
@@ -674,7 +674,7 @@ Public Class FBerichte
                     Else
                         MsgBox("Es wurde kein Pfad ausgewählt. Bericht wird nicht ausgeführt.", MsgBoxStyle.Exclamation)
                     End If
-                ElseIf cmbReports.Text = "SelviVo_Weblogin" Then
+                ElseIf cmbReports.Text = RKVView_Weblogin Then
                     ReportWeblogin()
                 ElseIf cmbReports.Text = "Rechteübersicht" Then
                     Dim DlgSaveFile As New Forms.FolderBrowserDialog
@@ -826,7 +826,7 @@ Public Class FBerichte
                     Dim PfadDatei As String
 
                     If DlgSaveFile.ShowDialog = Windows.Forms.DialogResult.OK Then
-                        PfadDatei = DlgSaveFile.SelectedPath & "\Status " & Today.ToString("yyyyMMdd") & ".xlsx"
+                        PfadDatei = DlgSaveFile.SelectedPath & "\DOXGruppenauswertung " & Today.ToString("yyyyMMdd") & ".xlsx"
                         Dim blOK As Boolean = True
 
                         If IO.File.Exists(PfadDatei) Then

@@ -257,7 +257,7 @@ Public Class FLDAPRights
                 dr.Item("ProjectUsers") = ""
 
                 Dim i As Integer = 0
-                Dim Names(0 To m_UsersToGroup(group).ADUsersById.Count) As String
+                Dim Names(0 To m_UsersToGroup(group).ADUsersById.Count - 1) As String
                 For Each DU In adUsers.ADUsersById.Values
                     Names(i) = DU.UserRow.Item("Name")
                     i += 1

@@ -300,7 +300,7 @@ Public Class ImportExportViewModel
         oExportDOXDataSet.Tables.Add(oTYPE_EDITS)
         oExportDOXDataSet.Tables.Add(oTYPES)
         If oTYPE_FIELDS IsNot Nothing Then oExportDOXDataSet.Tables.Add(oTYPE_FIELDS)
-        oExportDOXDataSet.Tables.Add(oTYPE_TABLE_FIELDS)
+        If oTYPE_TABLE_FIELDS.Columns.Count > 0 Then oExportDOXDataSet.Tables.Add(oTYPE_TABLE_FIELDS)
         oExportDOXDataSet.Tables.Add(oTYPE_GROUPS)
         oExportDOXDataSet.Tables.Add(oIMAGES_ASSIGN)
         oExportDOXDataSet.Tables.Add(oIMAGES)
@@ -420,6 +420,7 @@ Public Class ImportExportViewModel
         IATVDataSet = Nothing
         IDOXTemplTreeDataSet = Nothing
         ILocalizationDataSet = Nothing
+        IDOXElementsDataSet = Nothing
         m_ImportExportUid = Nothing
         m_ImportExporDate = Nothing
         m_ImportFile = Nothing
@@ -454,7 +455,7 @@ Public Class ImportExportViewModel
 
     Public Sub Import(ByVal file As String)
         LoadFile(file)
-        OnImport(Nothing)
+        If OnCanImport(Nothing) Then OnImport(Nothing)
     End Sub
 
     Private Function GetExportInfoTable() As DataTable
@@ -818,9 +819,11 @@ Public Class ImportExportViewModel
                 Next
             End If
 
-            For Each row As DataRow In EDOXDataSet.Tables("DOX_TYPE_TABLE_FIELDS").Select("TABLE_NAME='" & e.Row("TABLENAME").ToString & "'")
-                If row("Checked") <> e.Row("Checked") Then row("Checked") = e.Row("Checked")
-            Next
+            If EDOXDataSet.Tables.Contains("DOX_TYPE_TABLE_FIELDS") Then
+                For Each row As DataRow In EDOXDataSet.Tables("DOX_TYPE_TABLE_FIELDS").Select("TABLE_NAME='" & e.Row("TABLENAME").ToString & "'")
+                    If row("Checked") <> e.Row("Checked") Then row("Checked") = e.Row("Checked")
+                Next
+            End If
 
             If m_TypeImageRows.ContainsKey(oKey) Then
                 For Each row As DataRow In m_TypeImageRows(New Guid(e.Row("TYPE_UID").ToString))
@@ -1092,13 +1095,15 @@ Public Class ImportExportViewModel
             Dim oDOXElementsResult As Boolean = DBLayerDOX.ImportElements(oDOXElementsDataSet, oDb)
 
             If DOXImportResult AndAlso ATVImportResult AndAlso DOXTemplImportResult AndAlso LocalizationImportResult AndAlso oDOXElementsResult Then
-                oDb.CommitTransaction()
                 Database.SetImport(m_ImportExportUid, m_ImportFile, m_ImportExporDate)
+                oDb.CommitTransaction()
                 TriggerAllReloads()
                 MsgBox("Die Daten wurden erfolgreich importiert.", MsgBoxStyle.Information, "Import")
                 IDOXDataSet = Nothing
                 IATVDataSet = Nothing
                 IDOXTemplTreeDataSet = Nothing
+                ILocalizationDataSet = Nothing
+                IDOXElementsDataSet = Nothing
                 m_ImportExportUid = Nothing
                 m_ImportExporDate = Nothing
                 m_ImportFile = Nothing

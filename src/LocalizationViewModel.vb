@@ -373,6 +373,7 @@ Public Class LocalizationViewModel
                 Database.CommitTransaction()
                 MsgBox("Erfolgreich Gespeichert!", MsgBoxStyle.OkOnly, Nothing)
             Else
+                Database.CommitTransaction()
                 MsgBox("Keine lokalen Änderungen wurden vorgenommen, also wurde nichts gespeichert.", MsgBoxStyle.OkOnly, Nothing)
             End If
         Catch ex As Exception

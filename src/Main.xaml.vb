@@ -37,6 +37,7 @@ Partial Public Class Application
 		If e.Args.Contains(ArgumentsConfig) Then
 			AdminStudio.Main.InitializeProperties(True, Nothing)
 			Dim FCfg As New FConfig
+			FCfg.RestoreValues()
 			FCfg.ShowDialog()
 			' Shutdown does not leave this handler. The switches below are still evaluated before
 			' the application closes.

@@ -86,6 +86,10 @@ Partial Public Class Main
 		End If
 	End Sub
 	Private Sub OnExecuteRight(sender As Object, e As ExecutedRoutedEventArgs)
+		' Nothing to do here: cmdRight sits on both the "Neu" and the "Löschen" item of the rights
+		' grid and only enables them (OnCanExecuteRight). WPF raises Click before it executes the
+		' command, so ucDataGrid.mnuNew_Click has already added the new row (the item keeps its
+		' header "Neu") and mnuDel_Click has already deleted; Save_Rights stores the new right.
 	End Sub
 
 
@@ -221,6 +225,8 @@ Partial Public Class Main
 		m_CommandStartRKVViewClipboard.RaiseCanExecuteChanged()
 		m_CommandStartRKVViewWebClipboard.RaiseCanExecuteChanged()
 		m_CommandCopyToAssigns.RaiseCanExecuteChanged()
+		m_cmdChangeLizenz.RaiseCanExecuteChanged()
+		m_cmdPasswortAblaufdatum.RaiseCanExecuteChanged()
 	End Sub
 
 #Region "StartUpRKVView"

@@ -118,6 +118,9 @@ Partial Public Class Main
 
         m_Groups.ApplyLayout()
 
+        ' The details layout (Main.xaml) holds the parts that GroupDetailsLoad fills by name.
+        m_Groups.dgDataGrid.RowDetailsTemplate = FindResource("GroupDetailsTemplate")
+        m_Groups.dgDataGrid.AlternatingRowBackground = FindResource("DefaultListControlAlternatingRowBrush")
         AddHandler m_Groups.dgDataGrid.LoadingRowDetails, AddressOf GroupDetailsLoad
 
         ' DeleteItem also handles the delete menu of the user and rights grids, so it has to find
@@ -193,6 +196,9 @@ Partial Public Class Main
         m_User.ApplyLayout()
 
         AddHandler m_User.dgDataGrid.Sorting, AddressOf UserSorting
+        ' The details layout (Main.xaml) holds the parts that UserDetailsLoad fills by name.
+        m_User.dgDataGrid.RowDetailsTemplate = FindResource("UserDetailsTemplate")
+        m_User.dgDataGrid.AlternatingRowBackground = FindResource("DefaultListControlAlternatingRowBrush")
         AddHandler m_User.dgDataGrid.LoadingRowDetails, AddressOf UserDetailsLoad
         AddHandler m_User.mnuDel.Click, AddressOf DeleteItem
         AddHandler m_User.cmbBereich.SelectionChanged, AddressOf UserBereichChanged
@@ -234,6 +240,9 @@ Partial Public Class Main
 
         m_Rights.ApplyLayout()
 
+        ' The details layout (Main.xaml) holds the parts that RightDetailsLoad fills by name.
+        m_Rights.dgDataGrid.RowDetailsTemplate = FindResource("RightsDetailsTemplate")
+        m_Rights.dgDataGrid.AlternatingRowBackground = FindResource("DefaultListControlAlternatingRowBrush")
         AddHandler m_Rights.dgDataGrid.LoadingRowDetails, AddressOf RightDetailsLoad
         AddHandler m_Rights.mnuDel.Click, AddressOf DeleteItem
 

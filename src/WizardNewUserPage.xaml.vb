@@ -126,6 +126,9 @@ Public Class WizardNewUserPage
             m_GruppenHin.Margin = New Thickness(0, 23, 0, 0)
             m_GruppenHin.btnReject.Visibility = Visibility.Collapsed
             m_GruppenHin.ContextMenu = Nothing
+            ' The area filter does not apply to these lists (as in ucSelectionWindow).
+            m_GruppenHin.lblBer.Visibility = Visibility.Collapsed
+            m_GruppenHin.cmbBereich.Visibility = Visibility.Collapsed
             gridGroups.Children.Add(m_GruppenHin)
 
             m_GruppenWeg = New ucDataGrid("DAllGr2Us", Me.DataContext.NewId(), "")
@@ -147,6 +150,8 @@ Public Class WizardNewUserPage
             m_GruppenWeg.MaxWidth = 600
             m_GruppenWeg.btnReject.Visibility = Visibility.Collapsed
             m_GruppenWeg.ContextMenu = Nothing
+            m_GruppenWeg.lblBer.Visibility = Visibility.Collapsed
+            m_GruppenWeg.cmbBereich.Visibility = Visibility.Collapsed
             gridGroups.Children.Add(m_GruppenWeg)
 
             gridData.Children.Add(gridGroups)
@@ -206,9 +211,11 @@ Public Class WizardNewUserPage
                 row("DSTNRZK") = cmbDstnrzk.Text
                 row("Organisation") = cmbOrg.Text
                 row("Status") = DataContext.Status
-                ' An unselected licence or tenant is stored as DBNull, not as an empty string.
-                row("LizenzType") = If(cmbLizenz.SelectedValue IsNot Nothing, cmbLizenz.SelectedValue.ToString, DBNull.Value)
-                row("Mandant_ID") = If(cmbMandant.SelectedValue IsNot Nothing, cmbMandant.SelectedValue.ToString, DBNull.Value)
+                ' An unselected licence or tenant is stored as DBNull, not as an empty string. The
+                ' values are taken as they are: the "Bitte wählen" / "keine Zuweisung" entries hold
+                ' DBNull, and Mandant_ID is a number column.
+                row("LizenzType") = If(cmbLizenz.SelectedValue IsNot Nothing, cmbLizenz.SelectedValue, DBNull.Value)
+                row("Mandant_ID") = If(cmbMandant.SelectedValue IsNot Nothing, cmbMandant.SelectedValue, DBNull.Value)
 
                 ' The first pass inserts the user and fixes NewId. Later passes, after Back,
                 ' update that same row instead, so the user is never inserted twice. A failed

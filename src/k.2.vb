@@ -105,7 +105,8 @@ Partial Public Class Main
     Private Sub Save_Groups()
         Try
             If m_Groups.ModRows IsNot Nothing Then
-                FelderPruefen({m_Groups.ModRows, m_Groups.NewRows}, Nothing, "Name", "Remark")
+                ' The group query names the column "NAME"; FelderPruefen matches captions exactly.
+                FelderPruefen({m_Groups.ModRows, m_Groups.NewRows}, Nothing, "NAME", "Remark")
                 m_Groups.Save()
             End If
 
@@ -189,8 +190,11 @@ Partial Public Class Main
     End Sub
 
     Private Sub Main_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
-        Me.Width = My.Settings.LastWidth
-        Me.Height = My.Settings.LastHeight
+        ' As in Main.New, a size is applied only when both values were stored (first start: 0).
+        If My.Settings.LastWidth <> 0 AndAlso My.Settings.LastHeight <> 0 Then
+            Me.Width = My.Settings.LastWidth
+            Me.Height = My.Settings.LastHeight
+        End If
         Me.WindowState = My.Settings.WindowState
         ' Login runs before any import, so a command-line import follows the same login state as
         ' an interactive start.

@@ -380,6 +380,7 @@ Partial Public Class Main
 
                 m_mnuSeperateGrouppAssigns.Header = "Rechtetrennen"
                 m_mnuSeperateGrouppAssigns.Command = m_CommandSeperateGroupAssigns
+                m_Groups.dgDataGrid.ContextMenu.Items.Add(m_mnuSeperateGrouppAssigns)
 
                 'Anfang Email
                 CreateEmailList()

@@ -1,5 +1,6 @@
 ''' <summary>
-''' Hosts the areas tab; the logic lives in ucATVBereich.
+''' Hosts the ATV tabs (areas, categories, status, templates, edit masks); the logic lives in the
+''' hosted controls.
 ''' </summary>
 Public Class ucATV
 

@@ -68,6 +68,18 @@ Public Partial Class ucATVBereichRowDetails
             cbCheckSubStatusBeforeClose.IsChecked = FMAuftragsverwaltung.GetBereichAssignSetting(Database.m_DataSource, cbCheckSubStatusBeforeClose.Tag, m_BereichId)
             cbCopyValuesToSubAuftrag.IsChecked = FMAuftragsverwaltung.GetBereichAssignSetting(Database.m_DataSource, cbCopyValuesToSubAuftrag.Tag, m_BereichId)
             cbActualDateAuftragsverwaltung.IsChecked = FMAuftragsverwaltung.GetBereichAssignSetting(Database.m_DataSource, cbActualDateAuftragsverwaltung.Tag, m_BereichId)
+            cbSetDateOnClose.IsChecked = FMAuftragsverwaltung.GetBereichAssignSetting(Database.m_DataSource, cbSetDateOnClose.Tag, m_BereichId)
+            cbSetEndDateOnClose.IsChecked = FMAuftragsverwaltung.GetBereichAssignSetting(Database.m_DataSource, cbSetEndDateOnClose.Tag, m_BereichId)
+
+            ' The two combos are settings keyed by their Tag: the edit mask of the sub-orders
+            ' (ATV_Edit) and the column the orders are sorted by. m_EnableCheckEvent is cleared
+            ' so selecting the stored value does not write it back.
+            m_EnableCheckEvent = False
+            SubauftragEdit.ItemsSource = DBLayerATV.SelectEdits().DefaultView
+            SubauftragEdit.SelectedValue = GetSettingKey(SubauftragEdit.Tag)
+            [Default].ItemsSource = dgColumns.ItemsSource
+            [Default].SelectedValue = GetSettingKey([Default].Tag)
+            m_EnableCheckEvent = True
 
             ' These three boxes are read-only and not in m_TextFields, so Save never writes them.
             txtTemplateAuftagID.Text = FMAuftragsverwaltung.GetBereichAssignedKey(Database.m_DataSource, "TemplateAuftragId", "ID", m_BereichId)
@@ -729,6 +741,25 @@ Public Partial Class ucATVBereichRowDetails
             Else
                 DBLayerATV.DeleteAssignSetting(chkBox.Tag, m_BereichId)
             End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The stored key (an ID) of a combo setting, or Nothing when the area has none.
+    ''' </summary>
+    Private Function GetSettingKey(typeName As String) As Object
+        Dim key As String = FMAuftragsverwaltung.GetBereichAssignedKey(Database.m_DataSource, typeName, "ID", m_BereichId)
+        Return If(IsNumeric(key), CObj(CInt(key)), Nothing)
+    End Function
+
+    ''' <summary>
+    ''' Shared SelectionChanged handler of the two combos: the chosen ID replaces the stored one.
+    ''' </summary>
+    Private Sub cmbSetting_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
+        Dim cmb As ComboBox = CType(sender, ComboBox)
+        If m_EnableCheckEvent AndAlso cmb.SelectedValue IsNot Nothing Then
+            DBLayerATV.DeleteAssignSetting(cmb.Tag, m_BereichId)
+            DBLayerATV.InsertAssigned(cmb.Tag, "ID", cmb.SelectedValue.ToString, m_BereichId)
         End If
     End Sub
 

@@ -224,14 +224,14 @@ Public Class ucDOXRights
 #Region "Command handler"
 
     ''' <summary>
-    ''' The button's parent's parent is taken to be the owning ucDataGrid. Save is enabled only when
+    ''' The owning ucDataGrid is found by its save button. Save is enabled only when
     ''' that grid's table has added or modified rows, so deletions alone never enable it.
     ''' </summary>
     Private Sub OnCanExecuteSave(ByVal sender As Object, ByVal e As CanExecuteRoutedEventArgs)
 
         For Each myUCGrid In m_ucDataGrids
             'ucDOX.dgDataGrid beinhaltet Groups oder Commands
-            If e.OriginalSource.parent.parent Is myUCGrid Then
+            If e.OriginalSource Is myUCGrid.btnSave Then
                 'Übergeordne ucDatagrid in Changes auf Veränderungen überprüfen
                 If CType(myUCGrid.dgDataGrid.ItemsSource, DataView).Table.GetChanges(DataRowState.Added Or DataRowState.Modified) Is Nothing = False Then
                     e.CanExecute = True
@@ -261,9 +261,9 @@ Public Class ucDOXRights
 
         For Each myUCGrid In m_ucDataGrids
             'ucDOX.dgDataGrid beinhaltet Groups oder Commands
-            If e.OriginalSource.parent.parent Is myUCGrid Then
+            If e.OriginalSource Is myUCGrid.btnReject Then
                 'Übergeordne ucDatagrid in Changes auf Veränderungen überprüfen
-                If myUCGrid.Table.GetChanges(DataRowState.Added Or DataRowState.Modified) Is Nothing = False Then
+                If CType(myUCGrid.dgDataGrid.ItemsSource, DataView).Table.GetChanges(DataRowState.Added Or DataRowState.Modified) Is Nothing = False Then
                     e.CanExecute = True
                     e.Handled = True
                 End If
@@ -272,6 +272,12 @@ Public Class ucDOXRights
 
     End Sub
     Private Sub OnExecuteReject(ByVal sender As Object, ByVal e As ExecutedRoutedEventArgs)
+        'Changes verwerfen, in der Tabelle, die das Grid zeigt
+        For Each myUCGrid In m_ucDataGrids
+            If e.OriginalSource Is myUCGrid.btnReject Then
+                CType(myUCGrid.dgDataGrid.ItemsSource, DataView).Table.RejectChanges()
+            End If
+        Next
     End Sub
 #End Region
 

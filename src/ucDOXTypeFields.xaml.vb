@@ -19,12 +19,12 @@ Partial Public Class ucDOXTypeFields
 
     Private Sub ucDOXTypesRowDetails_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         If (DataContext IsNot Nothing) AndAlso (TypeOf DataContext Is DataRowView) Then
-            Dim myIdExpression As Object = (TryCast(DataContext, DataRowView)("TYPEID"))
+            Dim myIdExpression As Object = (TryCast(DataContext, DataRowView)("TYPE_UID"))
             Dim typeId As Guid = If(Equals(myIdExpression, Nothing), Nothing, DirectCast(myIdExpression, Guid))
             Dim data As DataTable = DBLayerDOX.SelectTypeFields(typeId)
-            ' New rows pick up the parent type's id this way, because the TYPE_ID column is never
+            ' New rows pick up the parent type's id this way, because the TYPE_UID column is never
             ' shown.
-            data.Columns("TYPE_ID").DefaultValue = TryCast(DataContext, DataRowView)("TYPEID")
+            data.Columns("TYPE_UID").DefaultValue = TryCast(DataContext, DataRowView)("TYPE_UID")
             Me.dgFields.ItemsSource = data.DefaultView
             AddHandler data.RowChanged, New DataRowChangeEventHandler(AddressOf OnRowChanged)
             AddHandler data.RowDeleting, New DataRowChangeEventHandler(AddressOf OnRowDeleting)

@@ -75,7 +75,8 @@ End Sub
 #Region "Private Methods"
 
     Private Sub cmdFilter_Click(sender As Object, e As RoutedEventArgs)
-
+        ' Applies the filter text again, e.g. to the tree that a reload has rebuilt.
+        txtFilter_TextChanged(sender, Nothing)
 
     End Sub
 
@@ -150,6 +151,14 @@ End Sub
                 End If
             End If
         Next
+
+        ' The fields grid shows the fields of the selected types; OnRowChanged saves every edit.
+        Dim fields As New DataTable
+        For Each typeId As Guid In m_TypeIDs
+            fields.Merge(DBLayerDOX.SelectTypeFields(typeId))
+        Next
+        AddHandler fields.RowChanged, AddressOf OnRowChanged
+        dgFields.ItemsSource = fields.DefaultView
     End Sub
 
     Private Sub dgFields_AutoGeneratingColumn(sender As Object, e As ISH.Wpf.Controls.DataGridAutoGeneratingColumnEventArgs)
@@ -159,7 +168,7 @@ End Sub
     End Sub
 
     Private Sub OnRowChanged(sender As Object, e As DataRowChangeEventArgs)
-        ' Writing TYPE_ID and calling AcceptChanges raise RowChanged again. The flag stops that
+        ' Writing TYPE_UID and calling AcceptChanges raise RowChanged again. The flag stops that
         ' from re-entering.
         If Not m_IsChanging Then
             m_IsChanging = True
@@ -173,7 +182,7 @@ End Sub
                     For Each item As Object In trvObjectCreation.SelectedItems
                         If TypeOf item Is ObjectTypeNode Then
                             Dim oTypeNode As ObjectTypeNode = DirectCast(item, ObjectTypeNode)
-                            e.Row("TYPE_ID") = oTypeNode.Type.TypeId
+                            e.Row("TYPE_UID") = oTypeNode.Type.TypeId
                             DBLayerDOX.InsertTypeField(e.Row)
                         End If
                     Next
@@ -202,4 +211,20 @@ End Sub
         Dim newRowView As DataRowView = view.AddNew()
         dgFields.ScrollIntoView(newRowView)
     End Sub
+End Class
+
+
+''' <summary>
+''' True gives Collapsed, anything else Visible; ucDOXTypes hides the content of a busy tree node with it.
+''' </summary>
+Public Class CollapsedIfTrueConverter
+    Implements IValueConverter
+
+    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements IValueConverter.Convert
+        Return If(TypeOf value Is Boolean AndAlso CBool(value), Visibility.Collapsed, Visibility.Visible)
+    End Function
+
+    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements IValueConverter.ConvertBack
+        Return System.Windows.Data.Binding.DoNothing
+    End Function
 End Class

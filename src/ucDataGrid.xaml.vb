@@ -217,6 +217,8 @@ Public Class ucDataGrid
             End If
 
             m_Table = Database.GetItemsSource(m_Type, m_ID, DoxBereichID)
+            ' From now on an area choice in cmbBereich filters this table (cmbBereich_SelectionChanged).
+            TableIsInitialized = True
 
             If Me.m_Type = "User" Then
 
@@ -1146,7 +1148,8 @@ Public Class ucDataGrid
     End Sub
 
     Private Sub cmbBereich_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
-        ' Area changes are ignored until m_Table has raised Initialized.
+        ' Area changes are ignored until FillDG has loaded m_Table from the database (or m_Table
+        ' has raised Initialized).
         If TableIsInitialized = True Then
             If e.AddedItems.Count > 0 Then
                 BereichChanged(e.AddedItems(0))
@@ -1156,7 +1159,8 @@ Public Class ucDataGrid
 
     Public Function BereichContainsElement(Id As String) As Boolean
         ' "Alle" means no area restriction, so every id counts as contained.
-        If Not m_IDs = "Alle" AndAlso Not m_IDs.Contains(Id) Then Return False
+        ' m_IDs is a comma list; whole ids are compared, so "1" does not match "10,11".
+        If Not m_IDs = "Alle" AndAlso Not m_IDs.Split(","c).Contains(Id) Then Return False
         Return True
     End Function
 

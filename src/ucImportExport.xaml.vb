@@ -84,8 +84,8 @@ Public Class ucImportExport
             '        wird. Wird z.B. der LINESEPARATOR angepasst, so kann dieser nicht
             '        mehr als Option ausgewählt werden (dient aber der eindeutigen
             '        Identifizierung der ATV). Wird dagegen z.B. der Vertragstyp geändert,
-            '        so bleibt auch die ALTE ATV mit der OPTION: "Vorhandene Einträge
-            '        /Objekte nicht überschreiben" unverändert - D.H. sie kann noch als
+            '        so bleibt auch die ALTE ATV ohne die OPTION: "Vorhandene Einträge
+            '        /Objekte überschreiben" unverändert - D.H. sie kann noch als
             '        OPTION zum Import angeboten werden und kann daso CHECKED!! eingefügt
             '        werden
 
@@ -100,7 +100,7 @@ Public Class ucImportExport
             PrimaryKeyMappings.Add("DOX_Settings", "ID")
             PrimaryKeyMappings.Add("DOX_TYPE_EDITS", "EDIT_UID")
             PrimaryKeyMappings.Add("DOX_TYPES", "TYPE_UID")
-            PrimaryKeyMappings.Add("DOX_GROUPS", "GROUP_UID")
+            PrimaryKeyMappings.Add("DOX_TYPE_GROUPS", "GROUP_UID")
             PrimaryKeyMappings.Add("DOT_Vorlagenbaum", "APPSPACE_UID")
             ' Packs both key column names into one dictionary value; split again on Separator as
             ' index 0 and 1.

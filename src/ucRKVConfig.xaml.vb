@@ -8,7 +8,7 @@ Public Class ucRKVConfig
 
         ' Fügen Sie Initialisierungen nach dem Aufruf InitializeComponent() hinzu.
         m_ViewModel = New RKVConfigViewModel
-        ' The XAML binds TABLES and ReloadTableCommand on this view model.
+        ' The XAML binds ConfigDefaultView, CommandReload and CommandSave on this view model.
         Me.DataContext = m_ViewModel
 
     End Sub

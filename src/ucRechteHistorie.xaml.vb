@@ -41,6 +41,7 @@ Partial Public Class ucRechteHistorie
                                              CreateTrigger(e.Row("ID"), e.Row("ChangeTracking_Type"))
                                          End Sub)
         dgTables.ItemsSource = Bereiche.DefaultView
+        dvfTables.DataSource = dgTables.ItemsSource
     End Sub
 
     Dim m_AllowChanges As Boolean = True
@@ -106,14 +107,12 @@ Partial Public Class ucRechteHistorie
                 For Each dr As DataRow In ht.Rows
                     Database.DropTrigger(dr("Tablename").ToString, dr("Schema").ToString, TriggerExtension)
                     Database.DropTrigger(dr("Tablename").ToString, dr("Schema").ToString, DeferredTriggerExtension)
-                    ' Both trigger kinds were just dropped, so a new trigger is created only when
-                    ' the table's stored type differs from the requested one.
-                    If CInt(dr("ChangeTracking_Type")) <> CInt(triggerType) Then
-                        If triggerType = ChangeTrackingType.Normal Then
-                            Database.CreateTrigger(dr("Tablename").ToString)
-                        ElseIf triggerType = ChangeTrackingType.Verzoegert Then
-                            Database.CreateDeferredTrigger(dr("Schema").ToString, dr("Tablename").ToString)
-                        End If
+                    ' Both trigger kinds were just dropped, so the requested one is created anew,
+                    ' also when the table already had it.
+                    If triggerType = ChangeTrackingType.Normal Then
+                        Database.CreateTrigger(dr("Tablename").ToString)
+                    ElseIf triggerType = ChangeTrackingType.Verzoegert Then
+                        Database.CreateDeferredTrigger(dr("Schema").ToString, dr("Tablename").ToString)
                     End If
                 Next
             End If
