@@ -254,6 +254,10 @@ Public Class ATVEditKategorieViewModel : Implements INotifyPropertyChanged
                                                                     colorPicker.Color.R,
                                                                     colorPicker.Color.G,
                                                                     colorPicker.Color.B))
+                ' Auftragskategorie raises no change events, so the view is refreshed to show the
+                ' new colour (not while a row is being edited), and the change counts as unsaved.
+                If Not CType(KategorienView, IEditableCollectionView).IsEditingItem Then KategorienView.Refresh()
+                Me.IsDirty = True
 
             End If
         Catch ex As Exception

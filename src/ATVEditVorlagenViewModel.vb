@@ -56,13 +56,15 @@ Public Class ATVEditVorlagenViewModel
         End Set
     End Property
     ''' <summary>
-    ''' CurrentParent must be set before items are added, or the first line throws. OVorlage takes
-    ''' the parent's id before the new item gets a fresh TemplateID.
+    ''' CurrentParent is the node whose children the grid shows (the root after Load). OVorlage takes
+    ''' the parent's id before the new item gets a fresh TemplateID, and Katalog the catalog it
+    ''' belongs to, as for a position created from the tree.
     ''' </summary>
     Public Sub OnCollectionChanged(sender As ObservableCollection(Of Auftragsvorlage), e As NotifyCollectionChangedEventArgs) Handles m_VorlagenView.CollectionChanged
         If e.Action = NotifyCollectionChangedAction.Add Then
             For Each vor As Auftragsvorlage In e.NewItems
                 vor.OVorlage = CurrentParent.TemplateID.ToString()
+                vor.Katalog = If(CurrentParent.Katalog = Guid.Empty, CurrentParent.TemplateID, CurrentParent.Katalog)
                 CurrentParent.SubVorlagen.Add(vor)
                 vor.IsAdded = True
                 vor.TemplateID = Guid.NewGuid()
@@ -128,6 +130,8 @@ Public Class ATVEditVorlagenViewModel
             }
         }
         InitVorlagen()
+        ' The grid starts on the catalogs, so rows added there belong to the root.
+        CurrentParent = Vorlagen(0)
         Try
             ' The collection constructor copies items without raising Add, so loaded catalogs are
             ' not re-parented. Assigning through the WithEvents field moves the handler to the new
@@ -334,8 +338,12 @@ order by case when LEN(OVorlage) = 36 then 0 else 1 end, cast(Pos0 As int),cast(
 		Return IsDirty
 	End Function
 
+	''' <summary>
+	''' False when a position number (PosGes) occurs twice in one catalog.
+	''' </summary>
 	Public Function CheckVorPos() As Boolean
-		Return True
+		Dim allPos As List(Of KeyValuePair(Of Guid, String)) = GetAllPos()
+		Return allPos.Distinct().Count() = allPos.Count
 	End Function
 	Public ReadOnly Property CommandReject As New DelegateCommand(Of String)(AddressOf OnReject, AddressOf OnCanReject)
 	Private Sub OnReject(ByVal param As String)

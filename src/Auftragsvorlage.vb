@@ -548,7 +548,39 @@ Public Class Auftragsvorlage
             SaveVorlagenR(sub_vor)
         Next
     End Sub
+    ''' <summary>
+    ''' Writes one position and then its sub-positions. A deleted position is deleted, an added one
+    ''' inserted into its catalog, a changed one updated; ID 0 (none, as loaded from NULL) is stored as
+    ''' NULL.
+    ''' </summary>
     Public Shared Sub SaveVorlagenR(vor As Auftragsvorlage)
+        Dim ds = Database.m_DataSource
+        If vor.Deleted Then
+            ds.ExcecuteNonQuery("delete from ATV_Pos_Template where TEMPLATE_POS_UID = @tempid", ds.GetNewParameter("@tempid", vor.TemplateID))
+        ElseIf vor.IsAdded OrElse vor.IsDirty Then
+            Dim params As DbParameter() = {
+                ds.GetNewParameter("@tempid", vor.TemplateID), ds.GetNewParameter("@katid", vor.Katalog),
+                ds.GetNewParameter("@pos0", vor.Pos0), ds.GetNewParameter("@pos1", vor.Pos1), ds.GetNewParameter("@pos2", vor.Pos2),
+                ds.GetNewParameter("@pos3", vor.Pos3), ds.GetNewParameter("@pos4", vor.Pos4), ds.GetNewParameter("@posges", vor.PosGes),
+                ds.GetNewParameter("@text1", vor.Text1), ds.GetNewParameter("@text2", vor.Text2), ds.GetNewParameter("@text3", vor.Text3),
+                ds.GetNewParameter("@text4", vor.Text4), ds.GetNewParameter("@text5", vor.Text5), ds.GetNewParameter("@text6", vor.Text6),
+                ds.GetNewParameter("@typid", If(vor.TypID = 0, DBNull.Value, CObj(vor.TypID))), ds.GetNewParameter("@wert", vor.Wert),
+                ds.GetNewParameter("@einheitid", If(vor.EinheitID = 0, DBNull.Value, CObj(vor.EinheitID))), ds.GetNewParameter("@tarif", vor.Tarif),
+                ds.GetNewParameter("@kosten", vor.Kosten), ds.GetNewParameter("@wertvorgabe", vor.WertVorgabe), ds.GetNewParameter("@kostenid", vor.KostenID)}
+            If vor.IsAdded Then
+                ds.ExcecuteNonQuery("insert into ATV_Pos_Template(TEMPLATE_POS_UID,KATALOG_UID,POS_NR_EB0,POS_NR_EB1,POS_NR_EB2,POS_NR_EB3,POS_NR_EB4,POS_NR_GES,TEXT1,TEXT2,TEXT3,TEXT4,TEXT5,TEXT6," &
+                                    "AUFWAND_TYPID,AUFWAND_WERT,AUFWAND_EINHEITID,AUFWAND_TARIF,AUFWAND_KOSTEN,AUFWAND_WERT_VORGABE,Kosten_ID) " &
+                                    "values (@tempid,@katid,@pos0,@pos1,@pos2,@pos3,@pos4,@posges,@text1,@text2,@text3,@text4,@text5,@text6,@typid,@wert,@einheitid,@tarif,@kosten,@wertvorgabe,@kostenid)", params)
+            Else
+                ds.ExcecuteNonQuery("update ATV_Pos_Template set POS_NR_EB0=@pos0,POS_NR_EB1=@pos1,POS_NR_EB2=@pos2,POS_NR_EB3=@pos3,POS_NR_EB4=@pos4,POS_NR_GES=@posges," &
+                                    "TEXT1=@text1,TEXT2=@text2,TEXT3=@text3,TEXT4=@text4,TEXT5=@text5,TEXT6=@text6,AUFWAND_TYPID=@typid,AUFWAND_WERT=@wert," &
+                                    "AUFWAND_EINHEITID=@einheitid,AUFWAND_TARIF=@tarif,AUFWAND_KOSTEN=@kosten,AUFWAND_WERT_VORGABE=@wertvorgabe,Kosten_ID=@kostenid " &
+                                    "where TEMPLATE_POS_UID = @tempid", params)
+            End If
+        End If
+        For Each sub_vor As Auftragsvorlage In vor.SubVorlagen
+            SaveVorlagenR(sub_vor)
+        Next
     End Sub
     Public Function Copy() As Auftragsvorlage
         Dim voerlage As Auftragsvorlage = Clone()

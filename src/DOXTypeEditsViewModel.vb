@@ -24,6 +24,8 @@ Public Class DOXTypeEditsViewModel
     ' Held as Object, so the class has no field of a WPF type; the ContentPresenters take any
     ' content.
     Private m_Preview As Object
+    ' The split view shows its own copy: one element cannot sit in two ContentPresenters.
+    Private m_PreviewSplit As Object
 
     Private ReadOnly m_Errors As New ObservableCollection(Of EditError)
 
@@ -36,6 +38,16 @@ Public Class DOXTypeEditsViewModel
         End Set
         Get
             Return m_Preview
+        End Get
+    End Property
+
+    Public Property PreviewSplit As Object
+        Set(ByVal Value As Object)
+            m_PreviewSplit = Value
+            OnPropertyChanged("PreviewSplit")
+        End Set
+        Get
+            Return m_PreviewSplit
         End Get
     End Property
 
@@ -116,12 +128,14 @@ Public Class DOXTypeEditsViewModel
         ' New masks start with an empty Content, which is not reported as an error.
         If m_SelectedTypeEdit Is Nothing OrElse m_SelectedTypeEdit("Content").ToString = String.Empty Then
             Preview = Nothing
+            PreviewSplit = Nothing
             Return
         End If
 
         Dim errorStr As String = ""
         Dim line As Integer = 0
         Preview = CreateControl(m_SelectedTypeEdit("Content").ToString, errorStr, line)
+        PreviewSplit = If(Preview Is Nothing, Nothing, CreateControl(m_SelectedTypeEdit("Content").ToString, errorStr, line))
         If Preview Is Nothing Then
             m_Errors.Add(New EditError With {.ErrorText = errorStr, .Line = line, .Edit = m_SelectedTypeEdit})
         End If

@@ -1615,12 +1615,12 @@ Public Class Database
     Public Shared Function DeleteDoubleSec_Assign() As Integer
         Dim Qstr As String = "WITH Dublicates_CTE(xid, id1, id2, Id)" & vbCrLf
         Qstr &= "AS(" & vbCrLf
-        Qstr &= "SELECT xid, id1,id2, Min(Id) Id FROM torterio_dox.SEC_ASSIGN" & vbCrLf
+        Qstr &= "SELECT xid, id1,id2, Min(Id) Id FROM ISH_DOX.SEC_ASSIGN" & vbCrLf
         Qstr &= "GROUP BY xid, id1,id2" & vbCrLf
         Qstr &= "HAVING Count(*) > 1)" & vbCrLf
-        Qstr &= "DELETE FROM torterio_dox.SEC_ASSIGN" & vbCrLf
+        Qstr &= "DELETE FROM ISH_DOX.SEC_ASSIGN" & vbCrLf
         Qstr &= "WHERE Id IN (" & vbCrLf
-        Qstr &= "SELECT SEC_ASSIGN.Id FROM torterio_dox.SEC_ASSIGN" & vbCrLf
+        Qstr &= "SELECT SEC_ASSIGN.Id FROM ISH_DOX.SEC_ASSIGN" & vbCrLf
         Qstr &= "INNER JOIN Dublicates_CTE" & vbCrLf
         Qstr &= "ON SEC_ASSIGN.xid = Dublicates_CTE.xid" & vbCrLf
         Qstr &= "AND SEC_ASSIGN.id1 = Dublicates_CTE.id1" & vbCrLf

@@ -22,6 +22,8 @@ Public Class ucATVKategorien
         DataContext = New ATVEditKategorieViewModel
         ' Every Reload of the view model disables saving.
         AddHandler CType(DataContext, ATVEditKategorieViewModel).Reload, AddressOf DisableBtnSave
+        ' Unsaved changes enable saving again; the row validation disables it for a refused edit.
+        AddHandler CType(DataContext, ATVEditKategorieViewModel).PropertyChanged, AddressOf EnableBtnSave
         ValidationOfATKat.btnSave = btnSave
         ValidationOfATKat.dgKat = dgKategorien
     End Sub
@@ -43,6 +45,14 @@ Public Class ucATVKategorien
     End Sub
 
     Private Sub dgKategorien_CellEditEnding(sender As Object, e As ISH.Wpf.Controls.DataGridCellEditEndingEventArgs)
+        DataContext.IsDirty = True
+    End Sub
+
+    ''' <summary>
+    ''' The text cells are text boxes at all times, so typing into them starts no cell edit (and no
+    ''' CellEditEnding); the typed text marks the change here.
+    ''' </summary>
+    Private Sub dgKategorien_PreviewTextInput(sender As Object, e As Input.TextCompositionEventArgs)
         DataContext.IsDirty = True
     End Sub
 
@@ -79,6 +89,10 @@ Public Class ucATVKategorien
 
     Private Sub DisableBtnSave()
         btnSave.IsEnabled = False
+    End Sub
+
+    Private Sub EnableBtnSave(sender As Object, e As PropertyChangedEventArgs)
+        If e.PropertyName = "IsDirty" AndAlso CType(DataContext, ATVEditKategorieViewModel).IsDirty Then btnSave.IsEnabled = True
     End Sub
 
 

@@ -41,6 +41,14 @@ Public Class ucATVVorlagen
         Me.DataContext.IsDirty = True
     End Sub
 
+    ''' <summary>
+    ''' The text cells are text boxes at all times, so typing into them starts no cell edit (and no
+    ''' CellEditEnding); the typed text marks the change here.
+    ''' </summary>
+    Private Sub dgKategorien_PreviewTextInput(sender As Object, e As System.Windows.Input.TextCompositionEventArgs)
+        Me.DataContext.IsDirty = True
+    End Sub
+
     Private Sub dgKategorien_BeginningEdit(sender As Object, e As ISH.Wpf.Controls.DataGridBeginningEditEventArgs)
 
     End Sub

@@ -93,50 +93,84 @@ Public Class DOXTests
         Assert.Equal("DELETE FROM ISH_DOX.TYPE_FIELDS WHERE ID=@id", ds.Statements(4))
     End Sub
 
-    <Fact>
-    Public Sub TypeEditsNewSaveAndDeleteUseTheEditUid()
-        Dim ds As New TestDataSource
-        Database.m_DataSource = ds
-        Dim uid = DBLayerDOX.InsertNewTypeEdit()
-        DBLayerDOX.UpdateTypeEdit(uid, "<Grid/>", "Maske")
-        DBLayerDOX.DeleteTypeEdit(uid)
-        Assert.Equal("INSERT INTO ISH_DOX.TYPE_EDITS (Content,NAME,EDIT_UID) Values ('','Neu','" & uid.ToString & "')", ds.Statements(0))
-        Assert.Equal({"<Grid/>", uid.ToString, "Maske"}, Values(ds, 1))
-        Assert.Equal("DELETE FROM ISH_DOX.TYPE_EDITS WHERE EDIT_UID='" & uid.ToString & "'", ds.Statements(2))
-    End Sub
+    ''' <summary>ISH_DOX.TYPE_EDITS as a query answers it: one mask plus each one inserted since.</summary>
+    Private Shared Function TypeEditsTable(ds As TestDataSource) As DataTable
+        Dim t As New DataTable
+        t.Columns.Add("EDIT_UID", GetType(Guid))
+        t.Columns.Add("NAME")
+        t.Columns.Add("Content")
+        t.Rows.Add(Guid.Empty, "Alt", "")
+        For Each insert In ds.Statements.Where(Function(st) st.StartsWith("INSERT INTO ISH_DOX.TYPE_EDITS"))
+            t.Rows.Add(Guid.Parse(insert.Split("'"c)(5)), "Neu", "")
+        Next
+        t.AcceptChanges()
+        Return t
+    End Function
 
     <Fact>
-    Public Sub TypeEditsReloadSelectsTheSameMaskAgainByItsEditUid()
-        Dim name = "Alt"
-        Dim ds As New TestDataSource With {.Answer = Function(sql) TestDataSource.Table("EDIT_UID,NAME,Content", New Object() {"a-1", "Erste", ""}, New Object() {"b-2", name, ""})}
+    Public Sub TypeEditsNewSelectsTheNewMaskWhichSaveReloadAndDeleteKeep()
+        Dim ds As New TestDataSource
+        ds.Answer = Function(sql) TypeEditsTable(ds)
         Database.m_DataSource = ds
         Dim model As New DOXTypeEditsViewModel
-        model.SelectedTypeEdit = model.TypeEdits(1)
-        name = "Umbenannt"
+        model.OnNew()
+        Dim uid = model.SelectedTypeEdit("EDIT_UID")
+        Assert.Equal("Neu", model.SelectedTypeEdit("NAME"))
+        model.SelectedTypeEdit("NAME") = "Maske"
+        model.OnSave()
+        Assert.Equal("UPDATE ISH_DOX.TYPE_EDITS Set Content=@content, NAME=@name WHERE EDIT_UID=@id", ds.Statements.Last)
+        Assert.Equal({"", uid.ToString, "Maske"}, Values(ds, ds.Statements.Count - 1))
+        ' Reload reads new rows and selects the same mask again by its EDIT_UID.
+        Dim before = model.SelectedTypeEdit
         model.Reload.Execute(Nothing)
-        Assert.Equal("Umbenannt", model.SelectedTypeEdit("NAME"))
+        Assert.NotSame(before, model.SelectedTypeEdit)
+        Assert.Equal(uid, model.SelectedTypeEdit("EDIT_UID"))
+        model.OnDelete()
+        Assert.Equal("DELETE FROM ISH_DOX.TYPE_EDITS WHERE EDIT_UID='" & uid.ToString & "'", ds.Statements(ds.Statements.Count - 2))
+        Assert.Null(model.SelectedTypeEdit)
         Assert.Null(model.Preview)
-        Assert.Empty(model.Errors)
     End Sub
 
+    ''' <summary>ISH_DOX.APPSPACES as a query answers it: each area inserted so far.</summary>
+    Private Shared Function AppSpacesTable(ds As TestDataSource) As DataTable
+        Dim t As New DataTable
+        t.Columns.Add("APPSPACE_UID", GetType(Guid))
+        For Each c In {"NAME", "TABNAME", "CONTENT", "COMMENT", "DOCUMENTROOTFOLDER", "HELPLINK"}
+            t.Columns.Add(c)
+        Next
+        For Each insert In ds.Statements.Where(Function(st) st.StartsWith("INSERT INTO ISH_DOX.APPSPACES"))
+            t.Rows.Add(Guid.Parse(insert.Split("'"c)(1)), "Neu", "Neu", "")
+        Next
+        t.AcceptChanges()
+        Return t
+    End Function
+
     <Fact>
-    Public Sub AppSpacesNewSaveAndDeleteUseTheAppSpaceUid()
+    Public Sub AppSpacesNewSelectsTheNewAreaWhichSaveAndDeleteWrite()
         Dim ds As New TestDataSource
+        ds.Answer = Function(sql) If(sql.StartsWith("SELECT * FROM ISH_DOX.APPSPACES"), AppSpacesTable(ds), Nothing)
         Database.m_DataSource = ds
-        Dim uid = DBLayerDOX.InsertNewAppSpace()
-        DBLayerDOX.UpdateAppSpace(uid, "<Grid/>", "Bau", "Bau", DBNull.Value, "C:\Dok", Nothing)
-        DBLayerDOX.DeleteAppSpace(uid)
-        Assert.Equal("INSERT INTO ISH_DOX.APPSPACES (APPSPACE_UID,NAME,TABNAME,CONTENT,WEBCONTENT) Values ('" & uid.ToString & "','Neu','Neu','',0)", ds.Statements(0))
-        Assert.EndsWith("WHERE APPSPACE_UID=@id", ds.Statements(1))
-        Assert.Equal({"<Grid/>", uid.ToString, "Bau", "Bau", "", "C:\Dok", ""}, Values(ds, 1))
-        Assert.Equal("DELETE FROM ISH_DOX.APPSPACES WHERE APPSPACE_UID='" & uid.ToString & "'", ds.Statements(2))
+        Dim model As New DOXAppSpacesViewModel
+        model.OnNew()
+        Dim uid = model.SelectedAppSpace("APPSPACE_UID")
+        model.SelectedAppSpace("NAME") = "Bau"
+        model.OnSave()
+        Assert.EndsWith("WHERE APPSPACE_UID=@id", ds.Statements.Last)
+        Assert.Equal({"", uid.ToString, "Bau", "Neu", "", "", ""}, Values(ds, ds.Statements.Count - 1))
+        model.OnDelete()
+        Assert.Equal("DELETE FROM ISH_DOX.APPSPACES WHERE APPSPACE_UID='" & uid.ToString & "'", ds.Statements(ds.Statements.Count - 2))
+        Assert.Null(model.SelectedAppSpace)
+        Assert.Null(model.TypeEdits)
     End Sub
 
     Private Shared Function AppSpaceAnswer(sql As String, areas As DataTable, region As String) As DataTable
         If sql.StartsWith("SELECT * FROM ISH_DOX.APPSPACES") Then Return areas
-        Return TestDataSource.Table("EDIT_UID,NAME,Content,KEY",
-                                    New Object() {"e1", "Dokumente", "<Viewer Region=""Documents__" & region & """/>", ""},
-                                    New Object() {"e2", "Ohne Dokumente", "<Grid/>", ""})
+        Dim edits = TestDataSource.Table("EDIT_UID,NAME,Content,KEY",
+                                         New Object() {"e1", "Dokumente", "<Viewer Region=""Documents__" & region & """/>", ""},
+                                         New Object() {"e2", "Ohne Dokumente", "<Grid/>", ""})
+        ' As a query answers it: the rows are unchanged.
+        edits.AcceptChanges()
+        Return edits
     End Function
 
     <Fact>
