@@ -76,7 +76,7 @@ Public Class DOXAppSpacesViewModel
     End Sub
 #End Region
 
-    Private Sub LoadAppSpaces()
+    Friend Sub LoadAppSpaces()
         AppSpaces = DBLayerDOX.SelectAppSpaces().DefaultView
     End Sub
 

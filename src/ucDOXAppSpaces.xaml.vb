@@ -55,6 +55,11 @@ Public Class ucDOXAppSpaces
         model.OnNew()
     End Sub
 
+    Private Sub cmdReload_Click(sender As Object, e As RoutedEventArgs) Handles cmdReload.Click
+        Dim model As DOXAppSpacesViewModel = Me.DataContext
+        model.LoadAppSpaces()
+    End Sub
+
     Private Sub cmdDelete_Click(sender As Object, e As RoutedEventArgs) Handles cmdDelete.Click
         Dim model As DOXAppSpacesViewModel = Me.DataContext
 
@@ -91,6 +96,9 @@ Public Class ucDOXAppSpaces
     ''' <param name="e"></param>
     Private Sub m_DOXAppSpacesViewModel_PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Handles m_DOXAppSpacesViewModel.PropertyChanged
 
+        ' The Gruppen tab lists the DOX groups assigned to the selected area; Übertragen needs a type edit.
+        If e.PropertyName = "SelectedAppSpace" Then dgGroups.ItemsSource = If(m_DOXAppSpacesViewModel.SelectedAppSpace Is Nothing, Nothing, DBLayerDOX.SelectAppSpacesGroups(m_DOXAppSpacesViewModel.SelectedAppSpace("APPSPACE_UID").ToString).DefaultView)
+        If e.PropertyName = "SelectedTypeEdit" Then uebertragen.IsEnabled = m_DOXAppSpacesViewModel.SelectedTypeEdit IsNot Nothing
 
         ' Only a change of the edited type reloads the tree. SelectedAppSpace and SelectedTypeEdit
         ' must both be set, or the lookups below fail; the model clears SelectedTypeEdit whenever

@@ -2,16 +2,9 @@ Imports System.IO
 
 Public Class DatabaseTests
 
-    Private Shared Function UseData(Optional answer As Func(Of String, DataTable) = Nothing) As TestDataSource
-        Dim ds As New TestDataSource
-        If answer IsNot Nothing Then ds.Answer = answer
-        Database.m_DataSource = ds
-        Return ds
-    End Function
-
     <Fact>
     Public Sub GetItemsSourceOfTheRightsGridQueriesThePoliciesAndNamesTheTable()
-        Dim ds = UseData(Function(sql) TestDataSource.Table("ID,ProvidedName", New Object() {1, "A"}))
+        Dim ds = TestDataSource.Use(Function(sql) TestDataSource.Table("ID,ProvidedName", New Object() {1, "A"}))
         Dim t = Database.GetItemsSource("Rechte")
         Assert.Equal("select * from T_RKVVSecPolicy order by ProvidedName", ds.Statements.Single())
         Assert.Equal("T_RKVVSecPolicy", t.TableName)
@@ -20,7 +13,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub ALeadingDInTheSelectionKeyAsksForTheAssignedInsteadOfTheFreeItems()
-        Dim ds = UseData()
+        Dim ds = TestDataSource.Use()
         Database.GetItemsSource("AGr2Us", "7")
         Database.GetItemsSource("DGr2Us", "7")
         Assert.Contains("Id not in (select gr.id", ds.Statements(0))
@@ -30,7 +23,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub UpdateRowOfAnIxGroupWritesTypeAndNameTogetherAsParameters()
-        Dim ds = UseData()
+        Dim ds = TestDataSource.Use()
         Dim t = TestDataSource.Table("ID,Typ,Name,Remark,LDAPGroup,ForceLDAPAssign,ExcludeWeb,TypeName,GROUPTYPE",
                                      New Object() {"3", "KG", "Bau", "r", "", "True", DBNull.Value, "ix", "-1"})
         t.TableName = "ixgroup"
@@ -42,7 +35,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub UpdateRowSkipsVirtualAndCountedColumnsAndKeepsANullLicence()
-        Dim ds = UseData()
+        Dim ds = TestDataSource.Use()
         Dim t = TestDataSource.Table("ID,Name,LizenzType,GroupsGes,Checked,EqualWithPersonen", New Object() {"4", " Meier ", DBNull.Value, "2", "True", "1"})
         t.TableName = "ixuser"
         Database.UpdateRow(t.Rows(0))
@@ -66,7 +59,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub TheMasterChoiceListsOnlyDatabasesWithTheRKVTablesUnderTheirOwnName()
-        Dim ds = UseData(Function(sql)
+        Dim ds = TestDataSource.Use(Function(sql)
                              If sql = "Select * From master.sys.databases" Then Return TestDataSource.Table("name", New Object() {"master"}, New Object() {"RKV"})
                              If sql.StartsWith("select * From RKV.sys.tables") Then Return TestDataSource.Table("name", New Object() {"T_LIEGENSCHAFT"})
                              Return Nothing
@@ -81,7 +74,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub TheAreaAndGroupFiltersAskForTheIdsToShow()
-        Dim ds = UseData()
+        Dim ds = TestDataSource.Use()
         Database.GetItemsForBerChanged("O'Bau", "Rechte")
         Database.GetIdsForGroupChanged("12")
         Assert.Equal("select distinct id from T_RKVVSecPolicy where ProvidedName like '%O''Bau%'", ds.Statements(0))
@@ -90,7 +83,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub ThePNRCheckCountsOtherUsersWithTheSamePNR()
-        Dim ds = UseData(Function(sql) TestDataSource.Table("c", New Object() {1}))
+        Dim ds = TestDataSource.Use(Function(sql) TestDataSource.Table("c", New Object() {1}))
         Assert.True(Database.PNRExists("O'1", "5"))
         Assert.Equal("select count(PNR) from ixuser where PNR='O''1' and Id<>'5'", ds.Statements.Single())
     End Sub
@@ -98,7 +91,7 @@ Public Class DatabaseTests
     <Fact>
     Public Sub AGroupCountsAsAssignedOnlyThroughItsOwnProjects()
         Dim assigned As Object = DBNull.Value
-        Dim ds = UseData(Function(sql) If(sql.StartsWith("select * from fmsproject Left Join"),
+        Dim ds = TestDataSource.Use(Function(sql) If(sql.StartsWith("select * from fmsproject Left Join"),
                                              TestDataSource.Table("ID,IDZ", New Object() {1, DBNull.Value}, New Object() {2, assigned}),
                                              Nothing))
         Assert.False(Database.HasZuweisung("Gruppen", "4"))
@@ -111,7 +104,7 @@ Public Class DatabaseTests
     <Fact>
     Public Sub ADOXGroupCountsAsAssignedThroughUsersAppSpacesOrCommands()
         Dim commands = 0
-        Dim ds = UseData(Function(sql) If(sql.Contains("ISH_DOX.COMMAND") AndAlso commands > 0, TestDataSource.Table("ID", New Object() {9}), Nothing))
+        Dim ds = TestDataSource.Use(Function(sql) If(sql.Contains("ISH_DOX.COMMAND") AndAlso commands > 0, TestDataSource.Table("ID", New Object() {9}), Nothing))
         Assert.False(Database.HasZuweisung("DOXGruppen", "6"))
         commands = 1
         Assert.True(Database.HasZuweisung("DOXGruppen", "6"))
@@ -122,7 +115,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub DeletingADOXGroupAlsoRemovesItsAssignments()
-        Dim ds = UseData()
+        Dim ds = TestDataSource.Use()
         Database.DeleteItem("6", "DOXGruppen")
         Assert.Equal({"DELETE from ISH_DOX.Groups where id=6",
                       "DELETE from ISH_DOX.SEC_ASSIGN WHERE XID In (1,2,3) And id2 = '6'",
@@ -133,7 +126,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub TheWizardsLicenceAndTenantListsHoldNullForNoChoice()
-        UseData(Function(sql) TestDataSource.Table("MANDANT_ID,Mandant", New Object() {"3", "Nord"}))
+        TestDataSource.Use(Function(sql) TestDataSource.Table("MANDANT_ID,Mandant", New Object() {"3", "Nord"}))
         Dim licences = Database.GetDataTableForCmbColumn("LizenzType", "")
         Assert.Equal("Bitte wählen", licences.Rows(0)("Display"))
         Assert.Equal(DBNull.Value, licences.Rows(0)("LizenzType"))
@@ -146,7 +139,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub CopyingRightsAssignmentsFromAnotherUserRunsInOneTransaction()
-        Dim ds = UseData()
+        Dim ds = TestDataSource.Use()
         Database.CopyToUserAssigns("3", "8")
         Assert.Equal({"begin", "commit"}, ds.Transactions)
         Assert.Contains("INSERT INTO ixxtab (id1,id2,xid)", ds.Statements.Single())
@@ -158,7 +151,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub AssignmentsAreAddedOrRemovedByTheFirstLetterOfTheKey()
-        Dim ds = UseData()
+        Dim ds = TestDataSource.Use()
         Database.AddOrDelZuweisung("AGr2Us", "3", "9", "1")
         Database.AddOrDelZuweisung("DRi2Gr", "9", "4", "9")
         Database.AddOrDelDoxGroupZuweisung("A", "3", "12")
@@ -170,7 +163,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub TheEMailFromHRDataIsLookedUpByTheSevenDigitPNR()
-        Dim ds = UseData(Function(sql) TestDataSource.Table("email", New Object() {" a@b.example "}))
+        Dim ds = TestDataSource.Use(Function(sql) TestDataSource.Table("email", New Object() {" a@b.example "}))
         Assert.Equal("a@b.example", Database.GetEmailFromPNR("12"))
         Assert.EndsWith("Right('0000000' + convert(varchar,id),7)='0000012'", ds.Statements.Single())
     End Sub
@@ -179,7 +172,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub ANewIxGroupIsStoredAsTypeAndNameAndADOXGroupUnderTheNextId()
-        Dim ds = UseData(Function(sql) If(sql.Contains("MAX(ID)"), TestDataSource.Table("m", New Object() {8}), Nothing))
+        Dim ds = TestDataSource.Use(Function(sql) If(sql.Contains("MAX(ID)"), TestDataSource.Table("m", New Object() {8}), Nothing))
         Dim t = TestDataSource.Table("ID,Typ,Name,Remark,TypeName,GROUPTYPE")
         t.TableName = "ixgroup"
         t.Rows.Add(DBNull.Value, "LG", "Bau", "r", "ix", DBNull.Value)
@@ -193,7 +186,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub CopiesOfGroupsAndRightsInsertTheMissingAssignmentsUnderTheNewId()
-        Dim ds = UseData(Function(sql) If(sql.StartsWith("SELECT"), TestDataSource.Table("Id1,Id2", New Object() {11, 21}), Nothing))
+        Dim ds = TestDataSource.Use(Function(sql) If(sql.StartsWith("SELECT"), TestDataSource.Table("Id1,Id2", New Object() {11, 21}), Nothing))
         Database.CopyUsers2Group(5, 7)
         Database.CopyRights2Group(5, 7)
         Database.CopyProjects2Group(5, 7)
@@ -207,7 +200,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub AMissingLGGroupGetsItsProjectsAndTheirParents()
-        Dim ds = UseData(Function(sql)
+        Dim ds = TestDataSource.Use(Function(sql)
                              If sql = "SELECT MAX(Id) FROM ixGroup" Then Return TestDataSource.Table("m", New Object() {40})
                              If sql.StartsWith("SELECT * FROM fmsProject WHERE RKV_KEY like") Then Return TestDataSource.Table("Id", New Object() {100}, New Object() {101})
                              If sql = "SELECT Id FROM fmsProject WHERE RKV_KEY = '123456'" Then Return TestDataSource.Table("Id", New Object() {100})
@@ -222,7 +215,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub ANewRightIsStoredWithoutItsIdAndWithGID999()
-        Dim ds = UseData()
+        Dim ds = TestDataSource.Use()
         Dim t = TestDataSource.Table("ID,ProvidedName,Description,GID")
         t.TableName = "T_RKVVSecPolicy"
         t.Rows.Add(DBNull.Value, " Bau ", "Lesen", DBNull.Value)

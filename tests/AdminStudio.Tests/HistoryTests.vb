@@ -4,16 +4,9 @@
 ''' </summary>
 Public Class HistoryTests
 
-    Private Shared Function UseData(Optional answer As Func(Of String, DataTable) = Nothing) As TestDataSource
-        Dim ds As New TestDataSource
-        If answer IsNot Nothing Then ds.Answer = answer
-        Database.m_DataSource = ds
-        Return ds
-    End Function
-
     <Fact>
     Public Sub DeferredTrackingDropsAndCreatesTheTriggerUnderTheNameTheAreaReadsBack()
-        Dim ds = UseData()
+        Dim ds = TestDataSource.Use()
         Database.SelectHistoryTables(3)
         Database.DropTrigger("T_SCHLM_KEY", "dbo", "_ChangeTrackingDeferred")
         Database.CreateDeferredTrigger("dbo", "T_SCHLM_KEY")
@@ -28,7 +21,7 @@ Public Class HistoryTests
 
     <Fact>
     Public Sub NormalTrackingRunsTheTriggerScriptForTheTable()
-        Dim ds = UseData()
+        Dim ds = TestDataSource.Use()
         Assert.True(Database.CreateTrigger("T_FM_ABTEILUNG"))
         Assert.Contains("AND TABLE_NAME in (@TriggerTable)", ds.Statements.Single())
         Assert.Contains("'_ChangeTracking on '", ds.Statements.Single())
@@ -37,7 +30,7 @@ Public Class HistoryTests
 
     <Fact>
     Public Sub TheHistoryOfAStandardGroupIsLimitedToItsTables()
-        Dim ds = UseData(Function(sql) TestDataSource.Table("TableName", New Object() {"T_SCHLM_KEY"}))
+        Dim ds = TestDataSource.Use(Function(sql) TestDataSource.Table("TableName", New Object() {"T_SCHLM_KEY"}))
         Database.SelectTablesLikeTableName("%T_SCHLM%")
         Database.SelectTopHistory(5000, "'T_SCHLM_KEY'" & vbCrLf)
         Database.SelectTopHistory(5000, "")
@@ -49,7 +42,7 @@ Public Class HistoryTests
 
     <Fact>
     Public Sub AnAreaIsCreatedFilledAndDeletedTogetherWithItsTables()
-        Dim ds = UseData(Function(sql) If(sql.StartsWith("SELECT MAX(ID)"), TestDataSource.Table("ID", New Object() {"7"}), New DataTable))
+        Dim ds = TestDataSource.Use(Function(sql) If(sql.StartsWith("SELECT MAX(ID)"), TestDataSource.Table("ID", New Object() {"7"}), New DataTable))
 
         Assert.Equal(7, Database.InsertHistoryBereich("O'Brien"))
         Assert.Equal("insert into T_FM_History_Bereich (Name) values ('O''Brien')", ds.Statements(0))

@@ -4,16 +4,9 @@
 ''' </summary>
 Public Class LDAPTests
 
-    Private Shared Function UseData(Optional answer As Func(Of String, DataTable) = Nothing) As TestDataSource
-        Dim ds As New TestDataSource
-        If answer IsNot Nothing Then ds.Answer = answer
-        Database.m_DataSource = ds
-        Return ds
-    End Function
-
     <Fact>
     Public Sub AProjectGroupPlansOnlyTheCachedActiveUsersOfItsProjectKey()
-        Dim ds = UseData(Function(sql) TestDataSource.Table("ID,Name", New Object() {1, "Meier"}, New Object() {2, "Ohne AD"}))
+        Dim ds = TestDataSource.Use(Function(sql) TestDataSource.Table("ID,Name", New Object() {1, "Meier"}, New Object() {2, "Ohne AD"}))
         Dim cache As New ADUserDictionary
         cache.Add(New ADUser(1, "CN=meier", "meier", Nothing, Nothing))
         Dim planned = Database.GetUsersForProject("100200", cache)
@@ -23,7 +16,7 @@ Public Class LDAPTests
 
     <Fact>
     Public Sub ParentGroupAndForcedAssignmentsAreReadOnceUntilTheCacheIsCleared()
-        Dim ds = UseData(Function(sql) TestDataSource.Table("Id,RKV_KEY", New Object() {1, "100200"}))
+        Dim ds = TestDataSource.Use(Function(sql) TestDataSource.Table("Id,RKV_KEY", New Object() {1, "100200"}))
         Database.ClearCachedUserProjectsFromOGroup()
         Database.ClearCachedUserProjectsForcedLDAPAssign()
         Assert.True(Database.HasUserProjectFromOGroup(1, "100200"))
@@ -40,7 +33,7 @@ Public Class LDAPTests
 
     <Fact>
     Public Sub ParentLdapGroupsComeFromOGKGAndCGGroupsWithTheirMembers()
-        Dim ds = UseData()
+        Dim ds = TestDataSource.Use()
         Database.GetGroupsWithOGroup()
         Database.GetDataTableForRowDetails("Us2Gr", "5")
         Assert.Equal("SELECT * FROM ixGroup WHERE LDAPGroup<>'' AND (Name like 'OG%' or Name like 'KG%' or Name like 'CG%')", ds.Statements(0))
@@ -49,7 +42,7 @@ Public Class LDAPTests
 
     <Fact>
     Public Sub ThePreviewCountsTheUsersProjectsThoseOfItsLdapParentGroupsAndTheseGroups()
-        Dim ds = UseData()
+        Dim ds = TestDataSource.Use()
         Database.GetAssignedProjectsForUser(7)
         Database.GetAssignedOGroupProjectsForUser(7)
         Database.GetUsersOGroups(7)
@@ -60,10 +53,10 @@ Public Class LDAPTests
 
     <Fact>
     Public Sub DurchfuehrenRunsTheTipProcedureOnlyWhereItExists()
-        Dim ds = UseData()
+        Dim ds = TestDataSource.Use()
         Database.CheckUpdateIxuserTip()
         Assert.Single(ds.Statements)
-        ds = UseData(Function(sql) TestDataSource.Table("name", New Object() {"spUpdateIxuserTip"}))
+        ds = TestDataSource.Use(Function(sql) TestDataSource.Table("name", New Object() {"spUpdateIxuserTip"}))
         Database.CheckUpdateIxuserTip()
         Assert.Equal("spUpdateIxuserTip", ds.Statements.Last())
         Assert.Equal(2, ds.Statements.Count)

@@ -14,10 +14,7 @@ Public Class LocalizationTests
     End Function
 
     Private Shared Function UseData() As TestDataSource
-        Dim ds As New TestDataSource
-        ds.Answer = Function(sql) If(sql.Contains("ResourceKey = 'Journal.Print.Op$Known'"), TestDataSource.Table("ResourceKey", New Object() {"x"}), New DataTable)
-        Database.m_DataSource = ds
-        Return ds
+        Return TestDataSource.Use(Function(sql) If(sql.Contains("ResourceKey = 'Journal.Print.Op$Known'"), TestDataSource.Table("ResourceKey", New Object() {"x"}), New DataTable))
     End Function
 
     <Fact>

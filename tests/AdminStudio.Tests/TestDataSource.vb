@@ -73,6 +73,14 @@ Public Class TestDataSource
         End Get
     End Property
 
+    ''' <summary>Makes a new data source the program's data source.</summary>
+    Public Shared Function Use(Optional answer As Func(Of String, DataTable) = Nothing) As TestDataSource
+        Dim ds As New TestDataSource
+        If answer IsNot Nothing Then ds.Answer = answer
+        Database.m_DataSource = ds
+        Return ds
+    End Function
+
     ''' <summary>A table of the given columns and rows, as a query would answer it.</summary>
     Public Shared Function Table(columns As String, ParamArray rows As Object()()) As DataTable
         Dim t As New DataTable
