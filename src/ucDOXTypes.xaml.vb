@@ -152,13 +152,13 @@ End Sub
             End If
         Next
 
-        ' The fields grid shows the fields of the selected types; OnRowChanged saves every edit.
-        Dim fields As New DataTable
-        For Each typeId As Guid In m_TypeIDs
-            fields.Merge(DBLayerDOX.SelectTypeFields(typeId))
-        Next
-        AddHandler fields.RowChanged, AddressOf OnRowChanged
-        dgFields.ItemsSource = fields.DefaultView
+        ' The fields of the selected type are loaded, added, saved and deleted by ucDOXTypeFields. Its
+        ' DataContext is a row with the type's TYPE_UID, like a row of the Elementvorlagen.
+        Dim selectedType As ObjectTypeNode = TryCast(trvObjectCreation.SelectedItem, ObjectTypeNode)
+        Dim typeRow As New DataTable
+        typeRow.Columns.Add("TYPE_UID", GetType(Guid))
+        If selectedType IsNot Nothing Then typeRow.Rows.Add(selectedType.Type.TypeId)
+        ccTypeFields.Content = If(selectedType Is Nothing, Nothing, New ucDOXTypeFields With {.DataContext = typeRow.DefaultView(0)})
     End Sub
 
     Private Sub dgFields_AutoGeneratingColumn(sender As Object, e As ISH.Wpf.Controls.DataGridAutoGeneratingColumnEventArgs)
