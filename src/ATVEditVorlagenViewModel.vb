@@ -339,11 +339,20 @@ order by case when LEN(OVorlage) = 36 then 0 else 1 end, cast(Pos0 As int),cast(
 	End Function
 
 	''' <summary>
-	''' False when a position number (PosGes) occurs twice in one catalog.
+	''' False when a position number (PosGes) occurs twice in one catalog; deleted positions and
+	''' what lies below them do not count.
 	''' </summary>
 	Public Function CheckVorPos() As Boolean
-		Dim allPos As List(Of KeyValuePair(Of Guid, String)) = GetAllPos()
-		Return allPos.Distinct().Count() = allPos.Count
+		Dim seen As New HashSet(Of KeyValuePair(Of Guid, String))
+		Return Vorlagen(0).SubVorlagen.All(Function(kat) PosUnique(kat.SubVorlagen, seen))
+	End Function
+	Private Function PosUnique(vorlagen As IEnumerable(Of Auftragsvorlage), seen As HashSet(Of KeyValuePair(Of Guid, String))) As Boolean
+		For Each vor In vorlagen
+			If vor.Deleted Then Continue For
+			If Not seen.Add(New KeyValuePair(Of Guid, String)(vor.Katalog, vor.PosGes)) Then Return False
+			If vor.SubVorlagen IsNot Nothing AndAlso Not PosUnique(vor.SubVorlagen, seen) Then Return False
+		Next
+		Return True
 	End Function
 	Public ReadOnly Property CommandReject As New DelegateCommand(Of String)(AddressOf OnReject, AddressOf OnCanReject)
 	Private Sub OnReject(ByVal param As String)

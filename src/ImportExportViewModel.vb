@@ -455,7 +455,7 @@ Public Class ImportExportViewModel
 
     Public Sub Import(ByVal file As String)
         LoadFile(file)
-        If OnCanImport(Nothing) Then OnImport(Nothing)
+        OnImport(Nothing)
     End Sub
 
     Private Function GetExportInfoTable() As DataTable

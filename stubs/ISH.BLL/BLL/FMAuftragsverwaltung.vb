@@ -31,7 +31,7 @@ Namespace ISH.BLL
                 ds.GetNewParameter("@id", id)}
             Dim changed As Integer = ds.ExcecuteNonQuery("UPDATE ATV_Kategorie SET Kategorie = @name, IsPos = @ispos, Sort = @sort, Color = @color, IsOKategorie = @isokat, OKategorie = @okat WHERE ID = @id", values)
             If changed = 0 Then
-                Dim inserted As DataTable = ds.RunQuery("INSERT INTO ATV_Kategorie (Kategorie, IsPos, Sort, Color, IsOKategorie, OKategorie) OUTPUT inserted.ID VALUES (@name, @ispos, @sort, @color, @isokat, @okat)",
+                Dim inserted As DataTable = ds.RunQuery("DECLARE @ids TABLE (ID int); INSERT INTO ATV_Kategorie (Kategorie, IsPos, Sort, Color, IsOKategorie, OKategorie) OUTPUT inserted.ID INTO @ids VALUES (@name, @ispos, @sort, @color, @isokat, @okat); SELECT ID FROM @ids",
                     ds.GetNewParameter("@name", name),
                     ds.GetNewParameter("@ispos", isPos),
                     ds.GetNewParameter("@sort", sort),

@@ -87,8 +87,8 @@ Namespace ISH.BLL.Documents
         Public Shared Function InsertDocument(ds As ISHDataSource, doc As Document, userId As Integer) As Integer
             If String.IsNullOrEmpty(doc.MD5Hash) Then doc.MD5Hash = Document.ComputeMD5(doc.Data)
             Dim inserted As DataTable = ds.RunQuery(
-                "INSERT INTO ISH_DOX.DOCUMENTS (HID, NAME, EXT, MD5HASH, DATA, THUMBNAIL, CRUSER, CRDAT) OUTPUT inserted.ID" &
-                " VALUES (@hid, @name, @ext, @md5, @data, @thumb, @user, GETDATE())",
+                "DECLARE @ids TABLE (ID int); INSERT INTO ISH_DOX.DOCUMENTS (HID, NAME, EXT, MD5HASH, DATA, THUMBNAIL, CRUSER, CRDAT) OUTPUT inserted.ID INTO @ids" &
+                " VALUES (@hid, @name, @ext, @md5, @data, @thumb, @user, GETDATE()); SELECT ID FROM @ids",
                 ds.GetNewParameter("@hid", doc.Hid),
                 ds.GetNewParameter("@name", doc.Name),
                 ds.GetNewParameter("@ext", doc.Ext),

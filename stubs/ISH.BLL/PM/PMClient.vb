@@ -27,9 +27,9 @@ Namespace ISH.PM.Runtime.ClientInterface
                 ds.GetNewParameter("@closed", FirstClosedStatus))
             Dim sql As String
             If eventData Is Nothing Then
-                sql = "INSERT INTO T_PM_EVROOT (Bereich, SubBereich, EventSenderId, StatusNum) OUTPUT inserted.EventId VALUES (@bereich, @sub, @sender, @status)"
+                sql = "DECLARE @ids TABLE (ID sql_variant); INSERT INTO T_PM_EVROOT (Bereich, SubBereich, EventSenderId, StatusNum) OUTPUT inserted.EventId INTO @ids VALUES (@bereich, @sub, @sender, @status); SELECT ID FROM @ids"
             Else
-                sql = "INSERT INTO T_PM_EVROOT (Bereich, SubBereich, EventSenderId, StatusNum, EventData) OUTPUT inserted.EventId VALUES (@bereich, @sub, @sender, @status, @data)"
+                sql = "DECLARE @ids TABLE (ID sql_variant); INSERT INTO T_PM_EVROOT (Bereich, SubBereich, EventSenderId, StatusNum, EventData) OUTPUT inserted.EventId INTO @ids VALUES (@bereich, @sub, @sender, @status, @data); SELECT ID FROM @ids"
             End If
             Dim inserted As DataTable = ds.RunQuery(sql,
                 ds.GetNewParameter("@bereich", bereich),
