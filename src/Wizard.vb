@@ -38,13 +38,41 @@ Public Class Wizard
         Height = 480
         ShowsNavigationUI = False
         WindowStartupLocation = WindowStartupLocation.CenterOwner
-        AddHandler firstPage.Return, AddressOf FirstPage_Return
-        Navigate(firstPage)
+        Dim launcher As New WizardLauncher(firstPage)
+        AddHandler launcher.WizardReturn, AddressOf Launcher_WizardReturn
+        Navigate(launcher)
     End Sub
 
-    Private Sub FirstPage_Return(sender As Object, e As ReturnEventArgs(Of WizardResult))
-        DialogResult = (e.Result = WizardResult.Finished)
+    Private Sub Launcher_WizardReturn(result As WizardResult)
+        If DialogResult Is Nothing Then DialogResult = (result = WizardResult.Finished)
     End Sub
+
+    ''' <summary>
+    ''' The calling page of the first wizard page: WPF hands a page function's result to the page
+    ''' that navigated to it, and this one passes it on to the window, which is no page itself.
+    ''' </summary>
+    Private Class WizardLauncher
+        Inherits PageFunction(Of WizardResult)
+
+        Private ReadOnly m_FirstPage As PageFunction(Of WizardResult)
+
+        Public Event WizardReturn(result As WizardResult)
+
+        Public Sub New(firstPage As PageFunction(Of WizardResult))
+            m_FirstPage = firstPage
+        End Sub
+
+        Protected Overrides Sub Start()
+            MyBase.Start()
+            RemoveFromJournal = True
+            AddHandler m_FirstPage.Return, AddressOf FirstPage_Return
+            NavigationService.Navigate(m_FirstPage)
+        End Sub
+
+        Private Sub FirstPage_Return(sender As Object, e As ReturnEventArgs(Of WizardResult))
+            RaiseEvent WizardReturn(e.Result)
+        End Sub
+    End Class
 End Class
 
 ''' <summary>The page that asks for the name of a copied DOX group and what is copied with it.</summary>

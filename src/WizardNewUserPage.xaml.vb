@@ -213,8 +213,9 @@ Public Class WizardNewUserPage
                 row("Status") = DataContext.Status
                 ' An unselected licence or tenant is stored as DBNull, not as an empty string. The
                 ' values are taken as they are: the "Bitte wählen" / "keine Zuweisung" entries hold
-                ' DBNull, and Mandant_ID is a number column.
-                row("LizenzType") = If(cmbLizenz.SelectedValue IsNot Nothing, cmbLizenz.SelectedValue, DBNull.Value)
+                ' DBNull, and Mandant_ID is a number column. The licence is read from the selected
+                ' entry: the bound default "Bitte wählen" matches no entry but stays in SelectedValue.
+                row("LizenzType") = If(cmbLizenz.SelectedItem IsNot Nothing, cmbLizenz.SelectedValue, DBNull.Value)
                 row("Mandant_ID") = If(cmbMandant.SelectedValue IsNot Nothing, cmbMandant.SelectedValue, DBNull.Value)
 
                 ' The first pass inserts the user and fixes NewId. Later passes, after Back,

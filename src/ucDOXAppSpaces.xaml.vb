@@ -99,6 +99,8 @@ Public Class ucDOXAppSpaces
         ' The Gruppen tab lists the DOX groups assigned to the selected area; Übertragen needs a type edit.
         If e.PropertyName = "SelectedAppSpace" Then dgGroups.ItemsSource = If(m_DOXAppSpacesViewModel.SelectedAppSpace Is Nothing, Nothing, DBLayerDOX.SelectAppSpacesGroups(m_DOXAppSpacesViewModel.SelectedAppSpace("APPSPACE_UID").ToString).DefaultView)
         If e.PropertyName = "SelectedTypeEdit" Then uebertragen.IsEnabled = m_DOXAppSpacesViewModel.SelectedTypeEdit IsNot Nothing
+        ' Without a type edit the tree is emptied, so no node of the previous area or type stays checkable.
+        If e.PropertyName = "SelectedTypeEdit" AndAlso m_DOXAppSpacesViewModel.SelectedTypeEdit Is Nothing Then trvf.Data.ClearAll()
 
         ' Only a change of the edited type reloads the tree. SelectedAppSpace and SelectedTypeEdit
         ' must both be set, or the lookups below fail; the model clears SelectedTypeEdit whenever

@@ -74,7 +74,7 @@ Public Class ucDOXRights
         m_User.AddColumn("Name", "Name", ucDataGrid.ColumnType.Text, False, "", "", "", "")
         m_User.AddColumn("Status", "Status", ucDataGrid.ColumnType.ComboBox, True, "", "", "", "")
         m_User.AddColumn("Loginname", "User", ucDataGrid.ColumnType.Text, False, "", "", "", "")
-        m_User.AddColumn("OIDC_Loginname", "OIDC_Loginname", ucDataGrid.ColumnType.Text, False, "", "", "", "")
+        m_User.AddColumn("OIDC_Loginname", "OIDC_LoginName", ucDataGrid.ColumnType.Text, False, "", "", "", "")
         m_User.AddColumn("PNR", "PNR", ucDataGrid.ColumnType.Text, False, "", "", "", "")
         m_User.AddColumn("Dienststelle", "DSTNRZK", ucDataGrid.ColumnType.ComboBox, False, "", "", "", "")
         m_User.AddColumn("Organisation", "Organisation", ucDataGrid.ColumnType.Text, False, "", "", "", "")
