@@ -55,6 +55,17 @@ Namespace ISH.Wpf.Controls
             Return element
         End Function
 
+        ''' <summary>An editing element gets EditingElementStyle; a display element ElementStyle, and no input.</summary>
+        Protected Sub StyleElement(element As FrameworkElement, editing As Boolean)
+            If editing Then
+                If EditingElementStyle IsNot Nothing Then element.Style = EditingElementStyle
+            Else
+                element.IsHitTestVisible = False
+                element.Focusable = False
+                If ElementStyle IsNot Nothing Then element.Style = ElementStyle
+            End If
+        End Sub
+
         Protected Shared Sub BindIfSet(target As DependencyObject, dp As DependencyProperty, binding As BindingBase)
             If binding Is Nothing Then
                 BindingOperations.ClearBinding(target, dp)
@@ -203,13 +214,7 @@ Namespace ISH.Wpf.Controls
 
         Protected Overridable Function CreateCheckBox(editing As Boolean) As WpfControls.CheckBox
             Dim cb As New WpfControls.CheckBox With {.IsThreeState = IsThreeState, .HorizontalAlignment = HorizontalAlignment.Center, .VerticalAlignment = VerticalAlignment.Center}
-            If editing Then
-                If EditingElementStyle IsNot Nothing Then cb.Style = EditingElementStyle
-            Else
-                cb.IsHitTestVisible = False
-                cb.Focusable = False
-                If ElementStyle IsNot Nothing Then cb.Style = ElementStyle
-            End If
+            StyleElement(cb, editing)
             BindIfSet(cb, WpfControls.Primitives.ToggleButton.IsCheckedProperty, Binding)
             Return cb
         End Function
@@ -311,13 +316,7 @@ Namespace ISH.Wpf.Controls
 
         Private Function CreateComboBox(editing As Boolean) As WpfControls.ComboBox
             Dim cb As New WpfControls.ComboBox With {.SelectedValuePath = SelectedValuePath, .DisplayMemberPath = DisplayMemberPath}
-            If editing Then
-                If EditingElementStyle IsNot Nothing Then cb.Style = EditingElementStyle
-            Else
-                cb.IsHitTestVisible = False
-                cb.Focusable = False
-                If ElementStyle IsNot Nothing Then cb.Style = ElementStyle
-            End If
+            StyleElement(cb, editing)
             BindingOperations.SetBinding(cb, WpfControls.ItemsControl.ItemsSourceProperty, New Binding("ItemsSource") With {.Source = Me})
             BindIfSet(cb, WpfControls.Primitives.Selector.SelectedValueProperty, m_SelectedValueBinding)
             Return cb

@@ -80,43 +80,36 @@ Namespace Global.MahApps.Metro.IconPacks
         End Sub
     End Class
 
-    Public Class PackIconMaterial
+    ''' <summary>An icon control whose Kind is of the enum TKind.</summary>
+    Public MustInherit Class PackIconControl(Of TKind As Structure)
         Inherits PackIconControl
 
-        Public Shared ReadOnly KindProperty As DependencyProperty = DependencyProperty.Register("Kind", GetType(PackIconMaterialKind),
-            GetType(PackIconMaterial), New FrameworkPropertyMetadata(PackIconMaterialKind.None, FrameworkPropertyMetadataOptions.AffectsRender))
+        Public Shared ReadOnly KindProperty As DependencyProperty = DependencyProperty.Register("Kind", GetType(TKind),
+            GetType(PackIconControl(Of TKind)), New FrameworkPropertyMetadata(New TKind(), FrameworkPropertyMetadataOptions.AffectsRender))
 
-        Public Property Kind As PackIconMaterialKind
+        Public Property Kind As TKind
             Get
-                Return CType(GetValue(KindProperty), PackIconMaterialKind)
+                Return CType(GetValue(KindProperty), TKind)
             End Get
-            Set(value As PackIconMaterialKind)
+            Set(value As TKind)
                 SetValue(KindProperty, value)
             End Set
         End Property
 
         Protected Overrides Function GetGlyph() As String
-            Return GlyphOf(Kind)
+            Return GlyphOf(CType(CObj(Kind), [Enum]))
         End Function
     End Class
 
-    Public Class PackIconFontAwesome
-        Inherits PackIconControl
+    Public Class PackIconMaterial
+        Inherits PackIconControl(Of PackIconMaterialKind)
+    End Class
 
-        Public Shared ReadOnly KindProperty As DependencyProperty = DependencyProperty.Register("Kind", GetType(PackIconFontAwesomeKind),
-            GetType(PackIconFontAwesome), New FrameworkPropertyMetadata(PackIconFontAwesomeKind.None, FrameworkPropertyMetadataOptions.AffectsRender))
+    Public Class PackIconFontAwesome
+        Inherits PackIconControl(Of PackIconFontAwesomeKind)
 
         Public Shared ReadOnly RotationProperty As DependencyProperty = DependencyProperty.Register("Rotation", GetType(Double),
             GetType(PackIconFontAwesome), New FrameworkPropertyMetadata(0.0, FrameworkPropertyMetadataOptions.AffectsRender))
-
-        Public Property Kind As PackIconFontAwesomeKind
-            Get
-                Return CType(GetValue(KindProperty), PackIconFontAwesomeKind)
-            End Get
-            Set(value As PackIconFontAwesomeKind)
-                SetValue(KindProperty, value)
-            End Set
-        End Property
 
         ''' <summary>Clockwise rotation of the icon in degrees.</summary>
         Public Property Rotation As Double
@@ -128,53 +121,17 @@ Namespace Global.MahApps.Metro.IconPacks
             End Set
         End Property
 
-        Protected Overrides Function GetGlyph() As String
-            Return GlyphOf(Kind)
-        End Function
-
         Protected Overrides Function GetAngle() As Double
             Return Rotation
         End Function
     End Class
 
     Public Class PackIconOcticons
-        Inherits PackIconControl
-
-        Public Shared ReadOnly KindProperty As DependencyProperty = DependencyProperty.Register("Kind", GetType(PackIconOcticonsKind),
-            GetType(PackIconOcticons), New FrameworkPropertyMetadata(PackIconOcticonsKind.None, FrameworkPropertyMetadataOptions.AffectsRender))
-
-        Public Property Kind As PackIconOcticonsKind
-            Get
-                Return CType(GetValue(KindProperty), PackIconOcticonsKind)
-            End Get
-            Set(value As PackIconOcticonsKind)
-                SetValue(KindProperty, value)
-            End Set
-        End Property
-
-        Protected Overrides Function GetGlyph() As String
-            Return GlyphOf(Kind)
-        End Function
+        Inherits PackIconControl(Of PackIconOcticonsKind)
     End Class
 
     Public Class PackIconModern
-        Inherits PackIconControl
-
-        Public Shared ReadOnly KindProperty As DependencyProperty = DependencyProperty.Register("Kind", GetType(PackIconModernKind),
-            GetType(PackIconModern), New FrameworkPropertyMetadata(PackIconModernKind.None, FrameworkPropertyMetadataOptions.AffectsRender))
-
-        Public Property Kind As PackIconModernKind
-            Get
-                Return CType(GetValue(KindProperty), PackIconModernKind)
-            End Get
-            Set(value As PackIconModernKind)
-                SetValue(KindProperty, value)
-            End Set
-        End Property
-
-        Protected Overrides Function GetGlyph() As String
-            Return GlyphOf(Kind)
-        End Function
+        Inherits PackIconControl(Of PackIconModernKind)
     End Class
 
 End Namespace
