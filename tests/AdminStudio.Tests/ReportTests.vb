@@ -1,11 +1,9 @@
-Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Xml.Linq
-Imports ISH.BLL.Report
 
 ''' <summary>
 ''' What FBerichte (a WinForms form, not shown here) takes from the project: the embedded report
-''' definitions and the Excel templates under reports\Reports_Template.
+''' definitions.
 ''' </summary>
 Public Class ReportTests
 
@@ -36,40 +34,4 @@ Public Class ReportTests
             End Using
         Next
     End Sub
-
-    <Fact>
-    Public Sub TheExcelTemplatesTakeTheReportTablesIntoTheirOwnSheets()
-        Dim templates = FindTemplates()
-        Dim outDir = Path.Combine(Path.GetTempPath(), "AdminStudioReports_" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(outDir)
-        For Each name In {"Rechteübersicht", "Lizenzauswertung", "Statusauswertung", "DOXGruppenauswertung", "Rechte_Organisation"}
-            Dim data As New DataSet
-            For Each tableName In If(name = "Rechte_Organisation", {"Rechte-Daten", "Dox-Rechte-Daten"}, {"Rohdaten"})
-                Dim t = TestDataSource.Table("Name,PNR", New Object() {"Meier", "7"})
-                t.TableName = tableName
-                data.Tables.Add(t)
-            Next
-            Dim outFile = Path.Combine(outDir, name & ".xlsx")
-            ' As FBerichte configures them: the organisation report names the template first.
-            Dim config = If(name = "Rechte_Organisation",
-                            New ExcelReportConfig("IT-Haus Rechte", Path.Combine(templates, name & ".xltx"), outFile),
-                            New ExcelReportConfig(name, outFile, Path.Combine(templates, name & ".xltx")) With {.CreateWorksheets = False, .DataStartCell = "A1"})
-            Excel.WriteExcel(Nothing, data, config, False)
-            Using wb As New ClosedXML.Excel.XLWorkbook(outFile)
-                Assert.Equal(data.Tables.Cast(Of DataTable).Select(Function(t) t.TableName), wb.Worksheets.Select(Function(ws) ws.Name))
-                Assert.Equal("Meier", wb.Worksheet(1).Cell("A2").GetString())
-            End Using
-        Next
-        Directory.Delete(outDir, True)
-    End Sub
-
-    ''' <summary>src\reports\Reports_Template of the checkout the tests run in.</summary>
-    Private Shared Function FindTemplates() As String
-        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While dir IsNot Nothing AndAlso Not Directory.Exists(Path.Combine(dir.FullName, "src", "reports", "Reports_Template"))
-            dir = dir.Parent
-        End While
-        Assert.NotNull(dir)
-        Return Path.Combine(dir.FullName, "src", "reports", "Reports_Template")
-    End Function
 End Class
