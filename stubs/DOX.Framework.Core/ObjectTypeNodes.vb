@@ -15,25 +15,14 @@ Namespace DOX.Framework.Core
         Private ReadOnly m_Group As ObjectTypeGroup
         Private ReadOnly m_IsBusyNode As Boolean
         Private ReadOnly m_ParentNode As TreeNode
-        Private m_Name As String
         Private m_Children As List(Of TreeNode)
 
         Public Sub New(group As ObjectTypeGroup, isBusyNode As Boolean, parentNode As TreeNode)
             m_Group = group
             m_IsBusyNode = isBusyNode
             m_ParentNode = parentNode
-            m_Name = group.Name
+            Name = group.Name
         End Sub
-
-        Public Overrides Property Name As String
-            Get
-                Return m_Name
-            End Get
-            Set(value As String)
-                m_Name = value
-                OnPropertyChanged("Name")
-            End Set
-        End Property
 
         Public ReadOnly Property IsBusyNodeVisible As Boolean
             Get
@@ -73,29 +62,18 @@ Namespace DOX.Framework.Core
 
         Private ReadOnly m_Type As ObjectType
         Private ReadOnly m_ParentNode As TreeNode
-        Private m_Name As String
         Private ReadOnly m_Children As New List(Of TreeNode)
 
         Friend Sub New(type As ObjectType, parentNode As TreeNode)
             m_Type = type
             m_ParentNode = parentNode
-            m_Name = type.Name
+            Name = type.Name
         End Sub
 
         Public ReadOnly Property Type As ObjectType
             Get
                 Return m_Type
             End Get
-        End Property
-
-        Public Overrides Property Name As String
-            Get
-                Return m_Name
-            End Get
-            Set(value As String)
-                m_Name = value
-                OnPropertyChanged("Name")
-            End Set
         End Property
 
         ''' <summary>A type node is never a busy placeholder.</summary>
