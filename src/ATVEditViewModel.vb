@@ -192,8 +192,8 @@ Public Class ATVEditViewModel
     Friend Sub OnNew()
         DBLayerATV.InsertNewEdit()
         LoadEdits()
-        ' The newly inserted edit is taken to be the last row of the reloaded view.
-        SelectedEdit = Edits(Edits.Count - 1)
+        ' The view is sorted by name; the newly inserted edit is the one with the highest ID.
+        SelectedEdit = Edits.Cast(Of DataRowView).OrderByDescending(Function(r) CInt(r("ID"))).First()
     End Sub
 
     Friend Sub OnDelete()

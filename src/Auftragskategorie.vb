@@ -196,12 +196,14 @@ Public Class Auftragskategorie
     End Sub
 
     ''' <summary>
-    ''' Only dirty children are saved and searched further. The subtree of a clean child is never
-    ''' visited.
+    ''' Children marked Deleted are deleted. Only dirty children are saved and searched further.
+    ''' The subtree of a clean child is never visited.
     ''' </summary>
     Public Shared Sub SaveSubKategorien(kategorie As Auftragskategorie)
         For Each sub_kat As Auftragskategorie In kategorie.SubKategorien
-            If sub_kat.IsDirty Then
+            If sub_kat.Deleted Then
+                DBLayerATV.DeleteKategorie(sub_kat.ID)
+            ElseIf sub_kat.IsDirty Then
                 ' A WPF Color formats as "#AARRGGBB", for example "#FFFF0000" for opaque red.
                 ' Without a brush, Nothing is passed.
                 FMAuftragsverwaltung.SaveKategorie(Database.m_DataSource, sub_kat.ID, sub_kat.Name, sub_kat.IsPos, sub_kat.Sort, If(sub_kat.Color Is Nothing, Nothing, sub_kat.Color.Color.ToString), sub_kat.IsOKategorie, sub_kat.OKategorie)

@@ -122,6 +122,14 @@ Public Class DBLayerATV
     Shared Sub DeleteAssignedKategorien(bereichID As Integer, katID As Integer)
         DeleteAssigned(bereichID, ATVBereichAssignedTyp.Kategorie.ToString(), katID)
     End Sub
+    ''' <summary>Deletes the category together with its area assignments.</summary>
+    Shared Sub DeleteKategorie(katID As Integer)
+        Dim params As New List(Of DbParameter)()
+        params.Add(m_DataSource.GetNewParameter("tna", ATVBereichAssignedTyp.Kategorie.ToString()))
+        params.Add(m_DataSource.GetNewParameter("aky", katID.ToString()))
+        params.Add(m_DataSource.GetNewParameter("id", katID))
+        m_DataSource.ExcecuteNonQuery("DELETE FROM ATV_Bereich_Assign WHERE TypeName = @tna AND AssignedKey = @aky" & vbCrLf & "DELETE FROM ATV_Kategorie WHERE ID = @id", params.ToArray())
+    End Sub
     Shared Sub DeleteAssignedStatus(bereichID As Integer, statusNum As Integer)
         DeleteAssigned(bereichID, ATVBereichAssignedTyp.Status.ToString(), statusNum)
     End Sub

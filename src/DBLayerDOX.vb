@@ -327,7 +327,7 @@ Public Class DBLayerDOX
             If Not existingRow Is Nothing AndAlso Not IsDBNull(existingRow) Then
                 ds.ExcecuteNonQuery("DELETE FROM ISH_DOX.TYPES WHERE TYPE_UID=@uid", {ds.GetNewParameter("@uid", dtRow("TYPE_UID").ToString)})
                 '++PTS 1483
-                If istfExists = TableView.None Then
+                If istfExists = TableView.Table Then
                     ds.ExcecuteNonQuery("DELETE FROM ISH_DOX.TYPE_FIELDS WHERE TYPE_UID=@uid", {ds.GetNewParameter("@uid", dtRow("TYPE_UID").ToString)})
                 End If
                 '--PTS 1483
@@ -343,7 +343,7 @@ Public Class DBLayerDOX
         '++PTS 1483 - Tabelle ISH_DOX.TYPE_FIELDS ist entfallen
         If importDS.Tables.Contains("TYPE_FIELDS") Then
             Dim tblTypeFields As DataTable = importDS.Tables("TYPE_FIELDS")
-            If IsTableOrView("ISH_dox", "TYPE_FIELDS") = TableView.None Then
+            If IsTableOrView("ISH_dox", "TYPE_FIELDS") = TableView.Table Then
                 SQL = GetInsertForTable(tblTypeFields)
                 For Each row As DataRow In tblTypeFields.Rows
                     Params = GetParamsForRow(row)

@@ -350,8 +350,8 @@ Public Class LocalizationViewModel
                     For Each languageName As String In LanguageColumns
 
                         ' One database row per key and language: added grid rows are inserted,
-                        ' modified ones are updated by language and key, and other row states
-                        ' write nothing.
+                        ' modified ones are updated by language and key (or inserted where that
+                        ' language has no row yet), and other row states write nothing.
                         Dim iManager As New InsertUpateManager(Database.m_DataSource, "dbo.LocalizationResources")
 
                         iManager.AddDataParameter("ResourceValue", dr(languageName))
@@ -363,9 +363,16 @@ Public Class LocalizationViewModel
                                 iManager.AddDataParameter("ResourceKey", keyBuilder)
                                 iManager.PerformInsert()
                             Case DataRowState.Modified
-                                iManager.AddWhereParameter("ResourceLanguage", languageName)
-                                iManager.AddWhereParameter("ResourceKey", keyBuilder)
-                                iManager.PerformUpdate()
+                                ' A language the key has no text in yet gets its row inserted.
+                                If DBLayerLokalisierung.DoesRowExist(keyBuilder, languageName) Then
+                                    iManager.AddWhereParameter("ResourceLanguage", languageName)
+                                    iManager.AddWhereParameter("ResourceKey", keyBuilder)
+                                    iManager.PerformUpdate()
+                                Else
+                                    iManager.AddDataParameter("ResourceLanguage", languageName)
+                                    iManager.AddDataParameter("ResourceKey", keyBuilder)
+                                    iManager.PerformInsert()
+                                End If
                             Case Else
                         End Select
                     Next

@@ -65,7 +65,13 @@ Public Class ucATVKategorien
     End Sub
 
     Private Sub btnDeleteClick(sender As Object, e As RoutedEventArgs)
-
+        ' The category stays in the tree, marked for the save, and leaves the shown list (a view
+        ' in an edit takes no new filter, so the edit is committed first).
+        dgKategorien.CommitEdit(DataGridEditingUnit.Row, True)
+        CType(CType(sender, Button).DataContext, Auftragskategorie).Deleted = True
+        Dim vm As ATVEditKategorieViewModel = DataContext
+        vm.KategorienView.Filter = Function(kat) Not kat.Deleted
+        vm.IsDirty = True
     End Sub
 
     Private Sub txtZugewOkat_MouseEnter(sender As Object, e As Input.MouseEventArgs)

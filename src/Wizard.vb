@@ -60,6 +60,7 @@ Public Class Wizard
 
         Public Sub New(firstPage As PageFunction(Of WizardResult))
             m_FirstPage = firstPage
+            KeepAlive = True
         End Sub
 
         Protected Overrides Sub Start()

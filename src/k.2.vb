@@ -405,6 +405,8 @@ Partial Public Class Main
         Try
             DirectCast(m_Groups.dgDataGrid.SelectedItem, DataRowView).BeginEdit()
             DirectCast(m_Groups.dgDataGrid.SelectedItem, DataRowView)("Typ") = m_ConvertTo
+            ' EndEdit runs before the save, so the row is Modified and the new Typ is stored with it.
+            DirectCast(m_Groups.dgDataGrid.SelectedItem, DataRowView).EndEdit()
 
             ' Only a confirmed conversion to KG deletes rows and saves. For other targets, or on
             ' Cancel, the changed Typ stays in the row until a later save.
@@ -426,9 +428,6 @@ Partial Public Class Main
 
                 m_Groups.Save()
             End If
-            ' EndEdit runs whether or not the dialog was confirmed, so the new Typ is committed to
-            ' the DataRowView.
-            DirectCast(m_Groups.dgDataGrid.SelectedItem, DataRowView).EndEdit()
 
             ' The converted row is marked light gray. ContainerFromItem gives Nothing when the row
             ' has no generated container, and that exception is caught below.

@@ -38,7 +38,6 @@ Partial Public Class Main
             If Not m_NoConfig Then
 
                 Database.InitializeDatasource()
-                AdminStudioDoxInfrastructure.Initialize(Database.m_DataSource)
 
                 ' With no database in the connection, or "master", the user must pick a
                 ' configuration. The segment at index 1 of the ';'-split connection string is
@@ -57,6 +56,7 @@ Partial Public Class Main
                     MyTitle = ConfigSel.SelectedConfig
                     Database.InitializeDatasource()
                 End If
+                AdminStudioDoxInfrastructure.Initialize(Database.m_DataSource)
 
                 Dim sBaselink = ISH.BLL.FMWebLayer.GetWebConfigProperty(Database.m_DataSource, "RKVView_URL", Nothing)
                 ' When a value is present, Baselink always ends with "/". For example "abc"

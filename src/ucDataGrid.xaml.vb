@@ -454,6 +454,9 @@ Public Class ucDataGrid
 
 #End Region
 
+                ' The derived columns are no user changes: the loaded grid starts without pending changes.
+                m_Table.AcceptChanges()
+
             End If
 
         End If

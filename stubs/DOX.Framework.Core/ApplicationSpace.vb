@@ -14,16 +14,6 @@ Namespace DOX.Framework.Core
         Private Const TypeAssignXID As Integer = 4
 
         Private ReadOnly m_Id As Guid
-        Private ReadOnly m_Name As String
-        Private ReadOnly m_TabName As String
-        Private ReadOnly m_Content As String
-        Private ReadOnly m_Comment As String
-        Private ReadOnly m_DocumentRootFolder As String
-        Private ReadOnly m_Icon As System.Windows.Media.ImageSource
-        Private ReadOnly m_HelpLink As String
-        Private ReadOnly m_IsDefault As Boolean
-        Private ReadOnly m_Sort As Integer?
-        Private m_Container As InfrastructureContainer
 
         Private ReadOnly m_RootGroups As New Dictionary(Of Guid, ObjectTypeGroup)
         Private ReadOnly m_ObjectTypes As New Dictionary(Of Guid, ObjectType)
@@ -31,15 +21,6 @@ Namespace DOX.Framework.Core
         Public Sub New(id As Guid, name As String, tabName As String, content As String, comment As String, documentRootFolder As String,
                        icon As System.Windows.Media.ImageSource, helpLink As String, isDefault As Boolean, sort As Integer?)
             m_Id = id
-            m_Name = name
-            m_TabName = tabName
-            m_Content = content
-            m_Comment = comment
-            m_DocumentRootFolder = documentRootFolder
-            m_Icon = icon
-            m_HelpLink = helpLink
-            m_IsDefault = isDefault
-            m_Sort = sort
         End Sub
 
         ''' <summary>The type groups that have no parent group among the loaded ones, by group id.</summary>
@@ -58,7 +39,6 @@ Namespace DOX.Framework.Core
 
         ''' <summary>(Re)loads the groups and types from the database; groups are nested by REF_GROUP_UID.</summary>
         Public Sub Initialize(ds As ISHDataSource, container As InfrastructureContainer)
-            m_Container = container
             m_RootGroups.Clear()
             m_ObjectTypes.Clear()
 
@@ -122,20 +102,12 @@ Namespace DOX.Framework.Core
 
     ''' <summary>A type group (a row of ISH_DOX.TYPE_GROUPS) with its object types and sub-groups.</summary>
     Public Class ObjectTypeGroup
-        Private ReadOnly m_Id As Guid
         Private ReadOnly m_Name As String
-        Private ReadOnly m_Description As String
-        Private ReadOnly m_Comment As String
-        Private ReadOnly m_ParentId As Guid?
         Private ReadOnly m_Types As New Dictionary(Of Guid, ObjectType)
         Private ReadOnly m_SubGroups As New Dictionary(Of Guid, ObjectTypeGroup)
 
         Public Sub New(id As Guid, name As String, description As String, comment As String, parentId As Guid?)
-            m_Id = id
             m_Name = name
-            m_Description = description
-            m_Comment = comment
-            m_ParentId = parentId
         End Sub
 
         ''' <summary>The object types of this group, by type id.</summary>

@@ -14,13 +14,11 @@ Namespace DOX.Framework.Core
 
         Private ReadOnly m_Group As ObjectTypeGroup
         Private ReadOnly m_IsBusyNode As Boolean
-        Private ReadOnly m_ParentNode As TreeNode
         Private m_Children As List(Of TreeNode)
 
         Public Sub New(group As ObjectTypeGroup, isBusyNode As Boolean, parentNode As TreeNode)
             m_Group = group
             m_IsBusyNode = isBusyNode
-            m_ParentNode = parentNode
             Name = group.Name
         End Sub
 
@@ -61,12 +59,10 @@ Namespace DOX.Framework.Core
         Inherits TreeNode
 
         Private ReadOnly m_Type As ObjectType
-        Private ReadOnly m_ParentNode As TreeNode
         Private ReadOnly m_Children As New List(Of TreeNode)
 
         Friend Sub New(type As ObjectType, parentNode As TreeNode)
             m_Type = type
-            m_ParentNode = parentNode
             Name = type.Name
         End Sub
 

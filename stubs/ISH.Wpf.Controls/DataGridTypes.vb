@@ -130,12 +130,6 @@ Namespace ISH.Wpf.Controls
                 Return TryCast(MyBase.Row, DataGridRow)
             End Get
         End Property
-
-        Public Shadows ReadOnly Property EditAction As DataGridEditAction
-            Get
-                Return CType(MyBase.EditAction, DataGridEditAction)
-            End Get
-        End Property
     End Class
 
     ''' <summary>Raised-with type of the grid's column selection; src only imports it.</summary>

@@ -50,26 +50,11 @@ Namespace Secure.[Interface]
         Function GetInheritedSecPolicy(policies As Dictionary(Of Integer, ISecurityPolicy)) As ISecurityPolicy
     End Interface
 
-    ''' <summary>A security policy built from its values; it keeps what it is given.</summary>
+    ''' <summary>A security policy built from its values; the program only passes it around, so it keeps none of them.</summary>
     Public Class SecurityPolicy
         Implements ISecurityPolicy
 
-        Private ReadOnly m_Id As Integer
-        Private ReadOnly m_Name As String
-        Private ReadOnly m_CanRead As Boolean
-        Private ReadOnly m_CanWrite As Boolean
-        Private ReadOnly m_Level As Integer
-        Private ReadOnly m_Description As String
-        Private ReadOnly m_Parent As ISecurityPolicy
-
         Public Sub New(id As Integer, name As String, canRead As Boolean, canWrite As Boolean, level As Integer, description As String, parent As ISecurityPolicy)
-            m_Id = id
-            m_Name = name
-            m_CanRead = canRead
-            m_CanWrite = canWrite
-            m_Level = level
-            m_Description = description
-            m_Parent = parent
         End Sub
     End Class
 End Namespace

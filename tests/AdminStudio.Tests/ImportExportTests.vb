@@ -62,6 +62,31 @@ Public Class ImportExportTests
     End Sub
 
     <Fact>
+    Public Sub DOXImportReplacesTypeFieldsOnlyWhereTypeFieldsIsATable()
+        For Each tableType In {"BASE TABLE", Nothing}
+            Dim kind = tableType
+            Dim ds = UseData(Function(src, sql)
+                                 If sql.Contains("INFORMATION_SCHEMA.TABLES") Then Return If(kind Is Nothing, New DataTable, TestDataSource.Table("TABLE_TYPE", New Object() {kind}))
+                                 If sql.StartsWith("SELECT TYPE_UID FROM ISH_DOX.TYPES") Then Return TestDataSource.Table("TYPE_UID", New Object() {"t1"})
+                                 Return New DataTable
+                             End Function)
+            Dim import = DOXImport()
+            import.Tables("TYPES").Rows.Add("t1", "Akte", DBNull.Value, DBNull.Value)
+            Dim fields = TestDataSource.Table("TYPE_UID,NAME", New Object() {"t1", "Nummer"})
+            fields.TableName = "TYPE_FIELDS"
+            import.Tables.Add(fields)
+
+            Assert.True(DBLayerDOX.Import(import, ds, False))
+            Dim written = ds.Statements.Where(Function(s) s.Contains("TYPE_FIELDS")).ToList()
+            If kind Is Nothing Then
+                Assert.Empty(written)
+            Else
+                Assert.Equal({"DELETE FROM ISH_DOX.TYPE_FIELDS WHERE TYPE_UID=@uid", "INSERT INTO ISH_DOX.[TYPE_FIELDS] ([TYPE_UID],[NAME]) VALUES (@TYPE_UID,@NAME)"}, written)
+            End If
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ATVImportInsertsNewRowsUnderTheirIdsAndLetsTheDatabaseNumberAssignments()
         Dim ds = UseData(Function(src, sql) If(sql.StartsWith("SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.COLUMNS"),
                                                TestDataSource.Table("COLUMN_NAME", {"ID"}, {"Name"}, {"EditId"}, {"TypeName"}, {"AssignedKey"}, {"BereichId"}, {"StatusNum"}),

@@ -1,5 +1,5 @@
 ' Stand-in for the ISH.Wpf.Common library (not served by any registry): the extension methods the program uses
-' (String.IsEmpty and ForEach in ISH.Wpf.Common, IEnumerable.IsEmpty in ISH.Wpf.Common.Extensions) and the
+' (String.IsEmpty in ISH.Wpf.Common, IEnumerable.IsEmpty in ISH.Wpf.Common.Extensions) and the
 ' ISH.Wpf.Common.UserSecurity namespace.
 Imports System.Runtime.CompilerServices
 
@@ -11,14 +11,6 @@ Namespace ISH.Wpf.Common
         Public Function IsEmpty(value As String) As Boolean
             Return String.IsNullOrEmpty(value)
         End Function
-
-        ''' <summary>Runs action for every item (e.g. of an array).</summary>
-        <Extension>
-        Public Sub ForEach(Of T)(items As IEnumerable(Of T), action As Action(Of T))
-            For Each item In items
-                action(item)
-            Next
-        End Sub
     End Module
 End Namespace
 
