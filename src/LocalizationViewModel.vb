@@ -357,22 +357,17 @@ Public Class LocalizationViewModel
                         iManager.AddDataParameter("ResourceValue", dr(languageName))
                         iManager.AddDataParameter("IsDeleted", identifier)
                         Dim state = dr.RowState
+                        ' A language the key has no text in yet is inserted like an added row.
+                        If state = DataRowState.Modified AndAlso Not DBLayerLokalisierung.DoesRowExist(keyBuilder, languageName) Then state = DataRowState.Added
                         Select Case state
                             Case DataRowState.Added
                                 iManager.AddDataParameter("ResourceLanguage", languageName)
                                 iManager.AddDataParameter("ResourceKey", keyBuilder)
                                 iManager.PerformInsert()
                             Case DataRowState.Modified
-                                ' A language the key has no text in yet gets its row inserted.
-                                If DBLayerLokalisierung.DoesRowExist(keyBuilder, languageName) Then
-                                    iManager.AddWhereParameter("ResourceLanguage", languageName)
-                                    iManager.AddWhereParameter("ResourceKey", keyBuilder)
-                                    iManager.PerformUpdate()
-                                Else
-                                    iManager.AddDataParameter("ResourceLanguage", languageName)
-                                    iManager.AddDataParameter("ResourceKey", keyBuilder)
-                                    iManager.PerformInsert()
-                                End If
+                                iManager.AddWhereParameter("ResourceLanguage", languageName)
+                                iManager.AddWhereParameter("ResourceKey", keyBuilder)
+                                iManager.PerformUpdate()
                             Case Else
                         End Select
                     Next
