@@ -208,6 +208,7 @@ Public Class ATVEditKategorieViewModel : Implements INotifyPropertyChanged
         For Each kategorie In kats
             If kategorie.ID = id Then Return kategorie
             k = FindKategorie(id, kategorie.SubKategorien)
+            If k IsNot Nothing Then Return k
         Next
         Return k
     End Function
