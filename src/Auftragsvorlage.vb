@@ -236,7 +236,7 @@ Public Class Auftragsvorlage
         Set(ByVal value As String)
             IsDirty = If(_Text1 <> value, True, False)
             _Text1 = value
-            If _PosGes Is Nothing Then
+            If _PosGes Is Nothing OrElse _PosGes.IsEmpty Then
                 _PosText = If(_Text1, "")
             Else
                 _PosText = _PosGes & " " & _Text1
@@ -528,18 +528,18 @@ Public Class Auftragsvorlage
     Sub EndEdit() Implements IEditableObject.EndEdit
     End Sub
     ''' <summary>
-    ''' Handles direct children only. Dirty wins over Deleted and IsAdded, so a dirty entry is saved
-    ''' even when it is also flagged deleted or added.
+    ''' Handles direct children only. Deleted and IsAdded win over Dirty, so an entry flagged
+    ''' deleted or added is removed or inserted even when it is also dirty.
     ''' </summary>
     Public Shared Sub SaveOberVorlagen(vorlage As Auftragsvorlage)
         For Each sub_vor As Auftragsvorlage In vorlage.SubVorlagen
-            If sub_vor.IsDirty Then
-                FMAuftragsverwaltung.SaveKatalog(Database.m_DataSource, sub_vor.TemplateID, sub_vor.Text1)
-            ElseIf sub_vor.Deleted Then
+            If sub_vor.Deleted Then
                 Dim kat_uid As DbParameter = Database.m_DataSource.GetNewParameter("@katid", sub_vor.TemplateID.ToString)
                 Database.m_DataSource.RunQuery("delete from ATV_Pos_Template_Katalog where KATALOG_UID = @katid", kat_uid)
             ElseIf sub_vor.IsAdded Then
                 FMAuftragsverwaltung.InsertNewKatalog(Database.m_DataSource, sub_vor.TemplateID, sub_vor.Text1)
+            ElseIf sub_vor.IsDirty Then
+                FMAuftragsverwaltung.SaveKatalog(Database.m_DataSource, sub_vor.TemplateID, sub_vor.Text1)
             End If
         Next
     End Sub
