@@ -688,8 +688,9 @@ Public Class DBLayerATV
                         ' GetNewImportID is called once per row, and the row's ID is overwritten
                         ' before the next call, so the numbers keep climbing. Example: the highest
                         ' ID in ATV_Edit is 40 and the import rows have IDs 3 and 5. The first
-                        ' gets max(41, 6) = 41, the second max(41, 42) = 42.
-                        nId = GetNewImportID(editTable)
+                        ' gets max(41, 6) = 41, the second max(41, 42) = 42. IDs of the new rows in
+                        ' newDS are skipped as well.
+                        nId = Math.Max(GetNewImportID(editTable), GetMaxIDFromDatatable(newDS.Tables("ATV_EDIT")) + 1)
                         ' The Bereich references must be rewritten while row("ID") still holds the
                         ' old ID. Both datasets are updated because a Bereich pointing at this
                         ' mask may be new or a duplicate. "ATV_Bereich" finds the table named
@@ -752,7 +753,7 @@ Public Class DBLayerATV
                                 Dim nId As Integer = 1
                                 Select Case table.TableName.ToUpper
                                     Case "ATV_BEREICH"
-                                        nId = GetNewImportID(table)
+                                        nId = Math.Max(GetNewImportID(table), GetMaxIDFromDatatable(newDS.Tables(table.TableName)) + 1)
                                         ' The default filter "BereichId = old ID" rewrites every
                                         ' imported assignment of this Bereich. All assignment rows
                                         ' sit in newDS, so doubleDS needs no update here.
@@ -760,20 +761,20 @@ Public Class DBLayerATV
 
                                         row("ID") = nId
                                     Case "ATV_COLUMNS"
-                                        nId = GetNewImportID(table)
+                                        nId = Math.Max(GetNewImportID(table), GetMaxIDFromDatatable(newDS.Tables(table.TableName)) + 1)
                                         ' AssignedKey holds IDs of different tables, told apart
                                         ' only by TypeName, so the filter includes TypeName.
                                         ' Without it, renumbering column 5 would also change a
                                         ' Kategorie or Status assignment with key 5. The key is
                                         ' compared as text.
-                                        UpdateImportID(newDS, "ATV_Bereich_Assign", row("ID"), nId, "AssignedKey", "TypeName='Column' and AssignedKey='" & row("ID") & "'")
+                                        UpdateImportID(newDS, "ATV_Bereich_Assign", row("ID"), nId, "AssignedKey", "(TypeName='Column' or TypeName='CopyExclude') and AssignedKey='" & row("ID") & "'")
                                         row("ID") = nId
                                     Case "ATV_KATEGORIE"
-                                        nId = GetNewImportID(table)
+                                        nId = Math.Max(GetNewImportID(table), GetMaxIDFromDatatable(newDS.Tables(table.TableName)) + 1)
                                         UpdateImportID(newDS, "ATV_Bereich_Assign", row("ID"), nId, "AssignedKey", "TypeName='Kategorie' and AssignedKey='" & row("ID") & "'")
                                         row("ID") = nId
                                     Case "ATV_STATUS"
-                                        nId = GetNewImportID(table, "dbo", "StatusNum")
+                                        nId = Math.Max(GetNewImportID(table, "dbo", "StatusNum"), GetMaxIDFromDatatable(newDS.Tables(table.TableName), "StatusNum") + 1)
                                         UpdateImportID(newDS, "ATV_Bereich_Assign", row("StatusNum"), nId, "AssignedKey", "TypeName='Status' and AssignedKey='" & row("StatusNum") & "'")
                                         row("StatusNum") = nId
                                     Case ""
@@ -831,7 +832,7 @@ Public Class DBLayerATV
         Dim query As String = "select * from ATV_Bereich where ID = " & bereichID
         Dim dt As DataTable = m_DataSource.RunQuery(query)
 
-        query = "insert into ATV_Bereich (Name,Sort,EditID,IsDefault,DefaultTitle,AllowNewAuftrag) values (@name,@sort,@edit,@def,@title,@allow)"
+        query = "DECLARE @ids TABLE (ID int); insert into ATV_Bereich (Name,Sort,EditID,IsDefault,DefaultTitle,AllowNewAuftrag) output inserted.ID INTO @ids values (@name,@sort,@edit,@def,@title,@allow); SELECT ID FROM @ids"
         Dim params As New List(Of DbParameter)
         ' Without a name the copy takes the original's name with "_Kopie" appended, e.g. "Eingang"
         ' becomes "Eingang_Kopie".
@@ -841,10 +842,10 @@ Public Class DBLayerATV
         params.Add(m_DataSource.GetNewParameter("def", dt.Rows(0)("IsDefault")))
         params.Add(m_DataSource.GetNewParameter("title", dt.Rows(0)("DefaultTitle")))
         params.Add(m_DataSource.GetNewParameter("allow", dt.Rows(0)("AllowNewAuftrag")))
-        m_DataSource.RunQuery(query, params.ToArray())
-        ' The copied assignments are attached to the highest ID in ATV_Bereich, read right after
-        ' the insert. The insert itself leaves the ID to the database.
-        Dim newBerId As String = m_DataSource.GetValue("select max(ID) from ATV_Bereich")
+        Dim dtNew As DataTable = m_DataSource.RunQuery(query, params.ToArray())
+        ' The copied assignments are attached to the ID returned by the insert. The insert itself
+        ' leaves the ID to the database.
+        Dim newBerId As String = dtNew.Rows(0)(0).ToString()
 
         ' Only assignments without a group are copied; group assignments stay with the original
         ' Bereich.

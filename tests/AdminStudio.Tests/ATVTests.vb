@@ -12,10 +12,10 @@ Public Class ATVTests
     End Function
 
     <Fact>
-    Public Sub CopyBereichCopiesTheAreaAndItsAssignmentsWithoutGroupToTheNewestArea()
+    Public Sub CopyBereichCopiesTheAreaAndItsAssignmentsWithoutGroupToTheInsertedArea()
         Dim ds As New TestDataSource With {.Answer = Function(sql)
                                                          If sql.StartsWith("select * from ATV_Bereich where") Then Return TestDataSource.Table("ID,Name,Sort,EditID,IsDefault,DefaultTitle,AllowNewAuftrag", New Object() {"3", "Eingang", "1", "2", "0", "T", "1"})
-                                                         If sql.StartsWith("select max(ID)") Then Return TestDataSource.Table("m", New Object() {"9"})
+                                                         If sql.Contains("insert into ATV_Bereich") Then Return TestDataSource.Table("ID", New Object() {"9"})
                                                          If sql.StartsWith("select * from ATV_Bereich_Assign") Then Return TestDataSource.Table("TypeName,AssignedKeyType,AssignedKey,RKV_KEY,HID,GroupId,AppSpaceId,Displayname,FilterColumn,DBRoundtrip,Sort,FilterSort",
                                                                                                                                      New Object() {"Column", "ID", "5", "", "", "", "", "Nr", "1", "0", "1", ""})
                                                          Return Nothing
@@ -23,12 +23,12 @@ Public Class ATVTests
         Database.m_DataSource = ds
         DBLayerATV.CopyBereich(3)
         Assert.Equal("Eingang_Kopie", Param(ds, 1, "name"))
-        Assert.Contains("(GroupID is NULL or GroupID = '')", ds.Statements(3))
-        Assert.StartsWith("INSERT INTO dbo.ATV_Bereich_Assign", ds.Statements(4))
-        Assert.Equal("9", Param(ds, 4, "bid"))
-        Assert.Equal("Column", Param(ds, 4, "tname"))
+        Assert.Contains("(GroupID is NULL or GroupID = '')", ds.Statements(2))
+        Assert.StartsWith("INSERT INTO dbo.ATV_Bereich_Assign", ds.Statements(3))
+        Assert.Equal("9", Param(ds, 3, "bid"))
+        Assert.Equal("Column", Param(ds, 3, "tname"))
         DBLayerATV.CopyBereich(3, "Ausgang")
-        Assert.Equal("Ausgang", Param(ds, 6, "name"))
+        Assert.Equal("Ausgang", Param(ds, 5, "name"))
     End Sub
 
     ''' <summary>
