@@ -1119,17 +1119,17 @@ Public Class Database
     End Function
 
     Public Shared Function GetUserID(ByVal Loginname As String) As Integer
-        Dim QStr As String = "SELECT Id FROM ixUser WHERE [User] like '%" & Replace(Loginname, "'", "''") & "'"
+        Dim QStr As String = "SELECT Id FROM ixUser WHERE [User] = '" & Replace(Loginname, "'", "''") & "' OR [User] like '%\" & Replace(Loginname, "'", "''") & "'"
         Return m_DataSource.GetValue(QStr)
     End Function
 
     Public Shared Function GetUserName(ByVal Loginname As String) As String
-        Dim QStr As String = "SELECT Name FROM ixUser WHERE [User] like '%" & Replace(Loginname, "'", "''") & "'"
+        Dim QStr As String = "SELECT Name FROM ixUser WHERE [User] = '" & Replace(Loginname, "'", "''") & "' OR [User] like '%\" & Replace(Loginname, "'", "''") & "'"
         Return m_DataSource.GetValue(QStr)
     End Function
 
     Public Shared Function GetOIDCUserName(ByVal Loginname As String) As String
-        Dim QStr As String = "SELECT OIDC_LoginName FROM ixUser WHERE [User] like '%" & Replace(Loginname, "'", "''") & "'"
+        Dim QStr As String = "SELECT OIDC_LoginName FROM ixUser WHERE [User] = '" & Replace(Loginname, "'", "''") & "' OR [User] like '%\" & Replace(Loginname, "'", "''") & "'"
         Return m_DataSource.GetValue(QStr)
     End Function
 
@@ -1429,6 +1429,7 @@ Public Class Database
             QStr &= "order by AuditID desc"
             Dt = m_DataSource.RunQuery(QStr)
         Catch ex As Exception
+            MsgBox(ex.ToString, MsgBoxStyle.Exclamation)
 
         End Try
 
@@ -1635,9 +1636,9 @@ Public Class Database
 
     Public Shared Function DeleteDoublATV_Bereich_Assign() As Integer
 
-        Dim Qstr As String = "WITH Dublicates_ATV(ID, TypeName, AssignedKeyType, AssignedKey, BereichId)" & vbCrLf
+        Dim Qstr As String = "WITH Dublicates_ATV(ID, TypeName, AssignedKeyType, AssignedKey, BereichId, GroupId)" & vbCrLf
         Qstr &= "AS(" & vbCrLf
-        Qstr &= "SELECT min(ID) ID, TypeName, AssignedKeyType, AssignedKey, BereichId FROM ATV_Bereich_Assign" & vbCrLf
+        Qstr &= "SELECT min(ID) ID, TypeName, AssignedKeyType, AssignedKey, BereichId, GroupId FROM ATV_Bereich_Assign" & vbCrLf
         Qstr &= "GROUP BY TypeName, AssignedKeyType, AssignedKey, BereichId, GroupId" & vbCrLf
         Qstr &= "HAVING Count(*) > 1)" & vbCrLf
         Qstr &= "DELETE FROM ATV_Bereich_Assign" & vbCrLf
@@ -1648,6 +1649,7 @@ Public Class Database
         Qstr &= "AND ATV_Bereich_Assign.AssignedKeyType = Dublicates_ATV.AssignedKeyType" & vbCrLf
         Qstr &= "AND ATV_Bereich_Assign.AssignedKey = Dublicates_ATV.AssignedKey" & vbCrLf
         Qstr &= "AND ATV_Bereich_Assign.BereichId = Dublicates_ATV.BereichId" & vbCrLf
+        Qstr &= "AND (ATV_Bereich_Assign.GroupId = Dublicates_ATV.GroupId OR (ATV_Bereich_Assign.GroupId IS NULL AND Dublicates_ATV.GroupId IS NULL))" & vbCrLf
         Qstr &= "AND ATV_Bereich_Assign.Id <> Dublicates_ATV.Id)" & vbCrLf
 
         Dim cmd As DbCommand = m_DataSource.Connection.CreateCommand
