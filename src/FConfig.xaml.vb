@@ -41,8 +41,9 @@ Class FConfig
 
     Private Sub Button1_Click(sender As Object, e As RoutedEventArgs) Handles Button1.Click
         Dim Findlg As New Forms.FolderBrowserDialog
-        Findlg.ShowDialog()
-        txtRootPath.Text = Findlg.SelectedPath
+        If Findlg.ShowDialog() = Forms.DialogResult.OK Then
+            txtRootPath.Text = Findlg.SelectedPath
+        End If
     End Sub
 
     Private Sub cmdTestSQL_Click(sender As Object, e As RoutedEventArgs) Handles cmdTestSQL.Click
@@ -65,10 +66,12 @@ Class FConfig
             If Not dbh.OpenConnection() Then
                 Try
                     dbh.Connection.Open()
+                    dbh.Connection.Close()
                 Catch ex As Exception
                     MsgBox("Fehler beim Verbinden." & vbNewLine & ex.Message, MsgBoxStyle.Exclamation, "Verbinden...")
                 End Try
             Else
+                dbh.Connection.Close()
                 MsgBox("Erfolgreich .", MsgBoxStyle.Information)
             End If
 
