@@ -57,9 +57,8 @@ Public Class FDirToGroup
     Private Sub GetGroupList(ByVal Groups As List(Of String))
         For Each g In Groups
             ' Takes the six characters before the last underscore, e.g. "ABC123456_RW" gives
-            ' "123456". A name without that much text before an underscore throws, which aborts
-            ' the whole listing.
-            m_ProjectGroups.Add(g.Substring(g.LastIndexOf("_") - 6, 6))
+            ' "123456". A name without that much text before an underscore is skipped.
+            If g.LastIndexOf("_") >= 6 Then m_ProjectGroups.Add(g.Substring(g.LastIndexOf("_") - 6, 6))
         Next
     End Sub
 
