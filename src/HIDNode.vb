@@ -15,7 +15,7 @@ Public Class HIDNode
     Private m_AssignXID As Integer
     ''' <summary>
     ''' Maps group id to a map of HID to scope. The first node built with a group id above zero
-    ''' loads it, and nothing here reloads it. All nodes share it.
+    ''' loads it, and nothing here reloads it; assignment changes made here update it. All nodes share it.
     ''' </summary>
     Public Shared HidAssignDic As Dictionary(Of Integer, Dictionary(Of String, SecTreeAssignment.TreeScope))
     ''' <summary>
@@ -171,8 +171,10 @@ Public Class HIDNode
                 If IsChecked Then
                     ' A checkbox tick always stores scope 130.
                     DBLayerDOX.AssignHID(HID, m_GroupID, 130)
+                    StoreScope(130)
                 Else
                     DBLayerDOX.UnassignHID(HID, m_GroupID)
+                    StoreScope(0)
                 End If
             End If
             If e.PropertyName = "IsExpanded" Then
@@ -185,6 +187,8 @@ Public Class HIDNode
     End Sub
     Public Sub Assign(XID As Integer)
         DBLayerDOX.AssignHID(HID, m_GroupID, XID)
+        StoreScope(XID)
+        AssignXID = XID
         ' Events are suppressed so the IsChecked change does not write again and replace the
         ' chosen XID with 130.
         m_EventsEnabled = False
@@ -193,10 +197,23 @@ Public Class HIDNode
     End Sub
     Public Sub UnAssign()
         DBLayerDOX.UnassignHID(HID, m_GroupID)
+        StoreScope(0)
+        AssignXID = 0
         ' Events are suppressed so the IsChecked change does not repeat the unassign.
         m_EventsEnabled = False
         IsChecked = False
         m_EventsEnabled = True
+    End Sub
+    Private Sub StoreScope(XID As Integer)
+        If HidAssignDic Is Nothing Then Return
+        If Not HidAssignDic.ContainsKey(m_GroupID) Then
+            HidAssignDic.Add(m_GroupID, New Dictionary(Of String, SecTreeAssignment.TreeScope))
+        End If
+        If XID = 0 Then
+            HidAssignDic(m_GroupID).Remove(HID)
+        Else
+            HidAssignDic(m_GroupID)(HID) = CType(XID, SecTreeAssignment.TreeScope)
+        End If
     End Sub
     Public Overrides Sub UpdateChildren()
         m_Children = New List(Of VTreeView.TreeNode)
