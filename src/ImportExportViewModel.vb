@@ -432,7 +432,7 @@ Public Class ImportExportViewModel
                 If oExtension = ".xml" Then
                     oDataSet.ReadXml(file)
                 ElseIf oExtension = ".zip" Then
-                    Dim oFile As ZipFile = ZipFile.Read(file)
+                    Using oFile As ZipFile = ZipFile.Read(file)
                     If oFile.Entries.Count = 1 Then
                         Using oMemoryStream = New IO.MemoryStream()
                             oFile.Entries(0).Extract(oMemoryStream)
@@ -442,6 +442,7 @@ Public Class ImportExportViewModel
                     Else
                         MsgBox("Die angegebene Datei ist ungültig.", MsgBoxStyle.Critical)
                     End If
+                    End Using
 
                 End If
             Catch ex As Exception
@@ -1049,6 +1050,7 @@ Public Class ImportExportViewModel
                         oDataSet.ReadXml(entryStream)
                     End Using
                 Catch ex As Exception
+                    oMemoryStream.Position = 0
                     oDataSet.ReadXml(oMemoryStream)
                 End Try
 
@@ -1152,10 +1154,10 @@ Public Class ImportExportViewModel
     Private Sub OnSortAll(ByVal param As Object)
         If TypeOf param Is DataView Then
             Dim oView As DataView = param
-            Dim oSortedList = oView.Cast(Of DataRowView).OrderByDescending(Function(row) CBool(row("Checked")))
+            Dim oSortedList = oView.Table.Rows.Cast(Of DataRow).OrderByDescending(Function(row) CBool(row("Checked")))
             Dim table = oView.Table.Clone
             For Each row In oSortedList
-                table.ImportRow(row.Row)
+                table.ImportRow(row)
             Next
 
             oView.Table.Rows.Clear()
@@ -1163,6 +1165,7 @@ Public Class ImportExportViewModel
             For Each row In table.Rows
                 oView.Table.ImportRow(row)
             Next
+            BuildCache()
 
         End If
     End Sub
