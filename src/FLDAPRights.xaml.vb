@@ -527,7 +527,7 @@ Public Class FLDAPRights
     Private Sub AddUserToGroup(ByVal userDN As String, ByVal groupDN As String)
         If userDN <> String.Empty Then
             Try
-                Dim gentry As New DirectoryEntry(FullServerPath & "/" & groupDN)
+                Using gentry As New DirectoryEntry(FullServerPath & "/" & groupDN)
 
                 ' The live member list is checked, so a user added meanwhile is not added twice.
                 If Not gentry.Properties.Item("member").Contains(userDN) Then
@@ -535,6 +535,7 @@ Public Class FLDAPRights
                     gentry.CommitChanges()
                     gentry.Close()
                 End If
+                End Using
             Catch ex As Exception
                 Dim sw As IO.StreamWriter = IO.File.AppendText("Log.txt")
                 sw.WriteLine(ISH.BLL.FMCommon.ToX14Date(Now) & ": " & userDN & ";" & groupDN & ";" & ex.ToString())
@@ -548,13 +549,14 @@ Public Class FLDAPRights
     Private Sub RemoveUserFromGroup(ByVal userDN As String, ByVal groupDN As String)
         If userDN <> String.Empty Then
             Try
-                Dim gentry As New DirectoryEntry(FullServerPath & "/" & groupDN)
+                Using gentry As New DirectoryEntry(FullServerPath & "/" & groupDN)
 
                 If gentry.Properties.Item("member").Contains(userDN) Then
                     gentry.Properties.Item("member").Remove(userDN)
                     gentry.CommitChanges()
                     gentry.Close()
                 End If
+                End Using
             Catch ex As Exception
                 Dim sw As IO.StreamWriter = IO.File.AppendText("Log.txt")
                 sw.WriteLine(ISH.BLL.FMCommon.ToX14Date(Now) & " RemoveUserFromGroup: " & userDN & ";" & groupDN & ";" & ex.ToString())

@@ -75,9 +75,10 @@ Public Class LDAPRights
     Private Function GetGroups() As Dictionary(Of String, String)
         Dim tmpGroups As Dictionary(Of String, String) = New Dictionary(Of String, String)
 
-        Dim root As New DirectoryEntry("LDAP://" + Server + "/" + RootDN)
+        Using root As New DirectoryEntry("LDAP://" + Server + "/" + RootDN)
 
         For Each gr As DirectoryEntry In root.Children
+            Using gr
             ' The part between the first and second "=" of the relative name, e.g. "Admins" from
             ' "CN=Admins", is matched with VB Like wildcards.
             If gr.SchemaClassName = ElementType AndAlso gr.Name.Split("="c)(1) Like ElementPattern Then
@@ -85,7 +86,9 @@ Public Class LDAPRights
                 For Each user As Object In gr.Properties("member")
                 Next
             End If
+            End Using
         Next
+        End Using
         Return tmpGroups
     End Function
 
@@ -94,24 +97,26 @@ Public Class LDAPRights
     '###################################
     Private Sub AddUserToGroup(userDN As String, groupDN As String)
         Try
-            Dim objGroup As DirectoryEntry = New DirectoryEntry("LDAP://" + Server + "/" + groupDN)
+            Using objGroup As DirectoryEntry = New DirectoryEntry("LDAP://" + Server + "/" + groupDN)
             ' The new member stays local until CommitChanges writes it to the directory.
             objGroup.Properties("member").Add(userDN)  ' Path of User
             objGroup.CommitChanges()
             objGroup.Close()
+            End Using
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
     Private Sub RemoveUserFromGroup(userDN As String, groupDN As String)
         Try
-            Dim objGroup As DirectoryEntry = New DirectoryEntry("LDAP://" + Server + "/" + groupDN)
+            Using objGroup As DirectoryEntry = New DirectoryEntry("LDAP://" + Server + "/" + groupDN)
             objGroup.Properties("member").Remove(userDN)  ' Path of User
             objGroup.CommitChanges()
             objGroup.Close()
+            End Using
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
