@@ -24,8 +24,9 @@ Partial Public Class Main
 
 #Region " Commands"
     Private Sub OnCopyFromGroupAssigns(ByVal param As Object)
-        ' A group row must be selected. With no selection, SelectedItem is Nothing and this line
-        ' throws.
+        ' A group row must be selected. With no selection, SelectedItem is Nothing and there is
+        ' nothing to copy from.
+        If m_Groups.dgDataGrid.SelectedItem Is Nothing Then Exit Sub
         Dim Gruppe As String = CStr(m_Groups.dgDataGrid.SelectedItem("TypeName").ToLower)
         Dim sFilter As String = ""
         Dim Key As String = "SelectGruppen"
@@ -106,9 +107,9 @@ Partial Public Class Main
                 End If
             Next
 
-            ' A cancelled prompt returns an empty string, and a group is still inserted with that
-            ' name.
+            ' A cancelled prompt returns an empty string, and then no group is inserted.
             newGroupname = InputBox("Gruppename", "Gruppenname eingeben", "neue Gruppe")
+            If newGroupname = "" Then Exit Sub
             Dim dRow As DataRow = m_Groups.Table.NewRow
             dRow.Item("Name") = newGroupname
             dRow.Item("Remark") = ""
@@ -176,7 +177,8 @@ Partial Public Class Main
                 CType(oItem, DataRowView)("LizenzType") = LizenzType
                 CType(oItem, DataRowView).EndEdit()
                 ' The grey background marks the rows this command changed.
-                CType(m_User.dgDataGrid.ItemContainerGenerator.ContainerFromItem(oItem), ISH.Wpf.Controls.DataGridRow).Background = Brushes.LightGray
+                Dim oRow As ISH.Wpf.Controls.DataGridRow = TryCast(m_User.dgDataGrid.ItemContainerGenerator.ContainerFromItem(oItem), ISH.Wpf.Controls.DataGridRow)
+                If oRow IsNot Nothing Then oRow.Background = Brushes.LightGray
             Next
         Catch ex As Exception
             MsgBox("Fehler beim Mandant schreiben!" & vbCrLf & ex.ToString)
@@ -368,7 +370,7 @@ Partial Public Class Main
         If MsgBox("Wollen Sie die User wirklich aus den Rechtegruppen löschen?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "User löschen...") = MsgBoxResult.Yes Then
             Try
                 'Load the Path to be searched into DirectoryEntry
-                Dim dirEntry As New System.DirectoryServices.DirectoryEntry("LDAP://" & FLDAPRights.Server & "/" & FLDAPRights.RootDN)
+                Using dirEntry As New System.DirectoryServices.DirectoryEntry("LDAP://" & FLDAPRights.Server & "/" & FLDAPRights.RootDN)
                 For Each subDir As System.DirectoryServices.DirectoryEntry In dirEntry.Children
                     ' A child name such as "CN=Grp01" yields "Grp01". A name without "=" throws
                     ' here, and the outer Try then stops the loop for all remaining children.
@@ -385,7 +387,9 @@ Partial Public Class Main
                         subDir.CommitChanges()
                         subDir.Close()
                     End If
+                    subDir.Dispose()
                 Next subDir
+                End Using
             Catch ex As Exception
                 MsgBox(ex.ToString)
             End Try
