@@ -152,6 +152,9 @@ Public Class RKVConfigViewModel
     ''' Rewrites the whole file from the grid rows.
     ''' </summary>
     Public Sub OnSaveConfig()
+        If (ConfigDefaultView Is Nothing OrElse m_RKVConfigPath = String.Empty) Then
+            Return
+        End If
         Dim changes As DataTable = ConfigDefaultView.Table.Clone
 
         ' Checked rows are written as enabled; an unchecked row is written only when Disabled is
