@@ -161,7 +161,7 @@ Partial Public Class Main
                          "Zeigt an, ob der User auch als Person in der Personaldatenverwaltung existiert")
         m_User.AddColumn("Gleich", "EqualWithPersonen", ucDataGrid.ColumnType.CheckBox, True, , , ,
                          "Zeigt an, ob der Name und der Status mit den Personaldaten übereinstimmen")
-        m_User.AddColumn("Letzter Login", "LastLogin", ucDataGrid.ColumnType.Text, True, "yyyy.MM.dd hh:mm:ss", , )
+        m_User.AddColumn("Letzter Login", "LastLogin", ucDataGrid.ColumnType.Text, True, "yyyy.MM.dd HH:mm:ss", , )
         m_User.AddColumn("Mandant", "Mandant_ID", ucDataGrid.ColumnType.ComboBox, True, , "Mandant", "MANDANT_ID", )
         m_User.AddColumn("Erinnerungssystem", "Remind", ucDataGrid.ColumnType.CheckBox, , , )
         ' Same rule as the IPA column: Abwesend follows ShowPMFinish as read during InitUsers, so
