@@ -75,6 +75,13 @@ Partial Public Class Main
                         DetailsForSG(DetGrid, row)
                 End Select
             Case "dox"
+                For i As Integer = DetGrid.Children.Count - 1 To 0 Step -1
+                    Dim oldDetails = TryCast(DetGrid.Children(i), ucDOXGroupRowDetails)
+                    If oldDetails IsNot Nothing Then
+                        RemoveHandler oldDetails.GetLiegRightsFinished, AddressOf GetLiegRightsFinished
+                        DetGrid.Children.RemoveAt(i)
+                    End If
+                Next
                 Dim ucRowDetails = New ucDOXGroupRowDetails()
                 ' The handler is attached to each new details control, so every finished rights
                 ' fetch reloads both lists.

@@ -199,6 +199,8 @@ Public Class ucDOXRights
         ' When this finishes, both the group and user grids are reloaded.
         AddHandler ctrl.GetLiegRightsFinished, AddressOf GetLiegRightsFinished
 
+        ' A reused details element still holds the control of its earlier row.
+        grid.Children.Clear()
         grid.Children.Add(ctrl)
     End Sub
 
