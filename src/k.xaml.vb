@@ -38,6 +38,7 @@ Partial Public Class Main
             m_Rights.Reload()
             UserDetailsLoad(Nothing, New ISH.Wpf.Controls.DataGridRowDetailsEventArgs(m_Row, m_DetailElem))
         End If
+        SelWindowClearAll()
     End Sub
 
     ''' <summary>
@@ -288,9 +289,9 @@ Partial Public Class Main
     ''' Fügt einem Bereich eine Gruppe hinzu 
     ''' </summary>
     Private Sub AddBer2Gr()
-        Dim zuKey = "DGr2Ri"
+        Dim zuKey = "AGr2Ri"
         SelWindowCommons(zuKey, m_Row.Item.row("id"), False)
-        m_SelWindow.Title = "Recht """ & m_Row.Item.row("description") & """ Gruppen entfernen"
+        m_SelWindow.Title = "Recht """ & m_Row.Item.row("description") & """ Gruppen zuweisen"
 
         m_SelWindow.DataGrid.AddColumn("Name", "Name", ucDataGrid.ColumnType.Text, True, "", "", "", "")
         If m_SelWindow.ShowDialog() Then
