@@ -111,10 +111,8 @@ Public Class DBLayerATV
         Return m_DataSource.RunQuery(query)
     End Function
 
-    Shared Sub DeleteAssignedBereiche(bereichID As Integer)
-        ' Group assignments are also TypeName Bereich rows with an empty key, so this removes them
-        ' together with the plain Bereich row.
-        DeleteAssigned(bereichID, ATVBereichAssignedTyp.Bereich.ToString(), "")
+    Shared Sub DeleteAssignedBereiche(bereichID As Integer, berID As Integer)
+        DeleteAssigned(bereichID, ATVBereichAssignedTyp.Bereich.ToString(), berID)
     End Sub
     Shared Sub DeleteAssignedColumns(bereichID As Integer, colID As Integer)
         DeleteAssigned(bereichID, ATVBereichAssignedTyp.Column.ToString(), colID)
@@ -133,8 +131,8 @@ Public Class DBLayerATV
     Shared Sub DeleteAssignedStatus(bereichID As Integer, statusNum As Integer)
         DeleteAssigned(bereichID, ATVBereichAssignedTyp.Status.ToString(), statusNum)
     End Sub
-    Shared Sub DeleteAssignedSubAuftraege(bereichID As Integer)
-        DeleteAssigned(bereichID, ATVBereichAssignedTyp.SubAuftragEdit.ToString(), "")
+    Shared Sub DeleteAssignedSubAuftraege(bereichID As Integer, aufID As Integer)
+        DeleteAssigned(bereichID, ATVBereichAssignedTyp.SubAuftragEdit.ToString(), aufID)
     End Sub
     Shared Sub DeleteAssignedFillDefaultValues(bereichID As Integer)
         DeleteAssigned(bereichID, ATVBereichAssignedTyp.FillDefaultValues.ToString(), "")
@@ -155,8 +153,7 @@ Public Class DBLayerATV
     Shared Sub DeleteAssigned(bereichID As Integer, TypeName As String, assignedKey As String)
         Dim query As String = "delete from ATV_Bereich_Assign" & vbCrLf
         query = String.Concat(query, "where TypeName = @tna and BereichId = @bid and (AssignedKey = @aky" & vbCrLf)
-        ' An empty key also matches NULL. Rows created with "" (Bereich, SubAuftragEdit) store an
-        ' empty key, and setting rows leave the key unset.
+        ' An empty key also matches NULL: setting rows leave the key unset.
         If assignedKey = "" Then
             query = String.Concat(query, " or AssignedKey is NULL")
         End If
@@ -168,12 +165,8 @@ Public Class DBLayerATV
         m_DataSource.RunQuery(query, params.ToArray())
     End Sub
 
-    ''' <summary>
-    ''' The row has neither key nor key type. DeleteAssignedBereiche finds it through the empty-key
-    ''' match.
-    ''' </summary>
-    Shared Sub InsertAssignedBereiche(bereichID As Integer)
-        InsertAssigned(ATVBereichAssignedTyp.Bereich.ToString(), "", "", bereichID, "", False, "", "", -1)
+    Shared Sub InsertAssignedBereiche(bereichID As Integer, berID As Integer)
+        InsertAssigned(ATVBereichAssignedTyp.Bereich.ToString(), "ID", berID, bereichID, "", False, "", "", -1)
     End Sub
     Shared Sub InsertAssignedColumns(bereichID As Integer, colID As Integer, displayName As String, filter As Boolean, sort As String, filtersort As String)
         ' colID goes in as text through the String parameter, matching the quoted AssignedKey
@@ -186,8 +179,8 @@ Public Class DBLayerATV
     Shared Sub InsertAssignedStatus(bereichID As Integer, staNum As Integer)
         InsertAssigned(ATVBereichAssignedTyp.Status.ToString(), "StatusNum", staNum, bereichID, "", False, "", "", -1)
     End Sub
-    Shared Sub InsertAssignedSubAuftraege(bereichID As Integer)
-        InsertAssigned(ATVBereichAssignedTyp.SubAuftragEdit.ToString(), "", "", bereichID, "", False, "", "", -1)
+    Shared Sub InsertAssignedSubAuftraege(bereichID As Integer, aufID As Integer)
+        InsertAssigned(ATVBereichAssignedTyp.SubAuftragEdit.ToString(), "ID", aufID, bereichID, "", False, "", "", -1)
     End Sub
     Shared Sub InsertAssignedFillDefaultValues(bereichID As Integer)
         ' The marker row is inserted only if none exists for this Bereich and type. Count and

@@ -329,7 +329,7 @@ Public Partial Class ucATVBereichRowDetails
         ' is written.
         If res Then
             For Each row In win.Elements
-                DBLayerATV.InsertAssignedBereiche(m_BereichId)
+                DBLayerATV.InsertAssignedBereiche(m_BereichId, row.Item("ID"))
             Next
             LoadAssigns()
         End If
@@ -432,7 +432,7 @@ Public Partial Class ucATVBereichRowDetails
         res = win.ShowDialog()
         If res Then
             For Each row In win.Elements
-                DBLayerATV.InsertAssignedSubAuftraege(m_BereichId)
+                DBLayerATV.InsertAssignedSubAuftraege(m_BereichId, row.Item("ID"))
             Next
             LoadAssigns()
         End If
@@ -544,7 +544,7 @@ Public Partial Class ucATVBereichRowDetails
         res = win.ShowDialog()
         If res Then
             For Each row In win.Elements
-                DBLayerATV.DeleteAssignedBereiche(m_BereichId)
+                DBLayerATV.DeleteAssignedBereiche(m_BereichId, row.Item("ID"))
             Next
             LoadAssigns()
         End If
@@ -639,7 +639,7 @@ Public Partial Class ucATVBereichRowDetails
         res = win.ShowDialog()
         If res Then
             For Each row In win.Elements
-                DBLayerATV.DeleteAssignedSubAuftraege(m_BereichId)
+                DBLayerATV.DeleteAssignedSubAuftraege(m_BereichId, row.Item("ID"))
             Next
             LoadAssigns()
         End If

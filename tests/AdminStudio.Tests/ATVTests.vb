@@ -47,11 +47,15 @@ Public Class ATVTests
         DBLayerATV.SelectAssignedGroups(3)
         DBLayerATV.InsertAssignedCreateATV(3, "tt-1")
         DBLayerATV.SelectAssignedTicketTypes(3)
+        DBLayerATV.InsertAssignedBereiche(3, 12)
+        DBLayerATV.InsertAssignedSubAuftraege(3, 13)
         For i As Integer = 0 To 6 Step 2
             Assert.Contains("bas.BereichId = 3 and bas.TypeName = '" & Param(ds, i, "tna").ToString & "'", ds.Statements(i + 1))
         Next
         Assert.Equal({"ID", "11"}, {Param(ds, 0, "akt"), Param(ds, 0, "aky")})
         Assert.Equal({"StatusNum", "20"}, {Param(ds, 2, "akt"), Param(ds, 2, "aky")})
+        ' An area or sub-order assignment carries the chosen row's ID, which the reads join on.
+        Assert.Equal({"12", "13"}, {Param(ds, 8, "aky"), Param(ds, 9, "aky")})
         ' A group is a Bereich row carrying the group; other rows carry no group (NULL).
         Assert.Equal(44, Param(ds, 4, "gid"))
         Assert.Equal(DBNull.Value, Param(ds, 0, "gid"))
