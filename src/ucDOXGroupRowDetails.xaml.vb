@@ -323,7 +323,7 @@ Public Class ucDOXGroupRowDetails
         Query &= "doxGroups.ID as doxGroupId, doxGroups.DESCRIPTION as doxGroupDESCRIPTION," & vbCrLf
         Query &= "pidx.HID" & vbCrLf
         Query &= "from ISH_dox.GROUPS as g1 " & vbCrLf
-        Query &= "inner join ISH_dox.SEC_ASSIGN as asgUG on g1.ID = asgUG.Id2 and asgUG.XID = 1" & vbCrLf
+        Query &= "inner join ISH_dox.SEC_ASSIGN as asgUG on convert(nvarchar(100),g1.ID) = asgUG.Id2 and asgUG.XID = 1" & vbCrLf
         Query &= "inner join ixUser as tabUser on asgUG.Id1 = tabUser.Id" & vbCrLf
         Query &= "inner join ixXTab as xTabG on tabUser.Id = xTabG.Id1 and xTabG.XId = 1" & vbCrLf
         Query &= "inner join ixGroup as grpU on grpU.Id = xTabG.Id2" & vbCrLf
@@ -584,9 +584,9 @@ Public Class ucDOXGroupRowDetails
                         Database.DeleteItem(CStr(DBDoxGroup("ID")), "DOXGruppen")
                     Next
 
-                    MsgBox("Fertig!", vbInformation, "Liegenschaftsrechte...")
-
                     DS.CommitTransaction()
+
+                    MsgBox("Fertig!", vbInformation, "Liegenschaftsrechte...")
 
                 End If
 
