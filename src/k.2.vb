@@ -114,7 +114,7 @@ Partial Public Class Main
         Catch ex As ApplicationException
             SaveError(ex, """Name"" und ""Beschreibung""")
         Catch ex As Exception
-
+            MsgBox("Beim Speichern ist ein unerwarteter Fehler aufgetreten!" & vbNewLine & ex.ToString, MsgBoxStyle.Critical, "Speichern...")
         End Try
     End Sub
 
@@ -135,7 +135,7 @@ Partial Public Class Main
         Catch ex As ApplicationException
             SaveError(ex, """Bereich"", ""Gruppenlevel"" und ""Beschreibung""", """Gruppenlevel""")
         Catch ex As Exception
-
+            MsgBox("Beim Speichern ist ein unerwarteter Fehler aufgetreten!" & vbNewLine & ex.ToString, MsgBoxStyle.Critical, "Speichern...")
         End Try
     End Sub
 

@@ -83,7 +83,7 @@ Public Class ucDOXRights
         m_User.AddColumn("Workstation", "Workstation", ucDataGrid.ColumnType.Text, False, "", "", "", "")
         m_User.AddColumn("Notebook", "Notebook", ucDataGrid.ColumnType.Text, False, "", "", "", "")
         m_User.AddColumn("IT-Koordinator", "IT-Koordinator", ucDataGrid.ColumnType.Text, False, "", "", "", "")
-        m_User.AddColumn("Letzter Login", "LastLogin", ucDataGrid.ColumnType.Text, True, "yyyy.MM.dd hh:mm:ss", "", "", "")
+        m_User.AddColumn("Letzter Login", "LastLogin", ucDataGrid.ColumnType.Text, True, "yyyy.MM.dd HH:mm:ss", "", "", "")
         m_User.AddColumn("Erinnerungssystem", "Remind", ucDataGrid.ColumnType.CheckBox, False, "", "", "", "")
 
         ' The user grid is read-only, so the save, reject, new and delete controls are hidden.
@@ -295,7 +295,7 @@ Public Class ucDOXRights
             Dim FeldNamen = """Name"" und ""Beschreibung"""
             SaveError(ex, FeldNamen, "")
         Catch ex As Exception
-            Exit Sub
+            MsgBox("Es ist ein Fehler aufgetreten!" & vbCr & ex.Message, vbCritical, "Fehler...")
         End Try
     End Sub
     Private Sub Save_Commands()
@@ -306,7 +306,7 @@ Public Class ucDOXRights
             Dim FeldNamen = """Text"" und ""Info"""
             SaveError(ex, FeldNamen, "")
         Catch ex As Exception
-            Exit Sub
+            MsgBox("Es ist ein Fehler aufgetreten!" & vbCr & ex.Message, vbCritical, "Fehler...")
         End Try
     End Sub
 
@@ -320,6 +320,7 @@ Public Class ucDOXRights
     ''' </summary>
     Private Sub m_mnuCopyGroup_Click(sender As Object, e As RoutedEventArgs) Handles m_mnuCopyGroup.Click
         'Bearbeiter Gruppe Menüeintrag gefunden...
+        If Not TypeOf m_Groups.dgDataGrid.SelectedItem Is DataRowView Then Exit Sub
 
         Dim doxData As New DOXGroupdata
         'Daten aus der markierten Zeile abgleichen
