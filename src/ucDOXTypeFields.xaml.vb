@@ -43,6 +43,7 @@ Partial Public Class ucDOXTypeFields
         ' AcceptChanges raises RowChanged again, and the flag ignores that nested call.
         If Not m_IsChanging Then
             m_IsChanging = True
+            Try
             If e.Row IsNot Nothing Then
                 If (e.Row.RowState = DataRowState.Modified) Then
                     'Update
@@ -56,7 +57,9 @@ Partial Public Class ucDOXTypeFields
                     e.Row.AcceptChanges()
                 End If
             End If
-            m_IsChanging = False
+            Finally
+                m_IsChanging = False
+            End Try
         End If
     End Sub
 
@@ -78,6 +81,7 @@ Partial Public Class ucDOXTypeFields
             Dim rowView As DataRowView = TryCast(Me.dgFields.SelectedItem, DataRowView)
             ' Removing the row raises RowDeleting, which deletes the field from the database.
             rowView.Row.Table.Rows.Remove(rowView.Row)
+            e.Handled = True
 
         Else
             ' Marking the key as handled stops the grid from deleting the row itself.
