@@ -172,6 +172,7 @@ End Sub
         ' from re-entering.
         If Not m_IsChanging Then
             m_IsChanging = True
+            Try
             If e.Row IsNot Nothing Then
                 If e.Row.RowState = DataRowState.Modified Then
                     'Update
@@ -186,10 +187,13 @@ End Sub
                             DBLayerDOX.InsertTypeField(e.Row)
                         End If
                     Next
+                    e.Row.AcceptChanges()
                     RefreshSelection()
                 End If
             End If
-            m_IsChanging = False
+            Finally
+                m_IsChanging = False
+            End Try
         End If
     End Sub
 
