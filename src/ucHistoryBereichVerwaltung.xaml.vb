@@ -62,10 +62,13 @@ Public Class ucHistoryBereichVerwaltung
         dgUnassignedTables.ItemsSource = m_UnassignedTables
         dgAssignedTables.ItemsSource = m_AssignedTables
 
+        FilterTables()
+
     End Sub
 
     Private Sub FilterTables()
         ' Both lists are filtered by the same text. Empty text removes the filter.
+        If m_UnassignedTables Is Nothing OrElse m_AssignedTables Is Nothing Then Return
         If tbFilter.Text <> "" Then
             Dim filterText As String = EscapeFilterValue(tbFilter.Text)
             m_UnassignedTables.RowFilter = "FULLNAME LIKE '%" & filterText & "%'"
@@ -216,7 +219,7 @@ Public Class ucHistoryBereichVerwaltung
     End Sub
 
     Private Sub dgUnassignedTables_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
-        If dgUnassignedTables.SelectedItems IsNot Nothing Then
+        If dgUnassignedTables.SelectedItems.Count > 0 Then
             cmdAdd.IsEnabled = True
         Else
             cmdAdd.IsEnabled = False
@@ -224,7 +227,7 @@ Public Class ucHistoryBereichVerwaltung
     End Sub
 
     Private Sub dgAssignedTables_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
-        If dgAssignedTables.SelectedItems IsNot Nothing Then
+        If dgAssignedTables.SelectedItems.Count > 0 Then
             cmdRemove.IsEnabled = True
         Else
             cmdRemove.IsEnabled = False
