@@ -69,6 +69,7 @@ Public Class ucProjects
 
         m_fmsNodes.Clear()
         m_ParentNodes.Clear()
+        trvProjects.ItemsSource = Nothing
 
         For Each MyRow As DataRow In m_Table.Rows
             Dim act As New fmsNode(MyRow, GId)
