@@ -7,7 +7,7 @@ Partial Public Class Main
     Inherits Window
 
     '| ----------------------------------------------------------------------- |
-    '| Window1                                                                 |
+    '| Main                                                                    |
     '| ----------------------------------------------------------------------- |
 
 
@@ -34,13 +34,13 @@ Partial Public Class Main
 
 #Region "Properties"
     ''' <summary>
-    ''' Shared list. Every Window1 instance and every caller of ReloadCommands sees the same list,
+    ''' Shared list. Every Main instance and every caller of ReloadCommands sees the same list,
     ''' and assigning ReloadCommands replaces it for all of them.
     ''' </summary>
     Private Shared m_ReloadButtons As New List(Of Object)
 
     ''' <summary>
-    ''' Shared across all Window1 instances. A value set from one window decides the rights grid of
+    ''' Shared across all Main instances. A value set from one window decides the rights grid of
     ''' every window whose InitRights runs afterwards.
     ''' </summary>
     Public Shared Property AllowRights() As Boolean
