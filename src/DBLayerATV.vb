@@ -306,15 +306,16 @@ Public Class DBLayerATV
     ''' <param name="table">Datatable for ID Search</param>
     ''' <returns>Integer</returns>
     ''' <remarks></remarks>
-    Shared Function GetNewImportID(table As DataTable, Optional schema As String = "dbo", Optional column As String = "ID") As Integer
+    Shared Function GetNewImportID(table As DataTable, newDS As DataSet, Optional schema As String = "dbo", Optional column As String = "ID") As Integer
         Dim res As Integer = 1
 
         Dim dbId As Integer = GetNewID(table.TableName, schema, column)
-        Dim nId As Integer = GetMaxIDFromDatatable(table, column) + 1
+        Dim nId As Integer = Math.Max(GetMaxIDFromDatatable(table, column), GetMaxIDFromDatatable(newDS.Tables(table.TableName), column)) + 1
 
-        ' Takes the larger of the next free database ID and the next ID in the datatable, so IDs
-        ' given to rows renumbered earlier in the same import are not reused. Example: database
-        ' max 40 gives 41, datatable max 45 gives 46, so the result is 46.
+        ' Takes the larger of the next free database ID and the next ID in the datatable or in the
+        ' same table of newDS, so neither IDs given to rows renumbered earlier in the same import
+        ' nor those of the new rows are reused. Example: database max 40 gives 41, datatable max
+        ' 45 gives 46, so the result is 46.
         If dbId < nId Then
             res = nId
         Else
@@ -681,9 +682,8 @@ Public Class DBLayerATV
                         ' GetNewImportID is called once per row, and the row's ID is overwritten
                         ' before the next call, so the numbers keep climbing. Example: the highest
                         ' ID in ATV_Edit is 40 and the import rows have IDs 3 and 5. The first
-                        ' gets max(41, 6) = 41, the second max(41, 42) = 42. IDs of the new rows in
-                        ' newDS are skipped as well.
-                        nId = Math.Max(GetNewImportID(editTable), GetMaxIDFromDatatable(newDS.Tables("ATV_EDIT")) + 1)
+                        ' gets max(41, 6) = 41, the second max(41, 42) = 42.
+                        nId = GetNewImportID(editTable, newDS)
                         ' The Bereich references must be rewritten while row("ID") still holds the
                         ' old ID. Both datasets are updated because a Bereich pointing at this
                         ' mask may be new or a duplicate. "ATV_Bereich" finds the table named
@@ -746,7 +746,7 @@ Public Class DBLayerATV
                                 Dim nId As Integer = 1
                                 Select Case table.TableName.ToUpper
                                     Case "ATV_BEREICH"
-                                        nId = Math.Max(GetNewImportID(table), GetMaxIDFromDatatable(newDS.Tables(table.TableName)) + 1)
+                                        nId = GetNewImportID(table, newDS)
                                         ' The default filter "BereichId = old ID" rewrites every
                                         ' imported assignment of this Bereich. All assignment rows
                                         ' sit in newDS, so doubleDS needs no update here.
@@ -754,7 +754,7 @@ Public Class DBLayerATV
 
                                         row("ID") = nId
                                     Case "ATV_COLUMNS"
-                                        nId = Math.Max(GetNewImportID(table), GetMaxIDFromDatatable(newDS.Tables(table.TableName)) + 1)
+                                        nId = GetNewImportID(table, newDS)
                                         ' AssignedKey holds IDs of different tables, told apart
                                         ' only by TypeName, so the filter includes TypeName.
                                         ' Without it, renumbering column 5 would also change a
@@ -763,11 +763,11 @@ Public Class DBLayerATV
                                         UpdateImportID(newDS, "ATV_Bereich_Assign", row("ID"), nId, "AssignedKey", "(TypeName='Column' or TypeName='CopyExclude') and AssignedKey='" & row("ID") & "'")
                                         row("ID") = nId
                                     Case "ATV_KATEGORIE"
-                                        nId = Math.Max(GetNewImportID(table), GetMaxIDFromDatatable(newDS.Tables(table.TableName)) + 1)
+                                        nId = GetNewImportID(table, newDS)
                                         UpdateImportID(newDS, "ATV_Bereich_Assign", row("ID"), nId, "AssignedKey", "TypeName='Kategorie' and AssignedKey='" & row("ID") & "'")
                                         row("ID") = nId
                                     Case "ATV_STATUS"
-                                        nId = Math.Max(GetNewImportID(table, "dbo", "StatusNum"), GetMaxIDFromDatatable(newDS.Tables(table.TableName), "StatusNum") + 1)
+                                        nId = GetNewImportID(table, newDS, "dbo", "StatusNum")
                                         UpdateImportID(newDS, "ATV_Bereich_Assign", row("StatusNum"), nId, "AssignedKey", "TypeName='Status' and AssignedKey='" & row("StatusNum") & "'")
                                         row("StatusNum") = nId
                                     Case ""
