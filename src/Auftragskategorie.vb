@@ -174,9 +174,10 @@ Public Class Auftragskategorie
     End Sub
 
     Sub EndEdit() Implements IEditableObject.EndEdit
-        ' Ending an edit always marks the category dirty, even when nothing changed. Props is not
-        ' cleared, so the first snapshot stays in use.
+        ' Ending an edit always marks the category dirty, even when nothing changed. The snapshot is
+        ' dropped, so the next edit takes its own and a cancel keeps what this edit committed.
         IsDirty = True
+        Props = Nothing
     End Sub
 
     Sub CancelEdit() Implements IEditableObject.CancelEdit
@@ -188,16 +189,16 @@ Public Class Auftragskategorie
                     Pi(iter).SetValue(Me, nv, Nothing)
                 End If
             Next
-            Props = Nothing
             ' Restoring through the setters cannot clear the sticky flag, so it is reset on the
-            ' field directly.
-            _Dirty = False
+            ' field directly, to what it was when this edit began.
+            _Dirty = Props("IsDirty")
+            Props = Nothing
         End If
     End Sub
 
     ''' <summary>
-    ''' Children marked Deleted are deleted. Only dirty children are saved and searched further.
-    ''' The subtree of a clean child is never visited.
+    ''' Children marked Deleted are deleted. Only dirty children are saved; the subtrees of all
+    ''' children that are not deleted are searched further.
     ''' </summary>
     Public Shared Sub SaveSubKategorien(kategorie As Auftragskategorie)
         For Each sub_kat As Auftragskategorie In kategorie.SubKategorien
@@ -208,6 +209,8 @@ Public Class Auftragskategorie
                 ' Without a brush, Nothing is passed.
                 FMAuftragsverwaltung.SaveKategorie(Database.m_DataSource, sub_kat.ID, sub_kat.Name, sub_kat.IsPos, sub_kat.Sort, If(sub_kat.Color Is Nothing, Nothing, sub_kat.Color.Color.ToString), sub_kat.IsOKategorie, sub_kat.OKategorie)
                 FMAuftragsverwaltung.SaveBereichAssign(Database.m_DataSource, sub_kat.ID, sub_kat.Bereiche, "Kategorie", "ID")
+                SaveSubKategorien(sub_kat)
+            Else
                 SaveSubKategorien(sub_kat)
             End If
         Next

@@ -522,10 +522,11 @@ Public Class Auftragsvorlage
     End Sub
 
     ''' <summary>
-    ''' Props is not cleared here, so a later BeginEdit keeps the older snapshot and CancelEdit
-    ''' restores it.
+    ''' The snapshot is dropped, so a later BeginEdit takes its own and CancelEdit keeps what this edit
+    ''' committed.
     ''' </summary>
     Sub EndEdit() Implements IEditableObject.EndEdit
+        Props = Nothing
     End Sub
     ''' <summary>
     ''' Handles direct children only. Deleted and IsAdded win over Dirty, so an entry flagged

@@ -171,7 +171,7 @@ Public Class DocCategorieNode
                             hids.Remove(ID)
                         End If
                         'remove this wordid from the catwordid String
-                        dict(ID).Remove(WordID)
+                        If dict.ContainsKey(ID) Then dict(ID).Remove(WordID)
 
 
                     End If

@@ -265,8 +265,9 @@ Public Class LocalizationViewModel
 
     ''' <summary>
     ''' "Journal.Print.OpBezeichnung$Key1" gives module "Journal.Print", text type "OpBezeichnung"
-    ''' and identifier "Key1"; "Plain$X" gives empty module and type and identifier "Plain". With
-    ''' several "$", only the first and last segments are used.
+    ''' and identifier "Key1"; "Plain$X" gives empty module, text type "Plain" and identifier "X";
+    ''' "Plain" and "A.B", without "$", are the identifier alone. With several "$", only the first
+    ''' and last segments are used.
     ''' </summary>
     Private Function SplitResourceKey(ByVal resKey As String) As Tuple(Of String, String, String)
 
@@ -276,11 +277,11 @@ Public Class LocalizationViewModel
         Dim moduleKey As String = ""
         Dim textTypeKey As String = ""
 
-        If firstPart.Contains(".") Then
+        If arrStr.Length > 1 AndAlso firstPart.Contains(".") Then
             moduleKey = firstPart.Substring(0, firstPart.LastIndexOf("."))
             textTypeKey = firstPart.Substring(firstPart.LastIndexOf(".") + 1)
-        Else
-            identifierKey = firstPart
+        ElseIf arrStr.Length > 1 Then
+            textTypeKey = firstPart
         End If
 
         Return New Tuple(Of String, String, String)(moduleKey, textTypeKey, identifierKey)
@@ -378,13 +379,12 @@ Public Class LocalizationViewModel
                 Database.CommitTransaction()
                 MsgBox("Keine lokalen Änderungen wurden vorgenommen, also wurde nichts gespeichert.", MsgBoxStyle.OkOnly, Nothing)
             End If
+            ' Only after the commit: a rolled-back save keeps its edits pending for the next one.
+            Localizations.Table.AcceptChanges()
         Catch ex As Exception
             Database.RollbackTransacion()
             ISH.LogHandler.ShowError(GetType(LocalizationViewModel), "Fehler beim Senden der Localization-Daten Aufgetreten:", ex)
         End Try
-        ' Runs after both commit and rollback, so pending edits stop counting as changes either
-        ' way.
-        Localizations.Table.AcceptChanges()
     End Sub
 
     ''' <summary>

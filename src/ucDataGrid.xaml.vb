@@ -686,8 +686,10 @@ Public Class ucDataGrid
     End Sub
 
     Public Sub Reject()
-        Table.RejectChanges()
-        Table.AcceptChanges()
+        ' The edits sit in the view's table, which is a filtered copy of m_Table for the types
+        ' FillDG copies.
+        m_View.Table.RejectChanges()
+        m_View.Table.AcceptChanges()
     End Sub
 
     ''' <summary>

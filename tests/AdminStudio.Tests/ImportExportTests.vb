@@ -87,6 +87,21 @@ Public Class ImportExportTests
     End Sub
 
     <Fact>
+    Public Sub DOXImportOverwritesAnExistingSettingOnlyWhenAsked()
+        For Each overwrite In {True, False}
+            Dim ds = UseData(Function(src, sql) If(sql.StartsWith("Select ID from ISH_DOX.Settings"), TestDataSource.Table("ID", New Object() {7}), New DataTable))
+            Dim import = DOXImport()
+            Dim settings = TestDataSource.Table("ID,NAME,VALUE,APPSPACE_UID,TYPE_UID,KEY", New Object() {"1", "DOC_WORDS", "3,12;", "a1", DBNull.Value, "k"})
+            settings.TableName = "Settings"
+            import.Tables.Add(settings)
+
+            Assert.True(DBLayerDOX.Import(import, ds, overwrite))
+            Dim written = ds.Statements.Where(Function(s) s.Contains("ISH_DOX.SETTINGS")).ToList()
+            Assert.Equal(If(overwrite, {"Update ISH_DOX.SETTINGS SET VALUE= @value where ID=7"}, {}), written)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ATVImportInsertsNewRowsUnderTheirIdsAndLetsTheDatabaseNumberAssignments()
         Dim ds = UseData(Function(src, sql) If(sql.StartsWith("SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.COLUMNS"),
                                                TestDataSource.Table("COLUMN_NAME", {"ID"}, {"Name"}, {"EditId"}, {"TypeName"}, {"AssignedKey"}, {"BereichId"}, {"StatusNum"}),
